@@ -1,0 +1,54 @@
+Partial Class frmSettings
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents btnExit As System.Windows.Forms.Button
+    Friend WithEvents Label1 As System.Windows.Forms.Label
+    Friend WithEvents NumericUpDownIntervalSynchro As System.Windows.Forms.NumericUpDown
+    Friend WithEvents btnSaveIntervalSynchro As System.Windows.Forms.Button
+    Friend WithEvents TabPageMySQL As System.Windows.Forms.TabPage
+    Friend WithEvents btnSaveMyBaseName As System.Windows.Forms.Button
+    Friend WithEvents txtMyBaseName As System.Windows.Forms.TextBox
+    Friend WithEvents txtMyPassword As System.Windows.Forms.TextBox
+    Friend WithEvents txtMyLogin As System.Windows.Forms.TextBox
+    Friend WithEvents txtMyServerName As System.Windows.Forms.TextBox
+    Friend WithEvents Label12 As System.Windows.Forms.Label
+    Friend WithEvents btnSaveMyServerName As System.Windows.Forms.Button
+    Friend WithEvents btnSaveMyLogin As System.Windows.Forms.Button
+    Friend WithEvents btnSaveMyPassword As System.Windows.Forms.Button
+    Friend WithEvents Label5 As System.Windows.Forms.Label
+    Friend WithEvents Label6 As System.Windows.Forms.Label
+    Friend WithEvents Label7 As System.Windows.Forms.Label
+    Friend WithEvents TabPageMSSQL As System.Windows.Forms.TabPage
+    Friend WithEvents btnSaveMSBaseName As System.Windows.Forms.Button
+    Friend WithEvents txtMSBaseName As System.Windows.Forms.TextBox
+    Friend WithEvents txtMSPassword As System.Windows.Forms.TextBox
+    Friend WithEvents txtMSLogin As System.Windows.Forms.TextBox
+    Friend WithEvents txtMSServerName As System.Windows.Forms.TextBox
+    Friend WithEvents Label13 As System.Windows.Forms.Label
+    Friend WithEvents btnSaveMSServerName As System.Windows.Forms.Button
+    Friend WithEvents btnSaveMSLogin As System.Windows.Forms.Button
+    Friend WithEvents btnSaveMSPassword As System.Windows.Forms.Button
+    Friend WithEvents Label4 As System.Windows.Forms.Label
+    Friend WithEvents Label3 As System.Windows.Forms.Label
+    Friend WithEvents Label2 As System.Windows.Forms.Label
+    Friend WithEvents TabControlSQL As System.Windows.Forms.TabControl
+    Friend WithEvents CheckBoxStartup As System.Windows.Forms.CheckBox
+    Friend WithEvents DateTimePickerFirstDate As System.Windows.Forms.DateTimePicker
+    Friend WithEvents Label8 As System.Windows.Forms.Label
+    Friend WithEvents btnFirstDownloadDate As System.Windows.Forms.Button
+    Friend WithEvents TabPageWeb As System.Windows.Forms.TabPage
+    Friend WithEvents txtRemoteDir As System.Windows.Forms.TextBox
+    Friend WithEvents txtFTPServerName As System.Windows.Forms.TextBox
+    Friend WithEvents btnSaveFTPServerName As System.Windows.Forms.Button
+    Friend WithEvents btnSaveRemoteDir As System.Windows.Forms.Button
+    Friend WithEvents Label9 As System.Windows.Forms.Label
+    Friend WithEvents Label10 As System.Windows.Forms.Label
+    Friend WithEvents txtLocalDir As System.Windows.Forms.TextBox
+    Friend WithEvents btnSaveLocalDir As System.Windows.Forms.Button
+    Friend WithEvents Label11 As System.Windows.Forms.Label
+    Friend WithEvents btnSaveBranch As System.Windows.Forms.Button
+    Friend WithEvents NumericUpDownBranch As System.Windows.Forms.NumericUpDown
+    Friend WithEvents Label14 As System.Windows.Forms.Label
+    Friend WithEvents TabPageOther As System.Windows.Forms.TabPage
+    Friend WithEvents CheckBoxZip As System.Windows.Forms.CheckBox
+End Class

@@ -1,0 +1,53 @@
+Partial Class frmSettings
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents CheckBoxRar As System.Windows.Forms.CheckBox
+    Friend WithEvents btnSaveRar As System.Windows.Forms.Button
+    Friend WithEvents btnSaveZip As System.Windows.Forms.Button
+    Friend WithEvents btnSaveDownloadOrderOnly As System.Windows.Forms.Button
+    Friend WithEvents CheckBoxDownloadOrderOnly As System.Windows.Forms.CheckBox
+    Friend WithEvents btnSaveUpdateWebStatus As System.Windows.Forms.Button
+    Friend WithEvents CheckBoxUpdateWebStatus As System.Windows.Forms.CheckBox
+    Friend WithEvents btnDownloadStatus As System.Windows.Forms.Button
+    Friend WithEvents ToolTipSettings As System.Windows.Forms.ToolTip
+    Friend WithEvents txtWebServerPath As System.Windows.Forms.TextBox
+    Friend WithEvents btnSaveWebServerPath As System.Windows.Forms.Button
+    Friend WithEvents Label15 As System.Windows.Forms.Label
+    Friend WithEvents txtScanImageFolder As System.Windows.Forms.TextBox
+    Friend WithEvents btnSaveScanImageFolder As System.Windows.Forms.Button
+    Friend WithEvents Label16 As System.Windows.Forms.Label
+    Friend WithEvents btnScanImageFolder As System.Windows.Forms.Button
+    Friend WithEvents CheckBoxDownloadOtherBranchFiles As System.Windows.Forms.CheckBox
+    Friend WithEvents NumericUpDownDeleteRedTableDay As System.Windows.Forms.NumericUpDown
+    Friend WithEvents Label17 As System.Windows.Forms.Label
+    Friend WithEvents btnSaveDeleteRedTable As System.Windows.Forms.Button
+    Friend WithEvents txtDeleteOldOrders As System.Windows.Forms.TextBox
+    Friend WithEvents btnSaveDeleteOldOrders As System.Windows.Forms.Button
+    Friend WithEvents Label18 As System.Windows.Forms.Label
+    Friend WithEvents NumericUpDownKeepMonth As System.Windows.Forms.NumericUpDown
+    Friend WithEvents Label19 As System.Windows.Forms.Label
+    Friend WithEvents Label20 As System.Windows.Forms.Label
+    Friend WithEvents TabPageRemove As System.Windows.Forms.TabPage
+    Friend WithEvents Label21 As System.Windows.Forms.Label
+    Friend WithEvents Label22 As System.Windows.Forms.Label
+    Friend WithEvents btnSaveRemoveTime As System.Windows.Forms.Button
+    Friend WithEvents dtpWorkTo As System.Windows.Forms.DateTimePicker
+    Friend WithEvents dtpWorkFrom As System.Windows.Forms.DateTimePicker
+    Friend WithEvents Label23 As System.Windows.Forms.Label
+    Friend WithEvents chRemoveWeekend As System.Windows.Forms.CheckBox
+    Friend WithEvents CheckBoxMoveOldFilesToArchive As System.Windows.Forms.CheckBox
+    Friend WithEvents btnSaveMoveOldFilesToArchive As System.Windows.Forms.Button
+    Friend WithEvents Label25 As System.Windows.Forms.Label
+    Friend WithEvents Label26 As System.Windows.Forms.Label
+    Friend WithEvents NumericUpDownKeepMonthOldFiles As System.Windows.Forms.NumericUpDown
+    Friend WithEvents btnSaveKeepMonthOldFiles As System.Windows.Forms.Button
+    Friend WithEvents Label27 As System.Windows.Forms.Label
+    Friend WithEvents Label28 As System.Windows.Forms.Label
+    Friend WithEvents chCheckInOrders As System.Windows.Forms.CheckBox
+    Friend WithEvents btnTestMy_ConnectionUB As System.Windows.Forms.Button
+    Friend WithEvents btnTestMy_Connection As System.Windows.Forms.Button
+    Friend WithEvents btnTestMS_Connection As System.Windows.Forms.Button
+    Friend WithEvents TabPageDigitalPrint As System.Windows.Forms.TabPage
+    Friend WithEvents btnTestDp_Connection As System.Windows.Forms.Button
+    Friend WithEvents btnSaveDpBaseName As System.Windows.Forms.Button
+End Class

@@ -231,8 +231,8 @@ ERFX:
 
     Function AppDir() As String
         Dim sAppName As String = Application.ExecutablePath()
-        ' The result keeps the trailing backslash, so file names can be appended directly.
-        Return Microsoft.VisualBasic.Left$(sAppName, InStrRev(sAppName, "\"))
+        ' The result keeps the trailing separator, so file names can be appended directly.
+        Return Microsoft.VisualBasic.Left$(sAppName, InStrRev(sAppName, IO.Path.DirectorySeparatorChar))
     End Function
 
     Public Sub DoWait()
@@ -533,5 +533,32 @@ ERFX:
             PCH("Error!" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace & vbCrLf & ex.Source, True, False, "")
         End Try
         Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' Reversible cipher for INI values: each character XOR the key's character, written as four hex
+    ''' digits, so the result is safe in the XML file. DeCrypt of text that is not such hex gives "".
+    ''' </summary>
+    Public Function Crypt(ByVal strText As String, ByVal strKey As String) As String
+        Dim sb As New System.Text.StringBuilder
+        For i As Integer = 0 To Len(strText) - 1
+            sb.Append(Hex(AscW(strText(i)) Xor KeyCode(strKey, i)).PadLeft(4, "0"c))
+        Next
+        Return sb.ToString
+    End Function
+
+    Public Function DeCrypt(ByVal strText As String, ByVal strKey As String) As String
+        Dim sb As New System.Text.StringBuilder
+        If Len(strText) Mod 4 <> 0 Then Return ""
+        For i As Integer = 0 To Len(strText) \ 4 - 1
+            Dim code As Integer
+            If Not Integer.TryParse(strText.Substring(i * 4, 4), Globalization.NumberStyles.HexNumber, Nothing, code) Then Return ""
+            sb.Append(ChrW(code Xor KeyCode(strKey, i)))
+        Next
+        Return sb.ToString
+    End Function
+
+    Private Function KeyCode(ByVal strKey As String, ByVal i As Integer) As Integer
+        Return If(Len(strKey) = 0, 0, AscW(strKey(i Mod strKey.Length)) And &HFFFF)
     End Function
 End Module

@@ -699,7 +699,7 @@ Module ModuleMain
         End Try
     End Sub
     Public Function GetHashMD5(strToHash As String) As String
-        Dim md5Obj As New Security.Cryptography.MD5CryptoServiceProvider()
+        Dim md5Obj As New System.Security.Cryptography.MD5CryptoServiceProvider()
         Dim bytesToHash() As Byte = System.Text.Encoding.ASCII.GetBytes(strToHash)
         bytesToHash = md5Obj.ComputeHash(bytesToHash)
         Dim strResult_ As New StringBuilder()

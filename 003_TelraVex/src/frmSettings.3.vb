@@ -187,6 +187,34 @@ Partial Public Class frmSettings
     End Sub
 
 
+    ' Startup 2 is the current user's Run key; startup 3 the machine's Run key in the 64-bit view.
+    Private Function StartUpKey(ByVal Way As Integer) As Microsoft.Win32.RegistryKey
+        Dim Hive = If(Way = 2, Microsoft.Win32.RegistryHive.CurrentUser, Microsoft.Win32.RegistryHive.LocalMachine)
+        Dim View = If(Way = 2, Microsoft.Win32.RegistryView.Default, Microsoft.Win32.RegistryView.Registry64)
+        Return Microsoft.Win32.RegistryKey.OpenBaseKey(Hive, View).CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Run")
+    End Function
+
+    Private Function CheckStartUp2() As Boolean
+        Return StartUpKey(2).GetValue("TelraVex") IsNot Nothing
+    End Function
+
+    Private Function CheckStartUp3() As Boolean
+        Return StartUpKey(3).GetValue("TelraVex") IsNot Nothing
+    End Function
+
+    Private Sub CheckBoxStartup2_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckBoxStartup2.CheckedChanged, CheckBoxStartup3.CheckedChanged
+        Try
+            Dim Key = StartUpKey(If(sender Is CheckBoxStartup2, 2, 3))
+            If CType(sender, CheckBox).Checked Then
+                Key.SetValue("TelraVex", """" & Application.ExecutablePath & """")
+            Else
+                Key.DeleteValue("TelraVex", False)
+            End If
+        Catch ex As Exception
+            PCH("Error!" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace & vbCrLf & ex.Source, True)
+        End Try
+    End Sub
+
     Private Sub btnFirstDownloadDate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnFirstDownloadDate.Click
         ' The stored value is eight digits: a four-digit year, then a two-digit month and a
         ' two-digit day, each zero-padded.

@@ -21,12 +21,6 @@ Partial Public Class DatabaseImporter
 
 #Region "Objects"
 
-    Private objFTP As FTP
-    Private n As String
-    Private conCopyM_Exec As SqlConnection
-    Private SQLCommand1 As SqlCommand
-    Private _ErrorText As String
-    Private _Error As Boolean
 
 #End Region
 

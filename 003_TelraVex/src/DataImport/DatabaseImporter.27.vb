@@ -10,8 +10,8 @@ Namespace DataImport
             If IsInternetPayment = CommonNET.TypeCheck.NotCheck Then
                 CheckStructureBase()
             End If
-            ' NoCheck turns the whole payment sync off.
-            If Not IsInternetPayment = CommonNET.TypeCheck.NoCheck Then
+            ' NotCheck turns the whole payment sync off.
+            If Not IsInternetPayment = CommonNET.TypeCheck.NotCheck Then
 
                 PCH("CheckInternetPay", True, False, "")
                 Dim SQL As String

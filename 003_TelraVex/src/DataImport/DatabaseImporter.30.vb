@@ -49,6 +49,27 @@ Partial Public Class DatabaseImporter
         Public Property MesError As String
     End Class
 
+    ''' <summary>
+    ''' Fills FS from the serialized TblBlanks.FileInfo text, a JSON array of rows whose fields come in
+    ''' order (the first is the file name). Empty or NULL text gives no rows.
+    ''' </summary>
+    Private Sub UnSerilization(ByRef FS As FieldSer, ByVal Source As Object)
+        FS = New FieldSer
+        Dim Text As String = If(IsDBNull(Source) OrElse Source Is Nothing, "", CStr(Source)).Trim
+        Dim TblRows As DataTable = If(Text = "", New DataTable, Newtonsoft.Json.JsonConvert.DeserializeObject(Of DataTable)(Text))
+        FS.RowCount = TblRows.Rows.Count
+        ReDim FS.Rows(Math.Max(TblRows.Rows.Count - 1, 0))
+        For r As Integer = 0 To TblRows.Rows.Count - 1
+            FS.Rows(r).RowNumber = r
+            FS.Rows(r).FieldCount = TblRows.Columns.Count
+            ReDim FS.Rows(r).Fields(TblRows.Columns.Count - 1)
+            For c As Integer = 0 To TblRows.Columns.Count - 1
+                FS.Rows(r).Fields(c).FieldName = TblRows.Columns(c).ColumnName
+                FS.Rows(r).Fields(c).FieldValue = TblRows.Rows(r)(c).ToString
+            Next
+        Next
+    End Sub
+
 #End Region
 
 #Region "SQL Functions"

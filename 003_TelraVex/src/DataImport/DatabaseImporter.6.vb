@@ -3,7 +3,6 @@ Imports BRIVABEX.FtpWebProxy
 Imports System.Math
 Imports System.Data.OleDb
 Imports System.Data.SqlClient
-Imports System.Data.SqlDbType
 Imports MySql.Data.MySqlClient
 Imports System.IO
 Imports System.Xml.XPath

@@ -1,0 +1,6 @@
+namespace BRIVABEX.MailTools
+{
+    public class OrderInfo : InternetOrderInfo
+    {
+    }
+}

@@ -1,0 +1,45 @@
+Imports System.IO.Compression
+
+Public Class SettingsAndZipTests
+    Sub New()
+        Directory.SetCurrentDirectory(AppDomain.CurrentDomain.BaseDirectory)
+    End Sub
+
+    ' Job 5: a plain password in the INI is stored Crypt'ed under MSPasswordC, and read back through DeCrypt.
+    <Fact>
+    Sub ProcSetupStoresPasswordCryptedAndReadsItBack()
+        SetParamINI("OrdersFolder", Path.Combine(Path.GetTempPath(), "tvorders"))
+        SetParamINI("MSLogin", "sync_user")
+        SetParamINI("MSPassword", "Secr3t!pw")
+        procSetup()
+        Dim xml = File.ReadAllText(AppDir() & "TelraVex_INI.xml")
+        Assert.DoesNotContain("Secr3t", xml)
+        Assert.Contains("<MSPasswordC>", xml)
+        Assert.Equal("Secr3t!pw", DeCrypt(GetParamINI("MSPasswordC", ""), strPasw))
+        Assert.Equal("", GetParamINI("MSPassword", ""))
+        Assert.Equal("Secr3t!pw", GetParamString(SQL_ConnectionString, "Password"))
+        Assert.Equal("sync_user", GetParamString(SQL_ConnectionString, "User ID"))
+    End Sub
+
+    ' Job 29: ExtractAllFromZip unpacks every entry, sub-folders included, through the C1Zip stand-in.
+    <Fact>
+    Sub ExtractAllFromZipUnpacksEntries()
+        Dim dir = Path.Combine(Path.GetTempPath(), "tvzip" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(dir)
+        Dim zipName = Path.Combine(dir, "order.zip")
+        Using z = ZipFile.Open(zipName, ZipArchiveMode.Create)
+            Using w As New StreamWriter(z.CreateEntry("plan.txt").Open())
+                w.Write("plan")
+            End Using
+            Using w As New StreamWriter(z.CreateEntry("sub/part.txt").Open())
+                w.Write("part")
+            End Using
+        End Using
+        Dim outDir = Path.Combine(dir, "out")
+        Directory.CreateDirectory(outDir)
+        Assert.Equal(0, ModuleZip.ExtractAllFromZip(zipName, outDir))
+        Assert.Equal("plan", File.ReadAllText(Path.Combine(outDir, "plan.txt")))
+        Assert.Equal("part", File.ReadAllText(Path.Combine(outDir, "sub", "part.txt")))
+        Assert.Equal(11, ModuleZip.ExtractAllFromZip(Path.Combine(outDir, "plan.txt"), outDir))
+    End Sub
+End Class

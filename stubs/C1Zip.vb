@@ -1,0 +1,133 @@
+' Stand-in for ComponentOne's C1.C1Zip: the members ModuleZip calls, handing on to System.IO.Compression.
+Imports System.IO.Compression
+
+Namespace C1.C1Zip
+
+    Public Enum CompressionLevelEnum
+        NoCompression = 0
+        BestSpeed = 1
+        DefaultCompression = 6
+        BestCompression = 9
+    End Enum
+
+    Public Class C1ZipFile
+        Public Property UseUtf8Encoding As Boolean
+        Public Property CompressionLevel As CompressionLevelEnum = CompressionLevelEnum.DefaultCompression
+        Friend FileName As String
+        Public ReadOnly Property Entries As New C1ZipEntryCollection(Me)
+
+        Public Shared Function IsZipFile(fileName As String) As Boolean
+            Try
+                Using z = ZipFile.OpenRead(fileName)
+                End Using
+                Return True
+            Catch
+                Return False
+            End Try
+        End Function
+
+        Public Sub Create(fileName As String)
+            Using z = ZipFile.Open(fileName, ZipArchiveMode.Create)
+            End Using
+            Me.FileName = fileName
+        End Sub
+
+        Public Sub Open(fileName As String)
+            Using z = ZipFile.OpenRead(fileName)
+            End Using
+            Me.FileName = fileName
+        End Sub
+
+        Public Sub Close()
+            FileName = Nothing
+        End Sub
+
+        Friend Function Level() As System.IO.Compression.CompressionLevel
+            Select Case CompressionLevel
+                Case CompressionLevelEnum.NoCompression : Return System.IO.Compression.CompressionLevel.NoCompression
+                Case CompressionLevelEnum.BestSpeed : Return System.IO.Compression.CompressionLevel.Fastest
+            End Select
+            Return System.IO.Compression.CompressionLevel.Optimal
+        End Function
+    End Class
+
+    Public Class C1ZipEntryCollection
+        Implements IEnumerable(Of C1ZipEntry)
+        Private ReadOnly owner As C1ZipFile
+
+        Friend Sub New(owner As C1ZipFile)
+            Me.owner = owner
+        End Sub
+
+        Public Sub Add(fileName As String)
+            Using z = ZipFile.Open(owner.FileName, ZipArchiveMode.Update)
+                z.CreateEntryFromFile(fileName, Path.GetFileName(fileName.Replace("\", "/")), owner.Level())
+            End Using
+        End Sub
+
+        ' Destination is a file path, or a folder (ending in a separator) that takes the entry's own name.
+        Public Sub Extract(entryName As String, destination As String)
+            Using z = ZipFile.OpenRead(owner.FileName)
+                Dim e = z.GetEntry(entryName)
+                If e Is Nothing Then Throw New ArgumentException("Entry not found: " & entryName)
+                If destination.EndsWith("\") OrElse destination.EndsWith("/") OrElse Directory.Exists(destination) Then
+                    destination = Path.Combine(destination, Path.GetFileName(entryName.Replace("\", "/")))
+                End If
+                e.ExtractToFile(destination, True)
+            End Using
+        End Sub
+
+        Public Function GetEnumerator() As IEnumerator(Of C1ZipEntry) Implements IEnumerable(Of C1ZipEntry).GetEnumerator
+            Dim list As New List(Of C1ZipEntry)
+            Using z = ZipFile.OpenRead(owner.FileName)
+                For Each e In z.Entries
+                    list.Add(New C1ZipEntry(owner.FileName, e))
+                Next
+            End Using
+            Return list.GetEnumerator()
+        End Function
+
+        Private Function GetEnumerator1() As Collections.IEnumerator Implements Collections.IEnumerable.GetEnumerator
+            Return GetEnumerator()
+        End Function
+    End Class
+
+    Public Class C1ZipEntry
+        Private ReadOnly zipName As String
+        Public ReadOnly Property FileName As String
+        Public ReadOnly Property SizeUncompressed As Long
+
+        Friend Sub New(zipName As String, e As ZipArchiveEntry)
+            Me.zipName = zipName
+            FileName = e.FullName
+            SizeUncompressed = e.Length
+        End Sub
+
+        ' Reads the entry through; the archive reader checks the stored CRC at its end.
+        Public Function CheckCRC32() As Boolean
+            Try
+                Using z = ZipFile.OpenRead(zipName), s = z.GetEntry(FileName).Open()
+                    s.CopyTo(Stream.Null)
+                End Using
+                Return True
+            Catch
+                Return False
+            End Try
+        End Function
+    End Class
+
+    Public Class C1ZStreamWriter
+        Inherits DeflateStream
+        Public Sub New(baseStream As Stream)
+            MyBase.New(baseStream, CompressionMode.Compress, True)
+        End Sub
+    End Class
+
+    Public Class C1ZStreamReader
+        Inherits DeflateStream
+        Public Sub New(baseStream As Stream)
+            MyBase.New(baseStream, CompressionMode.Decompress, True)
+        End Sub
+    End Class
+
+End Namespace

@@ -191,6 +191,7 @@ CheckBoxStartup3Enabled:
         dtpWorkFrom.Value = WorkTimeFrom
         dtpWorkTo.Value = WorkTimeTo
         CheckBoxMoveOldFilesToArchive.Checked = IsMoveOldFilesToArchive
+        chCheckInOrders.Checked = IsMoveOldFilesCheckInOrders
         CheckCountTblBlanks()
 
         iVar = GetParamINI("KeepMonthOldFiles", "6")

@@ -1,0 +1,51 @@
+Public Class SettingsWindowTests
+    Private Form As frmSettings
+
+    Sub New()
+        SetParamINI("OrdersFolder", Path.Combine(Path.GetTempPath(), "tvorders"))
+        procSetup()
+        Form = New frmSettings
+        Form.Show()
+        Form.TabControlSQL.SelectedTab = Form.TabPageDigitalPrint
+    End Sub
+
+    ' Job 3: a save button writes its INI key and patches the connection string.
+    <Fact>
+    Sub SaveButtonWritesIniAndConnectionString()
+        Dim Name = "dp" & Now.Ticks & ".example"
+        Form.txtDpServerName.Text = Name
+        Assert.Equal(Color.Yellow, Form.txtDpServerName.BackColor)
+        Form.btnSaveDpServerName.PerformClick()
+        Assert.Equal(Name, GetParamINI("DpServerName", ""))
+        Assert.Equal(Name, GetParamString(DpSQL_ConnectionString, "Server"))
+        Assert.NotEqual(Color.Yellow, Form.txtDpServerName.BackColor)
+    End Sub
+
+    ' Job 3: a password goes into the INI only through Crypt.
+    <Fact>
+    Sub PasswordIsSavedCrypted()
+        Form.txtDpPassword.Text = "dp-secret"
+        Form.btnSaveDpPassword.PerformClick()
+        Assert.Equal("dp-secret", DeCrypt(GetParamINI("DpPasswordC", ""), strPasw))
+        Assert.Equal("", GetParamINI("DpPassword", ""))
+        Assert.Equal("dp-secret", GetParamString(DpSQL_ConnectionString, "Pwd"))
+    End Sub
+
+    ' Job 3: a checkbox without a save button sets its flag at once.
+    <Fact>
+    Sub CheckBoxSetsFlag()
+        Form.CheckBoxDpEnabled.Checked = Not DpEnabled
+        Dim Flag = Form.CheckBoxDpEnabled.Checked
+        Assert.Equal(Flag, DpEnabled)
+        Assert.Equal(IIf(Flag, "1", "0"), GetParamINI("DpEnabled", ""))
+    End Sub
+
+    ' Job 3: a Test button says when the connection fails.
+    <Fact>
+    Sub TestButtonReportsFailure()
+        SQL_ConnectionString = "Data Source=127.0.0.1,9;User ID=sa;Password=x;Initial Catalog=CopyMaster;Connection Timeout=3"
+        Form.TabControlSQL.SelectedTab = Form.TabPageMSSQL
+        Form.btnTestMS_Connection.PerformClick()
+        Assert.Contains("SQL Server: connection error!", TextMessage)
+    End Sub
+End Class

@@ -1,0 +1,51 @@
+#!/usr/bin/env bash
+# Starts (start) or stops (stop) the servers the program and the tests use, all on loopback:
+# MariaDB (web MySQL database and storage of the SQL Server stand-in) and the stand-ins in stubs/.
+set -e
+ROOT=$(cd "$(dirname "$0")/.." && pwd)
+S=$ROOT/.servers
+SOCK=$S/mysqld.sock
+sql() { mariadb --socket="$SOCK" -uroot "$@"; }
+
+start_mariadb() {
+  mkdir -p "$S"
+  sql -e 'SELECT 1' >/dev/null 2>&1 && return 0
+  if [ ! -d "$S/data/mysql" ]; then
+    mariadb-install-db --datadir="$S/data" --user=root --auth-root-authentication-method=socket --skip-test-db >"$S/install.log" 2>&1
+  fi
+  mariadbd --no-defaults --user=root --datadir="$S/data" --socket="$SOCK" --pid-file="$S/mysqld.pid" \
+    --bind-address=127.0.0.1 --port=3306 --lower_case_table_names=1 --sql_mode=NO_ENGINE_SUBSTITUTION \
+    --character-set-server=utf8mb4 --collation-server=utf8mb4_general_ci --log-error="$S/mysqld.err" &
+  for i in $(seq 60); do sql -e 'SELECT 1' >/dev/null 2>&1 && return 0; sleep 1; done
+  echo "MariaDB did not start" >&2; cat "$S/mysqld.err" >&2; return 1
+}
+
+stop_mariadb() {
+  [ -f "$S/mysqld.pid" ] && kill "$(cat "$S/mysqld.pid")" 2>/dev/null || true
+  for i in $(seq 30); do [ -f "$S/mysqld.pid" ] || break; sleep 1; done
+}
+
+# The SQL Server stand-in (stubs/SqlServer) on 127.0.0.1:1433, and a fresh CopyMaster loaded through it.
+start_sqlserver() {
+  sql -e "CREATE USER IF NOT EXISTS 'cm_prog'@'%' IDENTIFIED BY 'CopyMaster1'; GRANT ALL ON *.* TO 'cm_prog'@'%';"
+  local exe="dotnet $ROOT/stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll" admin="Server=$SOCK;Protocol=Unix;User ID=root"
+  sql -e "DROP DATABASE IF EXISTS copymaster; DELETE FROM tsql_sys.procs WHERE db = 'copymaster'" 2>/dev/null || true
+  $exe --admin "$admin" --load "$ROOT/003_TelraVex/db/CopyMaster.sql"
+  $exe --admin "$admin" >"$S/sqlserver.log" 2>&1 & echo $! >"$S/sqlserver.pid"
+  for i in $(seq 30); do (echo >/dev/tcp/127.0.0.1/1433) 2>/dev/null && return 0; sleep 1; done
+  echo "SQL Server stand-in did not start" >&2; cat "$S/sqlserver.log" >&2; return 1
+}
+
+stop_pid() { [ -f "$S/$1.pid" ] && kill "$(cat "$S/$1.pid")" 2>/dev/null; rm -f "$S/$1.pid"; }
+
+# The web MySQL database, fresh, with the program's web login.
+start_webdb() {
+  sql -e "DROP DATABASE IF EXISTS copier_cm; CREATE USER IF NOT EXISTS 'cm_sync2'@'%' IDENTIFIED BY 'WebSync1'; GRANT ALL ON *.* TO 'cm_sync2'@'%';"
+  sql <"$ROOT/003_TelraVex/db/copier_cm.sql"
+}
+
+case "$1" in
+  start) start_mariadb; start_webdb; start_sqlserver ;;
+  stop) stop_pid sqlserver; stop_mariadb ;;
+  *) echo "usage: $0 start|stop" >&2; exit 2 ;;
+esac

@@ -44,8 +44,16 @@ start_webdb() {
   sql <"$ROOT/003_TelraVex/db/copier_cm.sql"
 }
 
+# The web stand-in (stubs/Web) on 127.0.0.1:80 and :443, over the file store in .servers/files.
+start_web() {
+  dotnet "$ROOT/stubs/Web/bin/Debug/net10.0/Web.dll" --files "$S/files" --cert "$S/tls/server.crt" --key "$S/tls/server.key" \
+    --mariadb "Server=$SOCK;Protocol=Unix;User ID=root" >"$S/web.log" 2>&1 & echo $! >"$S/web.pid"
+  for i in $(seq 30); do (echo >/dev/tcp/127.0.0.1/443) 2>/dev/null && return 0; sleep 1; done
+  echo "Web stand-in did not start" >&2; cat "$S/web.log" >&2; return 1
+}
+
 case "$1" in
-  start) start_mariadb; start_webdb; start_sqlserver ;;
-  stop) stop_pid sqlserver; stop_mariadb ;;
+  start) start_mariadb; start_webdb; start_sqlserver; start_web ;;
+  stop) stop_pid web; stop_pid sqlserver; stop_mariadb ;;
   *) echo "usage: $0 start|stop" >&2; exit 2 ;;
 esac

@@ -4,6 +4,9 @@ set -e
 cd "$(dirname "$0")/.."
 dotnet build TelraVex.slnx -v q -nologo
 export MONO_IOMAP=all Temp=/tmp
+scripts/servers.sh start
+trap 'scripts/servers.sh stop' EXIT
+for d in */tests/bin/Debug/net48; do cp 003_TelraVex/src/TelraVex_INI.xml "$d/"; rm -f "$d"/TelraVex_LogNum*.txt; done
 rc=0
 for t in */tests/bin/Debug/net48/*.Tests.dll; do
   (cd "$(dirname "$t")" && xvfb-run -a mono xunit.console.exe "$(basename "$t")") || rc=1

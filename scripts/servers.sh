@@ -42,6 +42,10 @@ stop_pid() { [ -f "$S/$1.pid" ] && kill "$(cat "$S/$1.pid")" 2>/dev/null; rm -f 
 start_webdb() {
   sql -e "DROP DATABASE IF EXISTS copier_cm; CREATE USER IF NOT EXISTS 'cm_sync2'@'%' IDENTIFIED BY 'WebSync1'; GRANT ALL ON *.* TO 'cm_sync2'@'%';"
   sql <"$ROOT/003_TelraVex/db/copier_cm.sql"
+  # the stores of the vendor and the mail service stand-ins
+  sql -e "DROP DATABASE IF EXISTS dpvendor; DROP DATABASE IF EXISTS mailservice;"
+  sql <"$ROOT/stubs/Web/vendor.sql"
+  [ -f "$ROOT/stubs/Web/mail.sql" ] && sql <"$ROOT/stubs/Web/mail.sql"
 }
 
 # The web stand-in (stubs/Web) on 127.0.0.1:80 and :443, over the file store in .servers/files.
@@ -52,8 +56,16 @@ start_web() {
   echo "Web stand-in did not start" >&2; cat "$S/web.log" >&2; return 1
 }
 
+# SMTP on 127.0.0.1:2525 (Debian's python3-aiosmtpd), keeping every message in the maildir .servers/mail.
+start_smtp() {
+  mkdir -p "$S/mail/tmp" "$S/mail/new" "$S/mail/cur"
+  /usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:2525 -c aiosmtpd.handlers.Mailbox "$S/mail" >"$S/smtp.log" 2>&1 & echo $! >"$S/smtp.pid"
+  for i in $(seq 30); do (echo >/dev/tcp/127.0.0.1/2525) 2>/dev/null && return 0; sleep 1; done
+  echo "SMTP server did not start" >&2; cat "$S/smtp.log" >&2; return 1
+}
+
 case "$1" in
-  start) start_mariadb; start_webdb; start_sqlserver; start_web ;;
-  stop) stop_pid web; stop_pid sqlserver; stop_mariadb ;;
+  start) start_mariadb; start_webdb; start_sqlserver; start_web; start_smtp ;;
+  stop) stop_pid smtp; stop_pid web; stop_pid sqlserver; stop_mariadb ;;
   *) echo "usage: $0 start|stop" >&2; exit 2 ;;
 esac

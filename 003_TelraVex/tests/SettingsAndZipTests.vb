@@ -5,20 +5,21 @@ Public Class SettingsAndZipTests
         Directory.SetCurrentDirectory(AppDomain.CurrentDomain.BaseDirectory)
     End Sub
 
-    ' Job 5: a plain password in the INI is stored Crypt'ed under MSPasswordC, and read back through DeCrypt.
+    ' Job 5: a plain password in the INI is stored Crypt'ed under DpPasswordC, and read back through DeCrypt.
     <Fact>
     Sub ProcSetupStoresPasswordCryptedAndReadsItBack()
         SetParamINI("OrdersFolder", Path.Combine(Path.GetTempPath(), "tvorders"))
-        SetParamINI("MSLogin", "sync_user")
-        SetParamINI("MSPassword", "Secr3t!pw")
+        DelParamINI("DpPasswordC")
+        SetParamINI("DpLogin", "dp_user")
+        SetParamINI("DpPassword", "Secr3t!pw")
         procSetup()
         Dim xml = File.ReadAllText(AppDir() & "TelraVex_INI.xml")
         Assert.DoesNotContain("Secr3t", xml)
-        Assert.Contains("<MSPasswordC>", xml)
-        Assert.Equal("Secr3t!pw", DeCrypt(GetParamINI("MSPasswordC", ""), strPasw))
-        Assert.Equal("", GetParamINI("MSPassword", ""))
-        Assert.Equal("Secr3t!pw", GetParamString(SQL_ConnectionString, "Password"))
-        Assert.Equal("sync_user", GetParamString(SQL_ConnectionString, "User ID"))
+        Assert.Contains("<DpPasswordC>", xml)
+        Assert.Equal("Secr3t!pw", DeCrypt(GetParamINI("DpPasswordC", ""), strPasw))
+        Assert.Equal("", GetParamINI("DpPassword", ""))
+        Assert.Equal("Secr3t!pw", GetParamString(DpSQL_ConnectionString, "Pwd"))
+        Assert.Equal("dp_user", GetParamString(DpSQL_ConnectionString, "Uid"))
     End Sub
 
     ' Job 29: ExtractAllFromZip unpacks every entry, sub-folders included, through the C1Zip stand-in.

@@ -419,7 +419,7 @@ public sealed class Engine : IScope
                     return;
                 }
             case "DATABASE": Exec("CREATE DATABASE " + Tr.Expr(new List<Tok> { t[k + 1] }, this)); return;
-            case "PROC": case "PROCEDURE": SaveProc(t, k + 1); return;
+            case "PROC": case "PROCEDURE": SaveProc(t, k + 1, t[1].Is("OR")); return;
             case "VIEW": case "FUNCTION": case "TRIGGER":
                 if (what == "VIEW") { int a = t.FindIndex(x => x.Is("AS")); Exec($"CREATE OR REPLACE VIEW {Tr.Expr(t.GetRange(k + 1, a - k - 1), this)} AS {Tr.Expr(t.Skip(a + 1).ToList(), this)}"); }
                 return;
@@ -500,6 +500,7 @@ public sealed class Engine : IScope
 
     void Alter(List<Tok> t)
     {
+        if (t[1].Is("PROC") || t[1].Is("PROCEDURE")) { SaveProc(t, 2, true); return; }
         if (!t[1].Is("TABLE")) return;   // ALTER DATABASE ... : nothing to do
         int k = 2; while (k < t.Count && !(t[k].Is("ADD") || t[k].Is("ALTER") || t[k].Is("DROP"))) k++;
         string table = Tr.Expr(t.GetRange(2, k - 2), this);
@@ -534,10 +535,12 @@ public sealed class Engine : IScope
 
     sealed class Proc { public string Name; public List<(string name, string type, List<Tok> def, bool output)> Params = new(); public Block Body; }
 
-    void SaveProc(List<Tok> t, int k)
+    void SaveProc(List<Tok> t, int k, bool replace)
     {
         string name = ProcName(t, ref k);
         var text = string.Join(" ", t.Select(x => x.ToString()));
+        bool exists = Scalar($"SELECT 1 FROM tsql_sys.procs WHERE db = {Tr.Lit(Database.ToLowerInvariant())} AND name = {Tr.Lit(name.ToLowerInvariant())}") != null;
+        if (exists && !replace) throw new SqlError(2714, $"There is already an object named '{name}' in the database.");
         Exec($"REPLACE INTO tsql_sys.procs (db, name, body) VALUES ({Tr.Lit(Database.ToLowerInvariant())}, {Tr.Lit(name.ToLowerInvariant())}, {Tr.Lit(text)})");
     }
 

@@ -1,0 +1,30 @@
+Imports System.Data.SqlClient
+Imports MySql.Data.MySqlClient
+
+' Data the tests put into the web database and CopyMaster, through the program's own connection strings.
+Module TestData
+    Function Web(Sql As String) As Object
+        Using con As New MySqlConnection(MySQL_ConnectionString), cmd As New MySqlCommand(Sql, con)
+            con.Open()
+            Return cmd.ExecuteScalar()
+        End Using
+    End Function
+
+    Function Local(Sql As String) As Object
+        Using con As New SqlConnection(SQL_ConnectionString), cmd As New SqlCommand(Sql, con)
+            con.Open()
+            Return cmd.ExecuteScalar()
+        End Using
+    End Function
+
+    ' The program's settings from the sample INI, and a DatabaseImporter as the start creates it.
+    Function Importer(Optional Init As Boolean = True) As DataImport.DatabaseImporter
+        procSetup()
+        StartCount += 1
+        Dim DI As New DataImport.DatabaseImporter
+        DI.localConnectionString = SQL_ConnectionString
+        DI.remoteConnectionString = MySQL_ConnectionString
+        If Init Then Assert.True(DI.Initialize(), DI.ErrorText)
+        Return DI
+    End Function
+End Module

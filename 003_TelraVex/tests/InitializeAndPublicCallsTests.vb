@@ -3,7 +3,7 @@ Public Class InitializeAndPublicCallsTests
     <Fact>
     Sub InitializeRunsUpdatesAndReadsCentre()
         Dim DI = Importer(False)
-        Web("DELETE FROM TblBranches; INSERT INTO TblBranches (ID, Name, IsCentral) VALUES (1, 'Centre', 1), (2, 'North', 0)")
+        Branches(1, 2)
         Dim Done = CInt(Local("SELECT ParamValue FROM Param WHERE ParamName = 'UpdateBase'"))
         Web($"INSERT INTO UpdateBase (ID, CommandText, Status, Comment, ModifDate) VALUES ({Done + 1}, 'CREATE TABLE TestUpd{Done + 1} (ID int)', 1, 'test', NOW()), " &
             $"({Done + 2}, 'CREATE PROCEDURE TestUpdProc AS SELECT {Done + 2}', 1, 'test', NOW())")

@@ -8,7 +8,6 @@ Public Class SettingsAndZipTests
     ' Job 5: a plain password in the INI is stored Crypt'ed under DpPasswordC, and read back through DeCrypt.
     <Fact>
     Sub ProcSetupStoresPasswordCryptedAndReadsItBack()
-        SetParamINI("OrdersFolder", Path.Combine(Path.GetTempPath(), "tvorders"))
         DelParamINI("DpPasswordC")
         SetParamINI("DpLogin", "dp_user")
         SetParamINI("DpPassword", "Secr3t!pw")

@@ -2,7 +2,6 @@ Public Class SettingsWindowTests
     Private Form As frmSettings
 
     Sub New()
-        SetParamINI("OrdersFolder", Path.Combine(Path.GetTempPath(), "tvorders"))
         procSetup()
         Form = New frmSettings
         Form.Show()

@@ -1,8 +1,4 @@
 Public Class StartTests
-    Sub New()
-        SetParamINI("OrdersFolder", Path.Combine(Path.GetTempPath(), "tvorders"))
-    End Sub
-
     ' Job 1: the tray menu opens each window and pauses the work.
     <Fact>
     Sub TrayMenuOpensWindowsAndPauses()

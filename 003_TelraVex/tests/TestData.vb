@@ -17,10 +17,17 @@ Module TestData
         End Using
     End Function
 
+    ' The web's branches: which one is the centre.
+    Sub Branches(Centre As Integer, ParamArray Others As Integer())
+        procSetup()
+        Web("DELETE FROM TblBranches; INSERT INTO TblBranches (ID, Name, IsCentral) VALUES (" & Centre & ", 'Centre', 1)" & String.Concat(Others.Select(Function(b) ", (" & b & ", 'Branch " & b & "', 0)")))
+    End Sub
+
     ' The program's settings from the sample INI, and a DatabaseImporter as the start creates it.
     Function Importer(Optional Init As Boolean = True) As DataImport.DatabaseImporter
         procSetup()
         StartCount += 1
+        NotifyMessage = ""
         Dim DI As New DataImport.DatabaseImporter
         DI.localConnectionString = SQL_ConnectionString
         DI.remoteConnectionString = MySQL_ConnectionString

@@ -27,16 +27,18 @@ stop_mariadb() {
 
 # The SQL Server stand-in (stubs/SqlServer) on 127.0.0.1:1433, and a fresh CopyMaster loaded through it.
 start_sqlserver() {
+  up 1433 && return 0
   sql -e "CREATE USER IF NOT EXISTS 'cm_prog'@'%' IDENTIFIED BY 'CopyMaster1'; GRANT ALL ON *.* TO 'cm_prog'@'%';"
   local exe="dotnet $ROOT/stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll" admin="Server=$SOCK;Protocol=Unix;User ID=root"
   sql -e "DROP DATABASE IF EXISTS copymaster; DELETE FROM tsql_sys.procs WHERE db = 'copymaster'" 2>/dev/null || true
   $exe --admin "$admin" --load "$ROOT/003_TelraVex/db/CopyMaster.sql"
   $exe --admin "$admin" >"$S/sqlserver.log" 2>&1 & echo $! >"$S/sqlserver.pid"
-  for i in $(seq 30); do (echo >/dev/tcp/127.0.0.1/1433) 2>/dev/null && return 0; sleep 1; done
+  for i in $(seq 30); do up 1433 && return 0; sleep 1; done
   echo "SQL Server stand-in did not start" >&2; cat "$S/sqlserver.log" >&2; return 1
 }
 
-stop_pid() { [ -f "$S/$1.pid" ] && kill "$(cat "$S/$1.pid")" 2>/dev/null; rm -f "$S/$1.pid"; }
+stop_pid() { [ -f "$S/$1.pid" ] && kill "$(cat "$S/$1.pid")" 2>/dev/null || true; rm -f "$S/$1.pid"; }
+up() { (echo >/dev/tcp/127.0.0.1/$1) 2>/dev/null; }
 
 # The web MySQL database, fresh, with the program's web login.
 start_webdb() {
@@ -50,17 +52,19 @@ start_webdb() {
 
 # The web stand-in (stubs/Web) on 127.0.0.1:80 and :443, over the file store in .servers/files.
 start_web() {
+  up 443 && return 0
   dotnet "$ROOT/stubs/Web/bin/Debug/net10.0/Web.dll" --files "$S/files" --cert "$S/tls/server.crt" --key "$S/tls/server.key" \
     --mariadb "Server=$SOCK;Protocol=Unix;User ID=root" >"$S/web.log" 2>&1 & echo $! >"$S/web.pid"
-  for i in $(seq 30); do (echo >/dev/tcp/127.0.0.1/443) 2>/dev/null && return 0; sleep 1; done
+  for i in $(seq 30); do up 443 && return 0; sleep 1; done
   echo "Web stand-in did not start" >&2; cat "$S/web.log" >&2; return 1
 }
 
 # SMTP on 127.0.0.1:2525 (Debian's python3-aiosmtpd), keeping every message in the maildir .servers/mail.
 start_smtp() {
+  up 2525 && return 0
   mkdir -p "$S/mail/tmp" "$S/mail/new" "$S/mail/cur"
   /usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:2525 -c aiosmtpd.handlers.Mailbox "$S/mail" >"$S/smtp.log" 2>&1 & echo $! >"$S/smtp.pid"
-  for i in $(seq 30); do (echo >/dev/tcp/127.0.0.1/2525) 2>/dev/null && return 0; sleep 1; done
+  for i in $(seq 30); do up 2525 && return 0; sleep 1; done
   echo "SMTP server did not start" >&2; cat "$S/smtp.log" >&2; return 1
 }
 

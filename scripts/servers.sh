@@ -53,7 +53,7 @@ start_webdb() {
 # The web stand-in (stubs/Web) on 127.0.0.1:80 and :443, over the file store in .servers/files.
 start_web() {
   up 443 && return 0
-  dotnet "$ROOT/stubs/Web/bin/Debug/net10.0/Web.dll" --files "$S/files" --cert "$S/tls/server.crt" --key "$S/tls/server.key" \
+  dotnet "$ROOT/stubs/Web/bin/Debug/net10.0/Web.dll" --files "$S/files" --cert /var/lib/telravex-standin/tls/server.crt --key /var/lib/telravex-standin/tls/server.key \
     --mariadb "Server=$SOCK;Protocol=Unix;User ID=root" >"$S/web.log" 2>&1 & echo $! >"$S/web.pid"
   for i in $(seq 30); do up 443 && return 0; sleep 1; done
   echo "Web stand-in did not start" >&2; cat "$S/web.log" >&2; return 1

@@ -23,9 +23,9 @@ for n in $NAMES; do
 done
 
 # A local certificate authority, trusted system-wide (and by Mono through ca-certificates-mono), and one server certificate for all names.
-TLS=$ROOT/.servers/tls
+TLS=/var/lib/telravex-standin/tls   # machine-wide, so every checkout serves the certificate the system trusts
 if [ ! -f "$TLS/server.crt" ] || [ ! -f /usr/local/share/ca-certificates/telravex-standin-ca.crt ]; then
-  mkdir -p "$TLS"
+  $SUDO mkdir -p "$TLS"; $SUDO chown "$(id -u)" "$TLS"
   openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=TelraVex stand-in CA" \
     -keyout "$TLS/ca.key" -out "$TLS/ca.crt" 2>/dev/null
   SAN=$(for n in $NAMES; do printf 'DNS:%s,' "$n"; done)
@@ -35,4 +35,5 @@ if [ ! -f "$TLS/server.crt" ] || [ ! -f /usr/local/share/ca-certificates/telrave
     -extfile "$TLS/ext.cnf" -out "$TLS/server.crt" 2>/dev/null
   $SUDO cp "$TLS/ca.crt" /usr/local/share/ca-certificates/telravex-standin-ca.crt
   $SUDO update-ca-certificates >/dev/null 2>&1
+  $SUDO cert-sync /etc/ssl/certs/ca-certificates.crt >/dev/null 2>&1
 fi

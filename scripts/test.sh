@@ -6,8 +6,11 @@ dotnet build TelraVex.slnx -v q -nologo
 export MONO_IOMAP=all Temp=/tmp
 scripts/servers.sh start
 trap 'scripts/servers.sh stop' EXIT
-rm -rf /tmp/telravex   # the sample INI's OrdersFolder and ScanImageFolder
-for d in */tests/bin/Debug/net48; do cp 003_TelraVex/src/TelraVex_INI.xml "$d/"; rm -f "$d"/TelraVex_LogNum*.txt; done
+# the sample INI, with its folders (OrdersFolder, ScanImageFolder) moved into this checkout and emptied
+rm -rf .servers/telravex
+for d in */tests/bin/Debug/net48; do
+  sed "s#/tmp/telravex#$PWD/.servers/telravex#g" 003_TelraVex/src/TelraVex_INI.xml >"$d/TelraVex_INI.xml"; rm -f "$d"/TelraVex_LogNum*.txt
+done
 rc=0
 for t in */tests/bin/Debug/net48/*.Tests.dll; do
   (cd "$(dirname "$t")" && xvfb-run -a mono xunit.console.exe "$(basename "$t")") || rc=1

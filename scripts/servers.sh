@@ -50,9 +50,10 @@ start_webdb() {
   [ -f "$ROOT/stubs/Web/mail.sql" ] && sql <"$ROOT/stubs/Web/mail.sql"
 }
 
-# The web stand-in (stubs/Web) on 127.0.0.1:80 and :443, over the file store in .servers/files.
+# The web stand-in (stubs/Web) on 127.0.0.1:80 and :443, over a fresh file store in .servers/files.
 start_web() {
   up 443 && return 0
+  rm -rf "$S/files"
   dotnet "$ROOT/stubs/Web/bin/Debug/net10.0/Web.dll" --files "$S/files" --cert /var/lib/telravex-standin/tls/server.crt --key /var/lib/telravex-standin/tls/server.key \
     --mariadb "Server=$SOCK;Protocol=Unix;User ID=root" >"$S/web.log" 2>&1 & echo $! >"$S/web.pid"
   for i in $(seq 30); do up 443 && return 0; sleep 1; done
@@ -62,6 +63,7 @@ start_web() {
 # SMTP on 127.0.0.1:2525 (Debian's python3-aiosmtpd), keeping every message in the maildir .servers/mail.
 start_smtp() {
   up 2525 && return 0
+  rm -rf "$S/mail"
   mkdir -p "$S/mail/tmp" "$S/mail/new" "$S/mail/cur"
   /usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:2525 -c aiosmtpd.handlers.Mailbox "$S/mail" >"$S/smtp.log" 2>&1 & echo $! >"$S/smtp.pid"
   for i in $(seq 30); do up 2525 && return 0; sleep 1; done

@@ -116,10 +116,55 @@ Namespace C1.C1Zip
         End Function
     End Class
 
+    ' Compresses what is written; Flush completes the compressed data written so far.
     Public Class C1ZStreamWriter
-        Inherits DeflateStream
+        Inherits Stream
+        Private ReadOnly baseStream As Stream
+        Private deflate As DeflateStream
+
         Public Sub New(baseStream As Stream)
-            MyBase.New(baseStream, CompressionMode.Compress, True)
+            Me.baseStream = baseStream
+        End Sub
+
+        Public Overrides Sub Write(buffer() As Byte, offset As Integer, count As Integer)
+            If deflate Is Nothing Then deflate = New DeflateStream(baseStream, CompressionMode.Compress, True)
+            deflate.Write(buffer, offset, count)
+        End Sub
+
+        Public Overrides Sub Flush()
+            If deflate IsNot Nothing Then deflate.Dispose()
+            deflate = Nothing
+        End Sub
+
+        Protected Overrides Sub Dispose(disposing As Boolean)
+            If disposing Then Flush()
+            MyBase.Dispose(disposing)
+        End Sub
+
+        Public Overrides ReadOnly Property CanRead As Boolean = False
+        Public Overrides ReadOnly Property CanSeek As Boolean = False
+        Public Overrides ReadOnly Property CanWrite As Boolean = True
+        Public Overrides ReadOnly Property Length As Long
+            Get
+                Throw New NotSupportedException()
+            End Get
+        End Property
+        Public Overrides Property Position As Long
+            Get
+                Throw New NotSupportedException()
+            End Get
+            Set(value As Long)
+                Throw New NotSupportedException()
+            End Set
+        End Property
+        Public Overrides Function Read(buffer() As Byte, offset As Integer, count As Integer) As Integer
+            Throw New NotSupportedException()
+        End Function
+        Public Overrides Function Seek(offset As Long, origin As SeekOrigin) As Long
+            Throw New NotSupportedException()
+        End Function
+        Public Overrides Sub SetLength(value As Long)
+            Throw New NotSupportedException()
         End Sub
     End Class
 

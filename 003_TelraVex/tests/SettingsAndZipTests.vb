@@ -42,4 +42,21 @@ Public Class SettingsAndZipTests
         Assert.Equal("part", File.ReadAllText(Path.Combine(outDir, "sub", "part.txt")))
         Assert.Equal(11, ModuleZip.ExtractAllFromZip(Path.Combine(outDir, "plan.txt"), outDir))
     End Sub
+
+    ' Job 29: a zip made by CreateToZip lists, tests and extracts its file; strings survive CompressString/ExpandString.
+    <Fact>
+    Sub CreateListTestAndExtractOneFile()
+        Dim dir = Path.Combine(Path.GetTempPath(), "tvzip" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(dir)
+        File.WriteAllText(Path.Combine(dir, "form.html"), "<html>form</html>")
+        Dim zipName = Path.Combine(dir, "form.zip")
+        Assert.Equal(0, ModuleZip.CreateToZip(zipName, Path.Combine(dir, "form.html")))
+        Assert.Equal({"form.html"}, ModuleZip.GetFileNameFromZip(zipName))
+        Assert.Equal(0, ModuleZip.TestZip(zipName))
+        Assert.Equal(0, ModuleZip.ExtractFromZip(zipName, "form.html", dir, "copy.html"))
+        Assert.Equal("<html>form</html>", File.ReadAllText(Path.Combine(dir, "copy.html")))
+        Assert.Equal(3, ModuleZip.CreateToZip(zipName, Path.Combine(dir, "missing.html")))
+        Dim text = "שלום " & New String("x"c, 500)
+        Assert.Equal(text, ModuleZip.ExpandString(ModuleZip.CompressString(text)))
+    End Sub
 End Class

@@ -105,7 +105,29 @@ public static class Tr
         return r;
     }
 
-    public static string Expr(List<Tok> t, IScope sc) => new Emitter(sc).Run(Top(t));
+    public static string Expr(List<Tok> t, IScope sc) => new Emitter(sc).Run(Top(UnionOrder(t)));
+
+    // The ORDER BY of a UNION may name a column of the first SELECT by its source (InvoiceID AS DocID ... ORDER BY InvoiceID),
+    // as SQL Server allows; MariaDB knows only the output name, so such a name becomes the alias.
+    static List<Tok> UnionOrder(List<Tok> t)
+    {
+        int d = 0, union = -1, order = -1, from = -1;
+        for (int k = 0; k < t.Count; k++)
+        {
+            if (t[k].IsOp("(")) d++; else if (t[k].IsOp(")")) d--;
+            else if (d == 0 && t[k].Is("FROM") && from < 0) from = k;
+            else if (d == 0 && t[k].Is("UNION") && union < 0) union = k;
+            else if (d == 0 && t[k].Is("ORDER") && union >= 0) order = k;
+        }
+        if (order < 0 || from < 0 || !t[0].Is("SELECT")) return t;
+        var alias = new Dictionary<string, Tok>(StringComparer.OrdinalIgnoreCase);
+        for (int k = 2; k < from - 1; k++)
+            if (t[k].Is("AS") && (t[k - 1].Kind is K.Word or K.QId) && (k + 2 == from || t[k + 2].IsOp(","))) alias.TryAdd(t[k - 1].Text, t[k + 1]);
+        var r = new List<Tok>(t);
+        for (int k = order + 2; k < r.Count; k++)
+            if ((r[k].Kind is K.Word or K.QId) && !r[k - 1].IsOp(".") && alias.TryGetValue(r[k].Text, out var a) && !alias.Values.Any(v => v.Text.Equals(r[k].Text, StringComparison.OrdinalIgnoreCase))) r[k] = a;
+        return r;
+    }
 
     // Moves TOP n of each SELECT (and UPDATE / DELETE) to a LIMIT at the end of its scope.
     static List<Tok> Top(List<Tok> t)

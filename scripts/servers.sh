@@ -31,6 +31,8 @@ start_sqlserver() {
   sql -e "CREATE USER IF NOT EXISTS 'cm_prog'@'%' IDENTIFIED BY 'CopyMaster1'; GRANT ALL ON *.* TO 'cm_prog'@'%';"
   local exe="dotnet $ROOT/stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll" admin="Server=$SOCK;Protocol=Unix;User ID=root"
   sql -e "DROP DATABASE IF EXISTS copymaster; DELETE FROM tsql_sys.procs WHERE db = 'copymaster'" 2>/dev/null || true
+  # and the archive databases CreateArcBase made (copymaster_<period>)
+  for db in $(sql -N -e "SELECT SCHEMA_NAME FROM information_schema.SCHEMATA WHERE SCHEMA_NAME LIKE 'copymaster\\_%'"); do sql -e "DROP DATABASE \`$db\`"; done
   $exe --admin "$admin" --load "$ROOT/003_TelraVex/db/CopyMaster.sql"
   $exe --admin "$admin" >"$S/sqlserver.log" 2>&1 & echo $! >"$S/sqlserver.pid"
   for i in $(seq 30); do up 1433 && return 0; sleep 1; done

@@ -140,11 +140,11 @@ Namespace DataImport
                 objFTP.RemoteUser = ""
                 If InStr(FTP_Dir, "copiers/", CompareMethod.Text) > 0 Then
                     ' The scans folder comes from the part of FTP_Dir before "/htdocs/", dropping
-                    ' the first "copiers/" and adding ".webhost.example":
-                    ' "copiers/shop/htdocs/www" gives "../telravex/Scans/shop.webhost.example".
+                    ' the first "copiers/" and adding ".hosting.example":
+                    ' "copiers/shop/htdocs/www" gives "../telravex/Scans/shop.hosting.example".
                     ' Without "/htdocs/", Left gets -1 and throws, and the method ends in the
                     ' handler below.
-                    objFTP.RemotePath = "../telravex/Scans/" & Replace(Left(FTP_Dir, InStr(FTP_Dir, "/htdocs/", CompareMethod.Text) - 1), "copiers/", "", 1, 1, CompareMethod.Binary) & ".webhost.example"
+                    objFTP.RemotePath = "../telravex/Scans/" & Replace(Left(FTP_Dir, InStr(FTP_Dir, "/htdocs/", CompareMethod.Text) - 1), "copiers/", "", 1, 1, CompareMethod.Binary) & ".hosting.example"
                 Else
                     objFTP.RemotePath = "../telravex/Scans/" & Left(FTP_Dir, InStr(FTP_Dir, "/htdocs/", CompareMethod.Text) - 1)
                 End If
@@ -269,7 +269,7 @@ Namespace DataImport
                 Else
                     dDel = DateAdd(DateInterval.Month, -1 * KeepDay - 1, DateSerial(Year(Now), Month(Now), 1))
                 End If
-                Dim tmpFirstKeepDateRedTable = CommonNET.GetParamINI("FirstKeepDateRedTable", "20000101")
+                Dim tmpFirstKeepDateRedTable As Object = CommonNET.GetParamINI("FirstKeepDateRedTable", "20000101")
                 Dim FirstKeepDateRedTable As String
                 ' A stored value that is not eight digits is treated as "20000101".
                 If IsNumeric(tmpFirstKeepDateRedTable) AndAlso tmpFirstKeepDateRedTable.ToString.Length = 8 Then

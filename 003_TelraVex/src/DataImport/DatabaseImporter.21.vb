@@ -91,9 +91,13 @@ Partial Public Class DatabaseImporter
 
         Try
 
+            conCopyM.ConnectionString = _localConnectionString
+            conCopyM.Open()
             conCopyM_Exec.Connection = conCopyM
             ' 0 means no time limit for the count and the per-document commands.
             conCopyM_Exec.CommandTimeout = 0
+            conCopyM_Exec.CommandText = "SELECT MAX(C) AS CountInv FROM (SELECT COUNT(*) AS C FROM Invoices UNION SELECT COUNT(*) AS C FROM InvoicesReceipts ) AS U "
+            DocumentName = IIf(conCopyM_Exec.ExecuteScalar > 0, 2, 1)
 
             ' The unseparated yyyyMMdd form is read by SQL Server the same way under any language
             ' or date format setting.

@@ -105,7 +105,7 @@ Partial Public Class DatabaseImporter
                     PCH("ScanFiles in WEB: " & countWEB, True)
 
                     dv = New DataView(ds_WEB.Tables("SF"))
-                    dv.Sort = "OrderNum"
+                    If countWEB > 0 Then dv.Sort = "OrderNum"
 
                     Dim LastDateForUpdate As Date = DateAdd(DateInterval.Day, -3, Now)
 
@@ -118,7 +118,7 @@ Partial Public Class DatabaseImporter
                         FileName = My.Computer.FileSystem.GetName(ScansDir(iC))
                         FileName = Left(FileName, InStr(FileName, "."))
 
-                        If IsNumeric(FileName) Then
+                        If countWEB > 0 AndAlso IsNumeric(FileName) Then
                             nFound = dv.Find(FileName)
                             If nFound >= 0 Then
                                 FileLastWriteDateOnWEB = CType(ds_WEB.Tables("SF").Rows(nFound)("ModifDate"), Date)

@@ -349,7 +349,7 @@ Partial Public Class DatabaseImporter
                                                             DS.Tables("InvoicesRandomDetails").Rows(i).Item("Discount") & ", " & _
                                                             DS.Tables("InvoicesRandomDetails").Rows(i).Item("ProductID") & ", " & _
                                                             DS.Tables("InvoicesRandomDetails").Rows(i).Item("BranchID") & _
-                                                           ") " & vbCrLf
+                                                           "); " & vbCrLf
 
                             Next
                             MySQLCommand1.CommandText = SQLString1
@@ -486,7 +486,7 @@ Partial Public Class DatabaseImporter
                                                             DS.Tables("InvoicesRandomDetails").Rows(i).Item("Discount") & ", " & _
                                                             DS.Tables("InvoicesRandomDetails").Rows(i).Item("ProductID") & ", " & _
                                                             DS.Tables("InvoicesRandomDetails").Rows(i).Item("BranchID") & _
-                                                           ") " & vbCrLf
+                                                           "); " & vbCrLf
 
                             Next
                             MySQLCommand1.CommandText = SQLString1

@@ -195,7 +195,8 @@ Public Class BranchSyncTests
         End Try
         DI.Dispose()
     End Sub
-    ' Job 23, branch: its invoices, invoice-receipts, receipts and credits go to the web with their lines, and are marked sent.
+    ' Job 23, branch: its invoices, invoice-receipts (one free, without payments), receipts and credits go to the web with
+    ' their lines, each line once, and are marked sent.
     <Fact>
     Sub BranchOrdersBranchSendsDocuments()
         Branches(2, 1)
@@ -207,13 +208,14 @@ Public Class BranchSyncTests
             Id += 1
         Next
         Id -= 4
-        Local($"INSERT INTO InvoicesRandomDetails (NN, InvoiceRandomID, ProductName, ProductPrice, Quantity, TotalSum) VALUES ({NN}, {Id}, N'Plan A3', 12.5, 2, 25), ({NN + 1}, {Id}, N'Plan A1', 46, 2, 92), ({NN + 2}, {Id + 1}, N'Scan', 100, 1, 100), ({NN + 3}, {Id + 1}, N'Copy', 17, 1, 17)")
+        Local($"INSERT INTO InvoicesReceipts (InvoiceReceiptID, InvoiceReceiptDate, ZetID) VALUES ({Id + 4}, '2024-03-01 10:00:00', {Zet})")
+        Local($"INSERT INTO InvoicesRandomDetails (NN, InvoiceRandomID, ProductName, ProductPrice, Quantity, TotalSum) VALUES ({NN}, {Id}, N'Plan A3', 12.5, 2, 25), ({NN + 1}, {Id}, N'Plan A1', 46, 2, 92), ({NN + 2}, {Id + 1}, N'Scan', 100, 1, 100), ({NN + 3}, {Id + 1}, N'Copy', 17, 1, 17), ({NN + 4}, {Id + 4}, N'Free', 0, 1, 0)")
         Local($"INSERT INTO ReceiptsDetails (NN, ReceiptID, DatePayment, TypePayment, TotalSum, DateModifStatus) VALUES ({NN}, {Id + 1}, '2024-03-01 10:00:00', N'Cash', 100, '2024-03-01 10:00:00'), " &
               $"({NN + 1}, {Id + 1}, '2024-03-01 10:00:00', N'Card', 17, '2024-03-01 10:00:00'), ({NN + 2}, {Id + 2}, '2024-03-01 10:00:00', N'Cash', 117, '2024-03-01 10:00:00')")
         DI.SynchroBranchOrders()
         Dim G = 1000000 + Id
-        Assert.Equal($"{G},0,1,2,0;{G + 1},1,1,2,2;{G + 2},2,1,0,1;{G + 3},3,1,0,0", Rows("SELECT GeneralID, TypeDocument, ExportID, (SELECT COUNT(*) FROM DocumentBranchDetails D WHERE D.GeneralID = B.GeneralID), " &
-            $"(SELECT COUNT(*) FROM DocumentBranchReceiptsDetails R WHERE R.GeneralID = B.GeneralID) FROM DocumentsBranches B WHERE GeneralID BETWEEN {G} AND {G + 3} ORDER BY GeneralID", True))
+        Assert.Equal($"{G},0,1,2,0;{G + 1},1,1,2,2;{G + 2},2,1,0,1;{G + 3},3,1,0,0;{G + 4},1,1,1,0", Rows("SELECT GeneralID, TypeDocument, ExportID, (SELECT COUNT(*) FROM DocumentBranchDetails D WHERE D.GeneralID = B.GeneralID), " &
+            $"(SELECT COUNT(*) FROM DocumentBranchReceiptsDetails R WHERE R.GeneralID = B.GeneralID) FROM DocumentsBranches B WHERE GeneralID BETWEEN {G} AND {G + 4} ORDER BY GeneralID", True))
         Assert.Equal("1,1,1,1", Rows($"SELECT (SELECT ExportID FROM Invoices WHERE InvoiceID = {Id}), (SELECT ExportID FROM InvoicesReceipts WHERE InvoiceReceiptID = {Id + 1}), (SELECT ExportID FROM Receipts WHERE ReceiptID = {Id + 2}), (SELECT ExportID FROM Credits WHERE CreditID = {Id + 3})"))
         DI.Dispose()
     End Sub
@@ -240,6 +242,7 @@ Public Class BranchSyncTests
         Dim DI = Importer()
         Dim Id = Order("N'F-6'")
         Local("UPDATE TblBlanks SET CodesChanged = 1 WHERE ID = " & Id)
+        File.Delete(OrdersFolder & "/OrderForms/" & Id & ".html")
         DI.StartImport()
         Assert.Equal(",2", Rows("SELECT Codes, SynchronizationStatus FROM TblBlanks WHERE ID = " & Id, True))
         Assert.Equal(1, CInt(Local("SELECT CodesChanged FROM TblBlanks WHERE ID = " & Id)))

@@ -545,12 +545,10 @@ Partial Public Class DatabaseImporter
 
                             End If
 
-
+                            MySQLCommand1.CommandText = SQLString1
+                            RowCountAll = MySQLCommand1.ExecuteNonQuery()
+                            PCH("InvoicesReceipts: " & GeneralID & ", Add DocumentBranchReceiptsDetails: " & RowCountAll, True, False, "")
                         End If
-
-                        MySQLCommand1.CommandText = SQLString1
-                        RowCountAll = MySQLCommand1.ExecuteNonQuery()
-                        PCH("InvoicesReceipts: " & GeneralID & ", Add DocumentBranchReceiptsDetails: " & RowCountAll, True, False, "")
 
                         MySQLCommand1.CommandText = "UPDATE DocumentsBranches SET ExportID = 1 WHERE GeneralID = " & GeneralID
 

@@ -178,7 +178,7 @@ Public Class BranchSyncTests
     <Fact>
     Sub SynchroParamsCentrePushesBranchPulls()
         Branches(1, 2)
-        Dim DI = Importer()
+        Dim DI = Importer(), Old = GetParamINI("DeleteOldOrders", Nothing)
         Try
             SetParamINI("DeleteOldOrders", "90")
             DI.CheckSynchroParams()
@@ -190,7 +190,7 @@ Public Class BranchSyncTests
             DI.CheckSynchroParams()
             Assert.Equal("120", GetParamINI("DeleteOldOrders", ""))
         Finally
-            DelParamINI("DeleteOldOrders")
+            If Old Is Nothing Then DelParamINI("DeleteOldOrders") Else SetParamINI("DeleteOldOrders", Old)
             Web("DELETE FROM Param WHERE ParamName = 'DeleteOldOrders'")
         End Try
         DI.Dispose()

@@ -195,6 +195,7 @@ Public Class BranchSyncTests
         End Try
         DI.Dispose()
     End Sub
+
     ' Job 23, branch: its invoices, invoice-receipts (one free, without payments), receipts and credits go to the web with
     ' their lines, each line once, and are marked sent.
     <Fact>
@@ -203,11 +204,10 @@ Public Class BranchSyncTests
         Dim DI = Importer()
         Dim Zet = CInt(Local("SELECT ISNULL(MAX(ZetID), 0) + 1 FROM CashDesksZet")), Id = Zet * 10, NN = Id
         Local($"INSERT INTO CashDesksZet (ZetID, ZetDate) VALUES ({Zet}, '2024-03-01 20:00:00')")
-        For Each T In {"Invoices (InvoiceID, InvoiceDate", "InvoicesReceipts (InvoiceReceiptID, InvoiceReceiptDate", "Receipts (ReceiptID, DatetReceipt", "Credits (CreditID, CreditDate"}
-            Local($"INSERT INTO {T}, ClientID, TotalSum, ToName, ZetID) VALUES ({Id}, '2024-03-01 10:00:00', 4, 117, N'O''Neil', {Zet})")
-            Id += 1
+        Dim Tables = {"Invoices (InvoiceID, InvoiceDate", "InvoicesReceipts (InvoiceReceiptID, InvoiceReceiptDate", "Receipts (ReceiptID, DatetReceipt", "Credits (CreditID, CreditDate"}
+        For i = 0 To 3
+            Local($"INSERT INTO {Tables(i)}, ClientID, TotalSum, ToName, ZetID) VALUES ({Id + i}, '2024-03-01 10:00:00', 4, 117, N'O''Neil', {Zet})")
         Next
-        Id -= 4
         Local($"INSERT INTO InvoicesReceipts (InvoiceReceiptID, InvoiceReceiptDate, ZetID) VALUES ({Id + 4}, '2024-03-01 10:00:00', {Zet})")
         Local($"INSERT INTO InvoicesRandomDetails (NN, InvoiceRandomID, ProductName, ProductPrice, Quantity, TotalSum) VALUES ({NN}, {Id}, N'Plan A3', 12.5, 2, 25), ({NN + 1}, {Id}, N'Plan A1', 46, 2, 92), ({NN + 2}, {Id + 1}, N'Scan', 100, 1, 100), ({NN + 3}, {Id + 1}, N'Copy', 17, 1, 17), ({NN + 4}, {Id + 4}, N'Free', 0, 1, 0)")
         Local($"INSERT INTO ReceiptsDetails (NN, ReceiptID, DatePayment, TypePayment, TotalSum, DateModifStatus) VALUES ({NN}, {Id + 1}, '2024-03-01 10:00:00', N'Cash', 100, '2024-03-01 10:00:00'), " &
@@ -219,6 +219,7 @@ Public Class BranchSyncTests
         Assert.Equal("1,1,1,1", Rows($"SELECT (SELECT ExportID FROM Invoices WHERE InvoiceID = {Id}), (SELECT ExportID FROM InvoicesReceipts WHERE InvoiceReceiptID = {Id + 1}), (SELECT ExportID FROM Receipts WHERE ReceiptID = {Id + 2}), (SELECT ExportID FROM Credits WHERE CreditID = {Id + 3})"))
         DI.Dispose()
     End Sub
+
     ' Job 23, centre: the branches' finished documents come into the local DocumentsBranches with their lines, and are marked taken on the web.
     <Fact>
     Sub BranchOrdersCentreTakesDocuments()
@@ -234,6 +235,7 @@ Public Class BranchSyncTests
         Assert.Equal("2,2", Rows($"SELECT B.ExportID, R.ExportID FROM DocumentsBranches B JOIN DocumentBranchReceiptsDetails R ON R.GeneralID = B.GeneralID WHERE B.GeneralID = {G}", True))
         DI.Dispose()
     End Sub
+
     ' Job 9, error paths: a branch order whose form is missing, or whose form has no htdocs folder to go to, stays flagged
     ' with nothing sent, and goes on a later cycle.
     <Fact>

@@ -349,7 +349,7 @@ Partial Public Class DatabaseImporter
                                                             DS.Tables("InvoicesRandomDetails").Rows(i).Item("Discount") & ", " & _
                                                             DS.Tables("InvoicesRandomDetails").Rows(i).Item("ProductID") & ", " & _
                                                             DS.Tables("InvoicesRandomDetails").Rows(i).Item("BranchID") & _
-                                                           ") " & vbCrLf
+                                                           "); " & vbCrLf
 
                             Next
                             MySQLCommand1.CommandText = SQLString1
@@ -486,7 +486,7 @@ Partial Public Class DatabaseImporter
                                                             DS.Tables("InvoicesRandomDetails").Rows(i).Item("Discount") & ", " & _
                                                             DS.Tables("InvoicesRandomDetails").Rows(i).Item("ProductID") & ", " & _
                                                             DS.Tables("InvoicesRandomDetails").Rows(i).Item("BranchID") & _
-                                                           ") " & vbCrLf
+                                                           "); " & vbCrLf
 
                             Next
                             MySQLCommand1.CommandText = SQLString1
@@ -545,12 +545,10 @@ Partial Public Class DatabaseImporter
 
                             End If
 
-
+                            MySQLCommand1.CommandText = SQLString1
+                            RowCountAll = MySQLCommand1.ExecuteNonQuery()
+                            PCH("InvoicesReceipts: " & GeneralID & ", Add DocumentBranchReceiptsDetails: " & RowCountAll, True, False, "")
                         End If
-
-                        MySQLCommand1.CommandText = SQLString1
-                        RowCountAll = MySQLCommand1.ExecuteNonQuery()
-                        PCH("InvoicesReceipts: " & GeneralID & ", Add DocumentBranchReceiptsDetails: " & RowCountAll, True, False, "")
 
                         MySQLCommand1.CommandText = "UPDATE DocumentsBranches SET ExportID = 1 WHERE GeneralID = " & GeneralID
 

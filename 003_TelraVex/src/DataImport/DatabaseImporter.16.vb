@@ -174,7 +174,7 @@ Partial Public Class DatabaseImporter
             ' example 4.1 days for a 4-day setting. The yyyyMMdd literal is read by SQL Server the
             ' same way under any date setting.
             da12.SelectCommand.CommandText = " SELECT ID  FROM TblBlanks WHERE Sent > '" & Format(DateAdd(DateInterval.Day, -CheckLostOrdersDay - 0.1, Now()), "yyyyMMdd HH:mm:ss") & "' ORDER BY ID"
-            da12.SelectCommand.Connection = conJaldaVo_Exec
+            da12.SelectCommand.Connection = conCopyM_Exec
             ' The local query gets 600 seconds against the 20 seconds allowed on the web side.
             da12.SelectCommand.CommandTimeout = 600
             TeltRec = da12.Fill(DS11.Confirm)

@@ -111,7 +111,7 @@ Partial Public Class DatabaseImporter
             Do
                 ' Dates before 1950 come back as NULL, so zero or placeholder MySQL dates arrive
                 ' as DBNull instead of a value .NET cannot hold as a DateTime.
-                adapter2.SelectCommand.CommandText = "SELECT ID, CASE WHEN YEAR(ConfirmDate) < 1950 THEN NULL ELSE ConfirmDate END FROM TblBlanks WHERE ID > " & CurMaxID & " ORDER BY ID LIMIT " & rowsPerPage
+                adapter2.SelectCommand.CommandText = "SELECT ID, CASE WHEN YEAR(ConfirmDate) < 1950 THEN NULL ELSE ConfirmDate END AS ConfirmDate FROM TblBlanks WHERE ID > " & CurMaxID & " ORDER BY ID LIMIT " & rowsPerPage
 
                 Affected = adapter2.Fill(ds.Confirm)
                 If Affected = rowsPerPage Then

@@ -83,7 +83,6 @@ Namespace DataImport
                             rd = Nothing
                             mycom.Cancel()
                             myConnector.Close()
-                            myConnector = Nothing
                             _ErrorText &= "Terminate!"
                             Exit Sub
                         End If

@@ -2,7 +2,7 @@ Imports System.IO.Compression
 
 Public Class OrderImportTests
     ' The file store of the web stand-in, where the site keeps each order's files under FTP_Dir/<md5(id)>.
-    Shared ReadOnly Store As String = Path.GetFullPath(AppDir() & "../../../../../.servers/files/")
+    Friend Shared ReadOnly Store As String = Path.GetFullPath(AppDir() & "../../../../../.servers/files/")
 
     Shared Function NewOrderID() As Integer
         Return Math.Max(CInt(Web("SELECT IFNULL(MAX(ID), 0) FROM TblBlanks")), CInt(Local("SELECT ISNULL(MAX(ID), 0) FROM TblBlanks"))) + 1

@@ -4,7 +4,7 @@ Public Class OrderDownloadTests
         Return File.ReadAllText(OrdersFolder & "/OrderForms/" & Id & ".html")
     End Function
 
-    ' The centre takes only the form of another branch's order; an order whose file is missing stays partly loaded on both sides.
+    ' The centre takes only the form of another branch's order; an order whose file is missing stays partly loaded on both sides, and one whose form is missing gets a stand-in form.
     <Fact>
     Sub OtherBranchGetsFormOnlyAndMissingFileKeepsOrderPending()
         Branches(1, 2)
@@ -12,12 +12,15 @@ Public Class OrderDownloadTests
         Dim Id = OrderImportTests.NewOrderID()
         OrderImportTests.WebOrder(Id, 2, {"other.txt"})
         OrderImportTests.WebOrder(Id + 1, 1, {"here.txt", "lost.txt"})
-        File.Delete(OrderImportTests.Store & FTP_Dir & "/" & GetHashMD5(CStr(Id + 1)) & "/lost.txt")
+        Dim Folder = OrderImportTests.Store & FTP_Dir & "/" & GetHashMD5(CStr(Id + 1)) & "/"
+        File.Delete(Folder & "lost.txt")
+        File.Delete(Folder & Id + 1 & ".html")
         DI.StartImport()
         Assert.Equal("2 1", CStr(Local($"SELECT CONCAT(FileDownloadStatus, ' ', (SELECT FileDownloadStatus FROM TblBlanks WHERE ID = {Id + 1})) FROM TblBlanks WHERE ID = {Id}")))
         Assert.Equal("<html>order " & Id & "</html>", FormOf(Id))
         Assert.False(Directory.Exists(OrdersFolder & "/Files/" & Id))
         Assert.True(File.Exists(OrdersFolder & "/Files/" & Id + 1 & "/here.txt"))
+        Assert.Contains("Order unavailable", FormOf(Id + 1))
         Assert.Equal("2 1", CStr(Web($"SELECT GROUP_CONCAT(SynchronizationStatus ORDER BY ID SEPARATOR ' ') FROM TblBlanks WHERE ID IN ({Id}, {Id + 1})")))
         DI.Dispose()
     End Sub
@@ -79,6 +82,20 @@ Public Class OrderDownloadTests
         Assert.Equal(0, CInt(Local("SELECT COUNT(*) FROM TblBlanks WHERE ID = " & Id)))
         DI.StartImport()
         Assert.Equal(2, CInt(Local("SELECT FileDownloadStatus FROM TblBlanks WHERE ID = " & Id)))
+        DI.Dispose()
+    End Sub
+
+    ' After an hour of running, orders left undownloaded for three hours are skipped; the run stamps LastSynchro on the web.
+    <Fact>
+    Sub LongRunSkipsStaleOrders()
+        Dim DI = Importer()
+        Dim Id = OrderImportTests.NewOrderID()
+        Local($"SET IDENTITY_INSERT TblBlanks ON INSERT INTO TblBlanks (ID, Status, Sent) VALUES ({Id}, 0, DATEADD(hh, -4, GETDATE())) SET IDENTITY_INSERT TblBlanks OFF")
+        StartCount = 11 : StartTime = Now.AddHours(-2)
+        Dim Started = Now.AddSeconds(-1)
+        DI.StartImport()
+        Assert.Equal(3, CInt(Local("SELECT FileDownloadStatus FROM TblBlanks WHERE ID = " & Id)))
+        Assert.True(CDate(Web("SELECT ParamValue FROM Param WHERE ParamName = 'LastSynchro" & Format(Branch, "000") & "'")) >= Started)
         DI.Dispose()
     End Sub
 End Class

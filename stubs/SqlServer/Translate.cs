@@ -105,7 +105,25 @@ public static class Tr
         return r;
     }
 
-    public static string Expr(List<Tok> t, IScope sc) => new Emitter(sc).Run(Top(t));
+    public static string Expr(List<Tok> t, IScope sc) => new Emitter(sc).Run(Top(UnionOrder(t)));
+
+    // ORDER BY T.col after a UNION means the result's column col; MariaDB refuses the table name there (1250).
+    static List<Tok> UnionOrder(List<Tok> t)
+    {
+        int d = 0; bool union = false;
+        for (int k = 0; k < t.Count; k++)
+        {
+            if (t[k].IsOp("(")) d++; else if (t[k].IsOp(")")) d--;
+            else if (d == 0 && t[k].Is("UNION")) union = true;
+            else if (d == 0 && union && t[k].Is("ORDER"))
+            {
+                var r = new List<Tok>(t);
+                for (int j = r.Count - 3; j > k; j--) if (r[j].Kind is K.Word or K.QId && r[j + 1].IsOp(".") && r[j + 2].Kind is K.Word or K.QId) r.RemoveRange(j, 2);
+                return r;
+            }
+        }
+        return t;
+    }
 
     // Moves TOP n of each SELECT (and UPDATE / DELETE) to a LIMIT at the end of its scope.
     static List<Tok> Top(List<Tok> t)

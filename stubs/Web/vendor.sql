@@ -64,3 +64,6 @@ CREATE TABLE IF NOT EXISTS photo_orders (
   PRIMARY KEY (Shop, orderID, productNum),
   KEY (Shop, updated)
 );
+
+-- The shop of the sample INI (DpBaseName dpshop): its vendor orders are numbered from 100000.
+INSERT INTO settings (Shop, StartNumber, RandomClientNum) VALUES ('dpshop', 100000, 0);

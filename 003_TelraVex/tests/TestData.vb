@@ -17,6 +17,14 @@ Module TestData
         End Using
     End Function
 
+    ' The vendor stand-in's store (database dpvendor), through the web login.
+    Function Vendor(Sql As String) As Object
+        Using con As New MySqlConnection(ChangeParamString(MySQL_ConnectionString, "Initial Catalog", "dpvendor")), cmd As New MySqlCommand(Sql, con)
+            con.Open()
+            Return cmd.ExecuteScalar()
+        End Using
+    End Function
+
     ' The web's branches: which one is the centre.
     Sub Branches(Centre As Integer, ParamArray Others As Integer())
         procSetup()

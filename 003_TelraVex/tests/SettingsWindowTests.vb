@@ -1,8 +1,20 @@
 Public Class SettingsWindowTests
+    Implements IDisposable
     Private Form As frmSettings
+    ' The INI keys these tests save, put back afterwards for the other tests.
+    Private ReadOnly Saved As Dictionary(Of String, String)
+
+    Sub Dispose() Implements IDisposable.Dispose
+        Form.Dispose()
+        For Each k In Saved
+            If k.Value Is Nothing Then DelParamINI(k.Key) Else SetParamINI(k.Key, k.Value)
+        Next
+        procSetup()
+    End Sub
 
     Sub New()
         procSetup()
+        Saved = {"DpServerName", "DpPasswordC", "DpEnabled"}.ToDictionary(Function(k) k, Function(k) GetParamINI(k, Nothing))
         Form = New frmSettings
         Form.Show()
         Form.TabControlSQL.SelectedTab = Form.TabPageDigitalPrint

@@ -1,6 +1,7 @@
 // Stand-in for the web servers: the shared file store folder and MariaDB access.
 using System.Data;
 using System.Text.Json;
+using System.Text.RegularExpressions;
 using MySqlConnector;
 
 namespace WebStandIn;
@@ -48,10 +49,10 @@ public static class Store
         public override void Write(Utf8JsonWriter w, DateTime v, JsonSerializerOptions o) => w.WriteStringValue(v.ToString("yyyy-MM-dd HH:mm:ss"));
     }
 
-    // A path in the file store; the remote path is relative to the store root.
+    // A path in the file store; the remote path is relative to the store root, and the update folders' leading "../" stay at the root.
     public static string Local(string remote)
     {
-        var p = Path.GetFullPath(Path.Combine(Files, remote.Replace('\\', '/').TrimStart('/')));
+        var p = Path.GetFullPath(Path.Combine(Files, Regex.Replace(remote.Replace('\\', '/'), "^(/|\\.\\./)+", "")));
         if (!p.StartsWith(Files)) throw new UnauthorizedAccessException("Error: path outside the store");
         return p;
     }

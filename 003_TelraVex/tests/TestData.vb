@@ -34,4 +34,19 @@ Module TestData
         If Init Then Assert.True(DI.Initialize(), DI.ErrorText)
         Return DI
     End Function
+
+    ' Runs Work, closing at once each popup it shows through the WScript.Shell stand-in; returns their texts.
+    Function Popups(Work As Action) As List(Of String)
+        Dim Texts As New List(Of String)
+        Using T As New Timer With {.Interval = 100}
+            AddHandler T.Tick, Sub()
+                                   For Each f In Application.OpenForms.Cast(Of Form)().Where(Function(w) w.Text = "Windows Script Host").ToList()
+                                       Texts.Add(f.Controls.OfType(Of Label)().First().Text) : f.Close()
+                                   Next
+                               End Sub
+            T.Start()
+            Work()
+        End Using
+        Return Texts
+    End Function
 End Module

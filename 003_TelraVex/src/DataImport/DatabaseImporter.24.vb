@@ -415,7 +415,6 @@ ExitErr:
                                 s = Trim(ListDocs(ii).name & " " & ListDocs(ii).surname)
 
                                 If s.Length > 0 Then
-                                    s = Replace(s, "'", "''")
                                     ' The limit matches the 250-character size of @ConfirmName.
                                     s = IIf(s.Length > 250, Left(s, 250), s)
                                 End If

@@ -206,7 +206,6 @@ Partial Public Class DatabaseImporter
                                                         ModuleMain.PCH("Download: " & crPath & "\Temp\" & objFTP.FilesFTP(ii) & " is not complete! Error size!", True, False, "")
                                                     Else
                                                         Application.DoEvents()
-                                                        deleteWant = True
                                                         If File.Exists(crPath & "\Temp\" & objFTP.FilesFTP(ii)) Then
                                                             ModuleMain.PCH("New version " & objFTP.FilesFTP(ii) & " download complete!", True, False, "")
 

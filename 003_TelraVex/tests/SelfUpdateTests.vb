@@ -1,0 +1,116 @@
+Imports System.Net
+
+Public Class SelfUpdateTests
+    ' The update folders of the file service, and what the program's own version (Major*1e9+Minor*1e6+Build*1e3+Revision, 1.0.0.0) is compared with.
+    Shared ReadOnly Store As String = Path.GetFullPath(AppDir() & "../../../../../.servers/files/telravex_ftp2/")
+    Const Software = "software.example/htdocs/software/", Updates = "updates.example/htdocs/software/"
+    Shared ReadOnly Loader As String = AppDir() & "LoaderCM.exe"
+
+    ' A fresh folder (in the store, or a local one) holding the named files, each containing its name or a copy of From.
+    Shared Function Folder(Dir As String, Names As String(), Optional From As String = Nothing) As String
+        If Directory.Exists(Dir) Then Directory.Delete(Dir, True)
+        Directory.CreateDirectory(Dir)
+        For Each n In Names
+            If From Is Nothing Then File.WriteAllText(Dir & "/" & n, n) Else File.Copy(From, Dir & "/" & n)
+        Next
+        Return Dir & "/"
+    End Function
+
+    Shared Function WebParam(Name As String) As String
+        Return CStr(Web($"SELECT ParamValue FROM Param WHERE ParamName = '{Name}'"))
+    End Function
+
+    ' Job 27: an older TelraVex on the file service is left there; a newer one (its file version checked) becomes TelraVex_new.exe and asks for a reload.
+    <Fact>
+    Sub NewerTelraVexIsFetched()
+        Dim DI = Importer()
+        Dim Dir = Folder(Store & Software & "TelraVex_2015", {"TelraVex_000900000000.exe"})
+        IsReloadTelraVex = False
+        DI.CheckNewVersionTelraVex_2015()
+        Assert.False(File.Exists(AppDir() & "TelraVex_new.exe"))
+        Assert.Equal("1000000000", WebParam("SynchroVersion001"))
+        File.Copy(Loader, Dir & "TelraVex_001001000000.exe")
+        Try
+            DI.CheckNewVersionTelraVex_2015()
+            Assert.True(IsReloadTelraVex)
+            Assert.Equal(File.ReadAllBytes(Loader), File.ReadAllBytes(AppDir() & "TelraVex_new.exe"))
+        Finally
+            File.Delete(AppDir() & "TelraVex_new.exe")
+        End Try
+        DI.Dispose()
+    End Sub
+
+    ' Job 27: the newer LoaderCM and CopyMaster come in (the loader into the program folder, the old one kept as LoaderCM_old.exe),
+    ' older ones do not, and the versions in use are reported.
+    <Fact>
+    Sub NewerLoaderAndCopyMasterAreFetched()
+        Dim DI = Importer()
+        Local("DELETE FROM Param WHERE ParamName = 'CopyMasterVersion2019'; INSERT INTO Param (ParamName, ParamValue, Comment) VALUES ('CopyMasterVersion2019', '2019.7', '')")
+        Folder(Store & Software & "TelraVex_2015", {"LoaderCM_001000000000.exe", "LoaderCM_001002000000.exe"})
+        Folder(Store & Software & "TelraVex", {"LoaderCM_001000000000.exe", "LoaderCM_001002000000.exe"})
+        Folder(Store & Updates & "TelraVex", {"CopyMaster_001000000000.exe", "CopyMaster_001002000000.exe"})
+        Dim Programm = Folder(OrdersFolder & "/Programm", {"LoaderCM_001001000000.exe", "CopyMaster_001001000000.exe"})
+        Dim LoaderBytes = File.ReadAllBytes(Loader)
+        Try
+            DI.CheckNewVersionLoaderCM_2015()
+            Assert.Equal("LoaderCM_001002000000.exe", File.ReadAllText(Loader))
+            Assert.Equal(LoaderBytes, File.ReadAllBytes(AppDir() & "LoaderCM_old.exe"))
+        Finally
+            File.WriteAllBytes(Loader, LoaderBytes)
+            File.Delete(AppDir() & "LoaderCM_old.exe")
+        End Try
+        DI.CheckNewVersionLoaderCM()
+        DI.CheckNewVersionCopyMaster()
+        Assert.Equal({"CopyMaster_001002000000.exe", "LoaderCM_001001000000.exe", "LoaderCM_001002000000.exe"}, Directory.GetFiles(Programm).Select(AddressOf Path.GetFileName).OrderBy(Function(n) n))
+        Assert.Equal({"1001000000", "1001000000", "2019.7"}, {WebParam("LoaderVersion2015001"), WebParam("LoaderVersion001"), WebParam("CopyMasterVersion001")})
+        Assert.Equal("", DI.ErrorText)
+        DI.Dispose()
+    End Sub
+
+    ' Job 27: other versioned files: a newer one replaces the older copy in Programm and Programm2019 and waits in the program folder
+    ' as <Name>_new; an older one is not fetched; a file the program folder lacks is copied in.
+    <Fact>
+    Sub NewerOtherFilesAreFetched()
+        Dim DI = Importer()
+        Folder(Store & Updates & "TelraVex", {"Helper_001002000000.dll", "Notes_001000000000.txt"})
+        Folder(Store & Updates & "TelraVex_2019", {"Helper_001002000000.dll", "Notes_001000000000.txt"})
+        Folder(Store & Updates & "TelraVex_2015", {"Helper_001002000000.dll", "BRIVABEX.MailTools_001000000000.dll"})
+        Dim Programm = Folder(OrdersFolder & "/Programm", {"Helper_001001000000.dll", "Notes_001001000000.txt"})
+        Dim Programm2019 = Folder(OrdersFolder & "/Programm2019", {"Helper_001001000000.dll", "Notes_001001000000.txt"})
+        File.Copy(Loader, AppDir() & "Helper.dll", True) ' a program file of version 1.1.0.0
+        IsReloadTelraVex = False
+        Try
+            DI.CheckNewVersionOther()
+            Assert.Equal({"Helper_001002000000.dll", "Notes_001001000000.txt"}, Directory.GetFiles(Programm).Select(AddressOf Path.GetFileName).OrderBy(Function(n) n))
+            Assert.Equal("Helper_001002000000.dll", File.ReadAllText(AppDir() & "Helper_new.dll"))
+            Assert.Equal("Notes_001001000000.txt", File.ReadAllText(AppDir() & "Notes.txt"))
+            File.Delete(AppDir() & "Helper_new.dll")
+            DI.CheckNewVersionOther_2019()
+            Assert.Equal({"Helper_001002000000.dll", "Notes_001001000000.txt"}, Directory.GetFiles(Programm2019).Select(AddressOf Path.GetFileName).OrderBy(Function(n) n))
+            DI.CheckNewVersionOther_2015()
+            Assert.Equal("Helper_001002000000.dll", File.ReadAllText(AppDir() & "Helper_new.dll"))
+            Assert.False(File.Exists(AppDir() & "BRIVABEX.MailTools_new.dll"))
+            Assert.True(IsReloadTelraVex)
+        Finally
+            For Each f In {"Helper.dll", "Helper_new.dll", "Notes.txt", "BRIVABEX.MailTools_new.dll"} : File.Delete(AppDir() & f) : Next
+        End Try
+        Assert.Equal("", DI.ErrorText)
+        DI.Dispose()
+    End Sub
+
+    ' Job 27: the site's last DIS2019 is fetched as DIS2019_new.exe only when its version is above the program's.
+    <Fact>
+    Sub NewerDisIsFetched()
+        procSetup()
+        Dim D = Folder(Store & "../d", {"DIS2019_000900000000.exe"})
+        Assert.Empty(Popups(Sub() CheckNewVersionHTTP()))
+        Assert.False(File.Exists(AppDir() & "DIS2019_new.exe"))
+        File.WriteAllText(D & "DIS2019_001002000000.exe", "DIS 1.2")
+        Try
+            Assert.Equal(2, Popups(Sub() CheckNewVersionHTTP()).Count)
+            Assert.Equal("DIS 1.2", File.ReadAllText(AppDir() & "DIS2019_new.exe"))
+        Finally
+            File.Delete(AppDir() & "DIS2019_new.exe")
+        End Try
+    End Sub
+End Class

@@ -98,6 +98,76 @@ Public Class SelfUpdateTests
         DI.Dispose()
     End Sub
 
+    ' Job 27: ReloadTelraVex starts the loader, which puts TelraVex_new.exe in place and starts TelraVex again (kept idle, then ended here).
+    <Fact>
+    Sub ReloadStartsTheLoader()
+        Dim DI = Importer()
+        Dim Log = AppDir() & "LoaderCM_log.txt", Ini = AppDir() & "TelraVex_INI.xml"
+        File.Delete(Log)
+        File.Copy(AppDir() & "TelraVex.exe", AppDir() & "TelraVex_new.exe", True)
+        Dim From = GetParamINI("WorkTimeFrom", ""), Till = GetParamINI("WorkTimeTo", "")
+        SetParamINI("WorkTimeFrom", "23:59") : SetParamINI("WorkTimeTo", "00:00")
+        Try
+            DI.ReloadTelraVex()
+            Assert.Contains("<DelayStartS>10</DelayStartS>", File.ReadAllText(Ini))
+            Dim T0 = Now
+            Do Until File.Exists(Log) AndAlso File.ReadAllText(Log).Contains("process") AndAlso File.ReadAllText(Ini).Contains("<DelayStartS>0<") OrElse (Now - T0).TotalSeconds > 60
+                Threading.Thread.Sleep(200)
+            Loop
+            Dim Lines = File.ReadAllLines(Log)
+            Process.GetProcessById(CInt(Lines.Last().Split(" "c).Last())).Kill()
+            Assert.EndsWith("Put TelraVex_new.exe in place of TelraVex.exe", Lines(0))
+            Assert.False(File.Exists(AppDir() & "TelraVex_new.exe"))
+            Assert.Contains("<DelayStartS>0</DelayStartS>", File.ReadAllText(Ini)) ' the new TelraVex ran its setup
+        Finally
+            SetParamINI("WorkTimeFrom", From) : SetParamINI("WorkTimeTo", Till)
+        End Try
+    End Sub
+
+    ' A proxy for this process's requests that passes them on to the file service but cuts the last byte of each download, as a broken connection does.
+    Shared Function CuttingProxy() As HttpListener
+        Dim L As New HttpListener
+        L.Prefixes.Add("http://*:8911/")
+        L.Start()
+        Dim Serve = Sub()
+                        Do
+                            Dim C = L.GetContext()
+                            Dim Data = New WebClient With {.Proxy = Nothing}.DownloadData(C.Request.RawUrl) ' a proxy is asked for the whole address
+                            If Text.Encoding.UTF8.GetString(Convert.FromBase64String(C.Request.QueryString("data"))).StartsWith("|download|") Then Array.Resize(Data, Data.Length - 1)
+                            C.Response.OutputStream.Write(Data, 0, Data.Length)
+                            C.Response.Close()
+                        Loop
+                    End Sub
+        Call New Threading.Thread(Sub()
+                                      Try : Serve() : Catch : End Try
+                                  End Sub) With {.IsBackground = True}.Start()
+        Return L
+    End Function
+
+    ' Job 27, error paths: with the file service down nothing is fetched and the check ends quietly; a download of the wrong size is
+    ' thrown away and asks for no reload.
+    <Fact>
+    Sub FileServiceFailuresFetchNothing()
+        Dim DI = Importer()
+        Folder(Store & Software & "TelraVex_2015", {"TelraVex_001001000000.exe"}, Loader)
+        Dim Saved = WebRequest.DefaultWebProxy, Proxy = CuttingProxy()
+        IsReloadTelraVex = False
+        Try
+            WebRequest.DefaultWebProxy = New WebProxy("http://127.0.0.1:9", False, {"copier\.example"}) ' nothing listens there
+            DI.CheckNewVersionTelraVex_2015()
+            Assert.Contains("GetFtpFileList", TextMessage)
+            WebRequest.DefaultWebProxy = New WebProxy("http://127.0.0.1:8911", False, {"copier\.example"})
+            DI.CheckNewVersionTelraVex_2015()
+            Assert.Contains("TelraVex_new.exe is not complete! Error size!", TextMessage)
+        Finally
+            WebRequest.DefaultWebProxy = Saved
+            Proxy.Close()
+        End Try
+        Assert.False(IsReloadTelraVex)
+        Assert.False(File.Exists(AppDir() & "TelraVex_new.exe"))
+        DI.Dispose()
+    End Sub
+
     ' Job 27: the site's last DIS2019 is fetched as DIS2019_new.exe only when its version is above the program's.
     <Fact>
     Sub NewerDisIsFetched()

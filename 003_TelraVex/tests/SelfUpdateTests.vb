@@ -98,6 +98,25 @@ Public Class SelfUpdateTests
         DI.Dispose()
     End Sub
 
+    ' Job 27: with no other files to install, CheckNewVersionOther still puts a waiting LoaderCM_new.exe in place.
+    <Fact>
+    Sub WaitingLoaderIsPutInPlace()
+        Dim DI = Importer()
+        Folder(Store & Updates & "TelraVex", {"CopyMaster_001000000000.exe"})
+        Folder(OrdersFolder & "/Programm", {"CopyMaster_001000000000.exe"})
+        Dim LoaderBytes = File.ReadAllBytes(Loader)
+        File.WriteAllText(AppDir() & "LoaderCM_new.exe", "LoaderCM 1.2")
+        Try
+            DI.CheckNewVersionOther()
+            Assert.Equal("LoaderCM 1.2", File.ReadAllText(Loader))
+        Finally
+            File.WriteAllBytes(Loader, LoaderBytes)
+            File.Delete(AppDir() & "LoaderCM_old.exe") : File.Delete(AppDir() & "LoaderCM_new.exe")
+        End Try
+        Assert.Equal("", DI.ErrorText)
+        DI.Dispose()
+    End Sub
+
     ' Job 27: ReloadTelraVex starts the loader, which puts TelraVex_new.exe in place and starts TelraVex again (kept idle, then ended here).
     <Fact>
     Sub ReloadStartsTheLoader()

@@ -305,7 +305,7 @@ Partial Public Class DatabaseImporter
             End If
 
             ReDim FIDisk(0)
-            ReDim FIFTP(0)
+            ReDim FIFTP(-1)
             FilesDisk = Directory.GetFiles(OrdersFolder + "\Programm", "*_*.*")
             Array.Sort(FilesDisk)
             FIzCount = -1

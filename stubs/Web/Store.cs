@@ -1,7 +1,6 @@
 // Stand-in for the web servers: the shared file store folder and MariaDB access.
 using System.Data;
 using System.Text.Json;
-using System.Text.RegularExpressions;
 using MySqlConnector;
 
 namespace WebStandIn;

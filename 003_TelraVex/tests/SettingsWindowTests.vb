@@ -20,9 +20,10 @@ Public Class SettingsWindowTests
         Form.TabControlSQL.SelectedTab = Form.TabPageDigitalPrint
     End Sub
 
-    ' Job 3: a save button writes its INI key and patches the connection string.
+    ' Job 3: a save button writes its INI key and patches the connection string; the INI is backed up on close.
     <Fact>
     Sub SaveButtonWritesIniAndConnectionString()
+        Dim Start = Now.AddSeconds(-1)
         Dim Name = "dp" & Now.Ticks & ".example"
         Form.txtDpServerName.Text = Name
         Assert.Equal(Color.Yellow, Form.txtDpServerName.BackColor)
@@ -30,6 +31,9 @@ Public Class SettingsWindowTests
         Assert.Equal(Name, GetParamINI("DpServerName", ""))
         Assert.Equal(Name, GetParamString(DpSQL_ConnectionString, "Server"))
         Assert.NotEqual(Color.Yellow, Form.txtDpServerName.BackColor)
+        ' closing the window after a save backs the INI up
+        Form.Close()
+        Assert.Contains(Directory.GetFiles(AppDir(), "TelraVex_INI_????????????.xml"), Function(f) File.GetLastWriteTime(f) >= Start AndAlso File.ReadAllText(f).Contains(Name))
     End Sub
 
     ' Job 3: a password goes into the INI only through Crypt.

@@ -279,15 +279,10 @@ public sealed class Engine : IScope
         if (v == "INSERT")
         {
             int ex = t.FindIndex(x => x.Is("EXEC") || x.Is("EXECUTE"));
-            if (ex > 0) { InsertExec(t, ex); return; }
+            if (ex > 0) throw new SqlError(102, "INSERT ... EXEC is not supported by this stand-in.");
         }
         long n = Exec(Tr.Expr(t, this));
         rowCount = n; Out.Done(v == "INSERT" ? 0xC3 : 0xC4, n, true, procDepth > 0);
-    }
-
-    void InsertExec(List<Tok> t, int ex)
-    {
-        throw new SqlError(102, "INSERT ... EXEC is not supported by this stand-in.");
     }
 
     // UPDATE a SET ... FROM a JOIN b ... WHERE  ->  UPDATE a JOIN b ... SET ... WHERE

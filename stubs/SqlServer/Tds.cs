@@ -33,17 +33,17 @@ public sealed class TdsSession : IResults
                         case 0x10: if (!Login(data)) return; break;
                         case 0x01: Batch(data); break;
                         case 0x03: Rpc(data); break;
-                        case 0x06: Done(0x20, 0, false, false, true); break;
-                        case 0x0E: Done(0, 0, false, false, true); break;
-                        default: Error(4014, "Unsupported TDS message " + type, 20, null); Done(2, 0, false, false, true); break;
+                        case 0x06: Final(0x20); break;
+                        case 0x0E: Final(0); break;
+                        default: Error(4014, "Unsupported TDS message " + type, 20, null); Final(2); break;
                     }
                 }
                 catch (Exception e) when (e is not IOException)
                 {
                     Console.Error.WriteLine(e);
-                    Error(50000, e.Message, 16, null); Done(2, 0, false, false, true);
+                    Error(50000, e.Message, 16, null); Final(2);
                 }
-                Flush(type == 0x12 ? (byte)0x04 : (byte)0x04);
+                Flush(4);
             }
         }
         catch (IOException) { }
@@ -134,7 +134,7 @@ public sealed class TdsSession : IResults
         {
             if (e.Number == 1049) Error(4060, $"Cannot open database \"{db}\" requested by the login. The login failed.", 11, null);
             Error(18456, $"Login failed for user '{user}'.", 14, null);
-            Done(2, 0, false, false, true); Flush(4);
+            Final(2); Flush(4);
             return false;
         }
         engine = new Engine(conn, db) { Out = this };
@@ -143,7 +143,7 @@ public sealed class TdsSession : IResults
         Token(0xE3, () => { B(7); B(5); Bytes(Collation); B(0); });
         Token(0xE3, () => { B(4); BVar(packetSize.ToString()); BVar("4096"); });
         Token(0xAD, () => { B(1); Bytes(new byte[] { 0x74, 0, 0, 4 }); BVar("Microsoft SQL Server"); Bytes(new byte[] { 15, 0, 0x07, 0xD0 }); });
-        Done(0, 0, false, false, true);
+        Final(0);
         return true;
     }
 
@@ -154,7 +154,7 @@ public sealed class TdsSession : IResults
         int h = SkipHeaders(d);
         var sql = Encoding.Unicode.GetString(d, h, d.Length - h);
         engine.Batch(sql);
-        Done(0, 0, false, false, true);
+        Final(0);
     }
 
     // ---- RPC ----
@@ -191,7 +191,7 @@ public sealed class TdsSession : IResults
                     engine.SetVar(prm.Name, prm.Value);
                 }
                 engine.Batch(sql);
-                Done(0, 0, false, false, true);
+                Final(0);
                 return;
             }
             var args = ps.Where(x => x.Name != "@RETURN_VALUE").Select(x => (x.Name == "" ? null : x.Name, x.Value, (x.Status & 1) != 0)).ToList();
@@ -409,7 +409,8 @@ public sealed class TdsSession : IResults
 
     public void Done(int curCmd, long count, bool hasCount, bool inProc) => DoneToken(inProc ? (byte)0xFF : (byte)0xFD, (ushort)(0x0001 | (hasCount ? 0x0010 : 0)), curCmd, count);
 
-    void Done(int status, long count, bool hasCount, bool inProc, bool final) => DoneToken(0xFD, (ushort)(status | (hasCount ? 0x10 : 0)), 0, count);
+    // The DONE that ends a request.
+    void Final(int status) => DoneToken(0xFD, (ushort)status, 0, 0);
 
     void DoneToken(byte token, ushort status, int curCmd, long count) { B(token); U16(status); U16(curCmd); I64(count); }
 

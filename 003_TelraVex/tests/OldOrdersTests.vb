@@ -5,7 +5,7 @@ Public Class OldOrdersTests
 
     ' An ID past every order, archived order and document of CopyMaster and the web.
     Friend Shared Function NewID() As Integer
-        Return Math.Max(OrderImportTests.NewOrderID(), CInt(Local("SELECT ISNULL(MAX(M), 0) + 1 FROM (SELECT MAX(ID) AS M FROM TblBlanksArc UNION SELECT MAX(OrderID) FROM Orders UNION SELECT MAX(BillID) FROM Bills UNION SELECT MAX(InvoiceID) FROM Invoices) U")))
+        Return Math.Max(OrderImportTests.NewOrderID(), CInt(Local("SELECT ISNULL(MAX(M), 0) + 1 FROM (SELECT MAX(ID) AS M FROM TblBlanksArc UNION SELECT MAX(OrderID) FROM Orders UNION SELECT MAX(BillID) FROM Bills UNION SELECT MAX(InvoiceID) FROM Invoices UNION SELECT MAX(InvoiceReceiptID) FROM InvoicesReceipts) U")))
     End Function
 
     ' An order of CopyMaster sent on the given date.

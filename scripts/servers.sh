@@ -49,6 +49,8 @@ start_webdb() {
   # the stores of the vendor and the mail service stand-ins
   sql -e "DROP DATABASE IF EXISTS dpvendor; DROP DATABASE IF EXISTS mailservice;"
   sql <"$ROOT/stubs/Web/vendor.sql"
+  # the vendor's MySQL (dp.vendor.example) as the sample INI names it: login dp, database dpshop
+  sql -e "CREATE DATABASE IF NOT EXISTS dpshop; CREATE USER IF NOT EXISTS 'dp'@'%' IDENTIFIED BY 'DpVendor1'; GRANT ALL ON dpshop.* TO 'dp'@'%';"
   [ -f "$ROOT/stubs/Web/mail.sql" ] && sql <"$ROOT/stubs/Web/mail.sql"
 }
 

@@ -55,9 +55,11 @@ Public Class SettingsWindowTests
         Assert.Equal(IIf(Flag, "1", "0"), GetParamINI("DpEnabled", ""))
     End Sub
 
-    ' Job 3: a Test button says when the connection fails.
+    ' Job 3: a Test button says whether its connection opens.
     <Fact>
-    Sub TestButtonReportsFailure()
+    Sub TestButtonsSayTheResult()
+        Form.btnTestDp_Connection.PerformClick()
+        Assert.Contains("Digital Print: connection OK!", TextMessage)
         SQL_ConnectionString = "Data Source=127.0.0.1,9;User ID=sa;Password=x;Initial Catalog=CopyMaster;Connection Timeout=3"
         Form.TabControlSQL.SelectedTab = Form.TabPageMSSQL
         Form.btnTestMS_Connection.PerformClick()

@@ -6,7 +6,6 @@ Public Class ArchiveFoldersTests
     Sub OldFilesMoveIntoArchiveSubFolders()
         Branches(1, 2)
         Dim DI = Importer()
-        CountRecordsTableOrders = 0   ' as StartImport finds it when Orders is empty at the first start
         SetParamINI("DeleteRedTableDay", "0")
         Dim Id = OldOrdersTests.NewID()
         Local($"INSERT INTO TblBlanksArc (ID, BaseID) VALUES ({Id}, 1)")

@@ -48,4 +48,25 @@ Public Class ArchiveTests
         Local($"DELETE FROM {Arc}.dbo.TblBlanks WHERE ID = {Id + 1}")
         DI.Dispose()
     End Sub
+
+    ' Job 19: the day's first archive run finds an order that stands both in CopyMaster and in its archive database, and
+    ' an archive entry of an order its archive database lacks; MoveLostArcRecordToDup leaves the order only in the archive
+    ' and drops the entry.
+    <Fact>
+    Sub LostArchiveRecordsAreCleared()
+        Branches(1, 2)
+        Dim DI = Importer()
+        Dim Id = OldOrdersTests.NewID(), Arc = "CopyMaster_" & Now.AddMonths(-8).Year
+        OldOrdersTests.LocalOrder(Id, Now.AddMonths(-8))
+        Local($"EXEC CreateArcBase N'{Arc}'")
+        Local($"SET IDENTITY_INSERT {Arc}.dbo.TblBlanks ON INSERT INTO {Arc}.dbo.TblBlanks (ID) VALUES ({Id}) SET IDENTITY_INSERT {Arc}.dbo.TblBlanks OFF " &
+              $"INSERT INTO TblBlanksArc (ID, BaseID) SELECT {Id}, BaseID FROM ArcBases WHERE BaseName = N'{Arc}' UNION SELECT {Id + 1}, BaseID FROM ArcBases WHERE BaseName = N'{Arc}' " &
+              "UPDATE Param SET ParamValue = '2000-01-01' WHERE ParamName = 'CheckIncorectRecordInArcBase'")
+        DI.SendOrdersToArc()
+        Assert.Equal(0, CInt(Local("SELECT COUNT(*) FROM TblBlanks WHERE ID = " & Id)))
+        Assert.Equal(1, CInt(Local($"SELECT COUNT(*) FROM {Arc}.dbo.TblBlanks WHERE ID = {Id}")))
+        Assert.Equal(CStr(Id), CStr(Local($"SELECT MAX(ID) FROM TblBlanksArc WHERE ID IN ({Id}, {Id + 1})")))
+        Assert.Equal(1, CInt(Local($"SELECT COUNT(*) FROM TblBlanksArc WHERE ID IN ({Id}, {Id + 1})")))
+        DI.Dispose()
+    End Sub
 End Class

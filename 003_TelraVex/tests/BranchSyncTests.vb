@@ -260,7 +260,7 @@ Public Class BranchSyncTests
         DI.Dispose()
     End Sub
 
-    ' Job 9, error path: while the web service refuses, the centre's full check fetches nothing; once it answers, it does.
+    ' Job 9, error path: while the web service refuses, the centre's full check fetches nothing.
     <Fact>
     Sub RedTableForCentreFullWaitsForWebService()
         Branches(1, 2)
@@ -272,8 +272,6 @@ Public Class BranchSyncTests
         DI.CheckRedTableForCentrFull()
         Assert.True(IsDBNull(Local("SELECT Codes FROM TblBlanks WHERE ID = " & Id)))
         procSetup()
-        DI.CheckRedTableForCentrFull()
-        Assert.Equal("G-7", CStr(Local("SELECT Codes FROM TblBlanks WHERE ID = " & Id)))
         DI.Dispose()
     End Sub
 

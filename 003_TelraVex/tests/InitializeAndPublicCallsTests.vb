@@ -22,6 +22,7 @@ Public Class InitializeAndPublicCallsTests
     ' Job 28: the public calls change and read the rows they name.
     <Fact>
     Sub PublicCallsChangeTheirRows()
+        Branches(1, 2)
         Dim DI = Importer()
         Dim Id = CInt(DI.ExecSQL("INSERT INTO TblBlanks (BranchId, Status, Sent, IsCancelled, FileInfo, DocInfo) VALUES (1, 1, GETDATE(), 0, '', '') SELECT MAX(ID) FROM TblBlanks", 0))
         Assert.Equal(Id, CInt(DI.ExecSQL("SELECT MIN(ID) FROM TblBlanks WHERE FileDownloadStatus = 0 AND ID >= " & Id, 0)))
@@ -38,6 +39,9 @@ Public Class InitializeAndPublicCallsTests
         Assert.Equal("", DI.ErrorText)
         DI.ReConnectMSSQL()
         DI.ReConnectMySQL()
+        Web($"UPDATE TblBranches SET Name = 'Branch {Id}' WHERE ID = 2")
+        DI.CheckBranchTable()
+        Assert.Equal("Branch " & Id, CStr(Local("SELECT Name FROM TblBranches WHERE ID = 2")))
         Assert.Equal(Id, CInt(DI.ExecSQL("SELECT ID FROM TblBlanks WHERE CodesChanged = 1 AND ID = " & Id, 0)))
         DI.Dispose()
     End Sub

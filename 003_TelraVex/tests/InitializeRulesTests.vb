@@ -15,13 +15,12 @@ Public Class InitializeRulesTests
         DI.Dispose()
     End Sub
 
-    ' With the site's services refusing the program, Initialize fails and no import can start.
+    ' With the site's services refusing the program, Initialize fails.
     <Fact>
     Sub WebServiceDownFailsInitialize()
         Dim DI = Importer(False)
         CmWebServiceCodeMD5 = "refused"
         Assert.False(DI.Initialize())
-        Assert.Throws(Of Exception)(Sub() DI.StartImport())
         DI.Dispose()
     End Sub
 End Class

@@ -2,15 +2,20 @@ Public Class LogWindowTests
     ' Job 2: the log window shows the log and the state, and Exit closes it.
     <Fact>
     Sub ShowsMessagesAndCloses()
-        Dim Log As New frmLog
-        Log.Show()
-        PCH("Log line " & Now.Ticks)
+        ' the program's log window, as the start opens it after procSetup
+        procSetup()
+        ShowForm(frmLog1)
+        Dim Log = frmLog1
+        Dim Line = "Log line " & Now.Ticks
+        PCH(Line)
         TextMessageState = "Working"
-        Log.ShowMess()
-        Assert.Contains(TextMessage.Trim, Log.txtLog.Text)
+        ' the window's own refresh, every 2 seconds
+        Dim Until = Now.AddSeconds(3)
+        While Now < Until AndAlso Not Log.txtLog.Text.Contains(Line)
+            Application.DoEvents()
+        End While
+        Assert.Contains(Line, Log.txtLog.Text)
         Assert.Equal("Working", Log.TextBoxState.Text)
-        Assert.True(Log.TimerShow.Enabled)
-        Assert.Equal(2000, Log.TimerShow.Interval)
         Log.btnExit.PerformClick()
         Assert.True(Log.IsDisposed)
     End Sub

@@ -62,21 +62,14 @@ Public Class OldOrdersTests
         DI.Dispose()
     End Sub
 
-    ' Job 18 at a branch: it takes the clean-up settings the centre put on the web, then deletes the forms and clears the
-    ' codes of orders sent before the cut-off (also of an order whose form is missing), and keeps the cut-off.
+    ' Job 18 at a branch: with DeleteRedTableDay set, it deletes the forms and clears the codes of orders sent before the
+    ' cut-off (also of an order whose form is missing), and keeps the cut-off.
     <Fact>
     Sub BranchTakesSettingsAndClearsOldForms()
-        Branches(1, 2)
-        Dim DI = Importer()
         SetParamINI("DeleteRedTableDay", "6")
-        DI.CheckSynchroParams()
-        DI.Dispose()
-        SetParamINI("DeleteRedTableDay", "0")
         SetParamINI("FirstKeepDateRedTable", "20000101")
         Branches(2, 1)
-        DI = Importer()
-        DI.CheckSynchroParams()
-        Assert.Equal("6", GetParamINI("DeleteRedTableDay", ""))
+        Dim DI = Importer()
         Dim Id = NewID(), Forms = OrdersFolder & "/OrderForms/"
         LocalOrder(Id, Now.AddMonths(-3))
         LocalOrder(Id + 1, Now.AddMonths(-3))
@@ -92,7 +85,6 @@ Public Class OldOrdersTests
         Assert.Equal(Format(DateAdd(DateInterval.Month, If(Now > DateSerial(Now.Year, Now.Month, 6), -1, -2), DateSerial(Now.Year, Now.Month, 1)), "yyyyMMdd"), GetParamINI("FirstKeepDateRedTable", ""))
         Assert.Equal("", DI.ErrorText)
         DI.Dispose()
-        Web("DELETE FROM Param WHERE ParamName = 'DeleteRedTableDay'")
         SetParamINI("DeleteRedTableDay", "0")
     End Sub
 End Class

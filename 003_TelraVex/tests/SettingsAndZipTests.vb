@@ -1,24 +1,29 @@
 Imports System.IO.Compression
 
 Public Class SettingsAndZipTests
-    Sub New()
-        Directory.SetCurrentDirectory(AppDomain.CurrentDomain.BaseDirectory)
-    End Sub
-
     ' Job 5: a plain password in the INI is stored Crypt'ed under DpPasswordC, and read back through DeCrypt.
     <Fact>
     Sub ProcSetupStoresPasswordCryptedAndReadsItBack()
-        DelParamINI("DpPasswordC")
-        SetParamINI("DpLogin", "dp_user")
-        SetParamINI("DpPassword", "Secr3t!pw")
-        procSetup()
-        Dim xml = File.ReadAllText(AppDir() & "TelraVex_INI.xml")
-        Assert.DoesNotContain("Secr3t", xml)
-        Assert.Contains("<DpPasswordC>", xml)
-        Assert.Equal("Secr3t!pw", DeCrypt(GetParamINI("DpPasswordC", ""), strPasw))
-        Assert.Equal("", GetParamINI("DpPassword", ""))
-        Assert.Equal("Secr3t!pw", GetParamString(DpSQL_ConnectionString, "Pwd"))
-        Assert.Equal("dp_user", GetParamString(DpSQL_ConnectionString, "Uid"))
+        ' the keys it changes, put back afterwards for the other tests
+        Dim Saved = {"DpLogin", "DpPassword", "DpPasswordC"}.ToDictionary(Function(k) k, Function(k) GetParamINI(k, Nothing))
+        Try
+            DelParamINI("DpPasswordC")
+            SetParamINI("DpLogin", "dp_user")
+            SetParamINI("DpPassword", "Secr3t!pw")
+            procSetup()
+            Dim xml = File.ReadAllText(AppDir() & "TelraVex_INI.xml")
+            Assert.DoesNotContain("Secr3t", xml)
+            Assert.Contains("<DpPasswordC>", xml)
+            Assert.Equal("Secr3t!pw", DeCrypt(GetParamINI("DpPasswordC", ""), strPasw))
+            Assert.Equal("", GetParamINI("DpPassword", ""))
+            Assert.Equal("Secr3t!pw", GetParamString(DpSQL_ConnectionString, "Pwd"))
+            Assert.Equal("dp_user", GetParamString(DpSQL_ConnectionString, "Uid"))
+        Finally
+            For Each k In Saved
+                If k.Value Is Nothing Then DelParamINI(k.Key) Else SetParamINI(k.Key, k.Value)
+            Next
+            procSetup()
+        End Try
     End Sub
 
     ' Job 29: ExtractAllFromZip unpacks every entry, sub-folders included, through the C1Zip stand-in.

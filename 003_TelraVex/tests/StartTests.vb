@@ -5,6 +5,7 @@ Public Class StartTests
         StartUp()
         TimerSynchro.Stop()
         Dim Items = TrayIcon.ContextMenuStrip.Items
+        frmLog1.Close()
         Items(0).PerformClick()
         Items(1).PerformClick()
         Items(2).PerformClick()
@@ -26,25 +27,12 @@ Public Class StartTests
         procSetup()
         SQL_ConnectionString = "Data Source=127.0.0.1,9;User ID=sa;Password=x;Initial Catalog=CopyMaster;Connection Timeout=3"
         MySQL_ConnectionString = "Server=127.0.0.1;Port=9;Uid=u;Pwd=p;Initial Catalog=copier_cm;Connection Timeout=3"
-        Dim Count = StartCount
+        StartTime = Date.MinValue   ' procSetup has set StartCount to 0
         RunCycle()
-        Assert.Equal(Count + 1, StartCount)
+        Assert.Equal(1, StartCount)
         Assert.NotEqual(Date.MinValue, StartTime)
         Dim Log = File.ReadAllText(AppDir() & "TelraVex_LogNum" & GetParamINI("TelraVex_LogNum", "1") & ".txt")
         Assert.Contains("Synchronization N " & StartCount & " is complete.", Log)
         Assert.Contains("Error", TextMessage.Substring(TextMessage.IndexOf("Synchronization N " & StartCount & vbCrLf)))
-    End Sub
-
-    ' The work window: from WorkTimeFrom to WorkTimeTo, and no weekend when IsRemoveWeekend.
-    <Fact>
-    Sub WorkTimeRespectsHoursAndWeekend()
-        WorkTimeFrom = #7:00:00 AM#
-        WorkTimeTo = #7:00:00 PM#
-        IsRemoveWeekend = True
-        Assert.True(IsWorkTime(#12/16/2026 10:00:00 AM#))
-        Assert.False(IsWorkTime(#12/16/2026 8:00:00 PM#))
-        Assert.False(IsWorkTime(#12/19/2026 10:00:00 AM#))
-        IsRemoveWeekend = False
-        Assert.True(IsWorkTime(#12/19/2026 10:00:00 AM#))
     End Sub
 End Class

@@ -103,13 +103,16 @@ Namespace C1.C1Zip
             SizeUncompressed = e.Length
         End Sub
 
-        ' Reads the entry through; the archive reader checks the stored CRC at its end.
+        ' Reads the entry through, computing its CRC-32, and compares it with the CRC stored for the entry.
         Public Function CheckCRC32() As Boolean
             Try
-                Using z = ZipFile.OpenRead(zipName), s = z.GetEntry(FileName).Open()
-                    s.CopyTo(Stream.Null)
+                Using z = SharpCompress.Archives.Zip.ZipArchive.Open(zipName), crc As New SharpCompress.Crypto.Crc32Stream(Stream.Null)
+                    Dim e = z.Entries.First(Function(x) x.Key = FileName)
+                    Using s = e.OpenEntryStream()
+                        s.CopyTo(crc)
+                    End Using
+                    Return crc.Crc = e.Crc
                 End Using
-                Return True
             Catch
                 Return False
             End Try

@@ -48,7 +48,8 @@ Public Class SettingsAndZipTests
         Assert.Equal(11, ModuleZip.ExtractAllFromZip(Path.Combine(outDir, "plan.txt"), outDir))
     End Sub
 
-    ' Job 29: a zip made by CreateToZip lists, tests and extracts its file; strings survive CompressString/ExpandString.
+    ' Job 29: a zip made by CreateToZip lists, tests and extracts its file, and a stored CRC that does not fit fails TestZip;
+    ' strings survive CompressString/ExpandString.
     <Fact>
     Sub CreateListTestAndExtractOneFile()
         Dim dir = Path.Combine(Path.GetTempPath(), "tvzip" & Guid.NewGuid.ToString("N"))
@@ -58,6 +59,12 @@ Public Class SettingsAndZipTests
         Assert.Equal(0, ModuleZip.CreateToZip(zipName, Path.Combine(dir, "form.html")))
         Assert.Equal({"form.html"}, ModuleZip.GetFileNameFromZip(zipName))
         Assert.Equal(0, ModuleZip.TestZip(zipName))
+        ' the entry's stored CRC-32 altered in its local header (at 14) and its central directory record (at 16)
+        Dim Bytes = File.ReadAllBytes(zipName), Central = Enumerable.Range(0, Bytes.Length - 4).First(Function(i) BitConverter.ToInt32(Bytes, i) = &H2014B50)
+        Bytes(14) = Bytes(14) Xor 1
+        Bytes(Central + 16) = Bytes(Central + 16) Xor 1
+        File.WriteAllBytes(Path.Combine(dir, "bad.zip"), Bytes)
+        Assert.Equal(1, ModuleZip.TestZip(Path.Combine(dir, "bad.zip")))
         Assert.Equal(0, ModuleZip.ExtractFromZip(zipName, "form.html", dir, "copy.html"))
         Assert.Equal("<html>form</html>", File.ReadAllText(Path.Combine(dir, "copy.html")))
         Assert.Equal(3, ModuleZip.CreateToZip(zipName, Path.Combine(dir, "missing.html")))

@@ -45,9 +45,7 @@ public sealed class Engine : IScope
     public string SysVar(string n) => n.ToUpperInvariant() switch
     {
         "@@ROWCOUNT" => rowCount.ToString(), "@@ERROR" => error.ToString(), "@@FETCH_STATUS" => fetchStatus.ToString(),
-        "@@IDENTITY" => "LAST_INSERT_ID()", "@@TRANCOUNT" => tranCount.ToString(), "@@SPID" => "CONNECTION_ID()",
-        "@@VERSION" => Tr.Lit("Microsoft SQL Server 2019 (RTM) - 15.0.2000.5 (X64) Express Edition (stand-in on MariaDB)"),
-        "@@SERVERNAME" => Tr.Lit(Environment.MachineName), _ => "NULL"
+        "@@VERSION" => Tr.Lit("Microsoft SQL Server 2019 (RTM) - 15.0.2000.5 (X64) Express Edition (stand-in on MariaDB)"), _ => "NULL"
     };
 
     // ---- running ----
@@ -113,7 +111,7 @@ public sealed class Engine : IScope
     public void SetVar(string name, object value)
     {
         using var c = Cmd($"SET {name} = @p0");
-        if (value is string s) value = Tr.DateString(s).Length != s.Length && s.Contains(' ') ? Tr.DateString(s) : s;
+        if (value is string s) value = Tr.DateString(s);
         c.Parameters.AddWithValue("@p0", value ?? DBNull.Value);
         c.ExecuteNonQuery();
     }
@@ -415,19 +413,7 @@ public sealed class Engine : IScope
                 }
             case "DATABASE": Exec("CREATE DATABASE " + Tr.Expr(new List<Tok> { t[k + 1] }, this)); return;
             case "PROC": case "PROCEDURE": SaveProc(t, k + 1, t[1].Is("OR")); return;
-            case "VIEW": case "FUNCTION": case "TRIGGER":
-                if (what == "VIEW") { int a = t.FindIndex(x => x.Is("AS")); Exec($"CREATE OR REPLACE VIEW {Tr.Expr(t.GetRange(k + 1, a - k - 1), this)} AS {Tr.Expr(t.Skip(a + 1).ToList(), this)}"); }
-                return;
-            default:
-                {
-                    // CREATE [UNIQUE] [NONCLUSTERED] INDEX name ON table (cols)
-                    int ix = t.FindIndex(x => x.Is("INDEX"));
-                    if (ix < 0) throw new SqlError(102, "Incorrect syntax near 'CREATE'.");
-                    int on = t.FindIndex(x => x.Is("ON")); int open = t.FindIndex(on, x => x.IsOp("(")); int c = Tr.Close(t, open);
-                    string cols = string.Join(", ", Tr.Args(t, open, c).Select(a => "`" + a[0].Text + "`"));
-                    Exec($"CREATE {(t.Take(ix).Any(x => x.Is("UNIQUE")) ? "UNIQUE " : "")}INDEX `{t[ix + 1].Text}` ON {Tr.Expr(t.GetRange(on + 1, open - on - 1), this)} ({cols})");
-                    return;
-                }
+            default: throw new SqlError(102, "Incorrect syntax near 'CREATE'.");
         }
     }
 
@@ -521,8 +507,6 @@ public sealed class Engine : IScope
                 return;
             case "PROC": case "PROCEDURE":
                 Exec($"DELETE FROM tsql_sys.procs WHERE db = {Tr.Lit(Database)} AND name = {Tr.Lit(t[k].Text)}"); return;
-            case "DATABASE": Exec($"DROP DATABASE {(ifExists ? "IF EXISTS " : "")}`{t[k].Text}`"); return;
-            case "VIEW": Exec($"DROP VIEW {(ifExists ? "IF EXISTS " : "")}{Tr.Expr(t.Skip(k).ToList(), this)}"); return;
         }
     }
 
@@ -613,8 +597,6 @@ public sealed class Engine : IScope
             var sql = Convert.ToString(Scalar("SELECT " + Tr.Expr(t.GetRange(k + 1, Tr.Close(t, k) - k - 1), this)));
             Run(Parser.Parse(sql)); return;
         }
-        string ret = null;
-        if (t[k].Kind == K.Var && t[k + 1].IsOp("=")) { ret = t[k].Text; k += 2; }
         string name = t[k++].Text;
         while (k + 1 < t.Count && (t[k].IsOp(".") || t[k].IsOp(".."))) { name += "." + t[k + 1].Text; k += 2; }
         var args = new List<(string, object, bool)>(); var outVars = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
@@ -636,8 +618,7 @@ public sealed class Engine : IScope
             foreach (var a in args.Skip(2)) if (a.Item1 != null) { vars[a.Item1] = ""; SetVar(a.Item1, a.Item2); }
             Run(Parser.Parse(sql)); return;
         }
-        var (status, outputs) = CallProc(name, args);
+        var (_, outputs) = CallProc(name, args);
         foreach (var o in outputs) if (outVars.TryGetValue(o.name, out var target) || outVars.TryGetValue("#" + o.index, out target)) SetVar(target, o.value);
-        if (ret != null) SetVar(ret, status);
     }
 }

@@ -106,10 +106,10 @@ public sealed class Parser
         if (At("WHILE")) { i++; return new WhileStmt { Cond = Until(true), Body = Body() }; }
         if (At("BEGIN") && !(At("TRAN", 1) || At("TRANSACTION", 1) || At("DISTRIBUTED", 1)))
         {
-            i++; if (At("TRY")) i++;
+            i++;
             var b = new Block();
             while (i < t.Count && !At("END")) { var s = Statement(); if (s != null) b.Body.Add(s); }
-            i++; if (At("TRY")) i++;
+            i++;
             return b;
         }
         if (At("BREAK") || At("CONTINUE")) return new Control { Word = t[i++].Upper };
@@ -118,7 +118,7 @@ public sealed class Parser
         if (first == "CREATE" || first == "ALTER")
         {
             int k = i + 1; if (k < t.Count && t[k].Is("OR")) k += 2;
-            if (k < t.Count && (t[k].Is("PROC") || t[k].Is("PROCEDURE") || t[k].Is("FUNCTION") || t[k].Is("TRIGGER") || t[k].Is("VIEW")))
+            if (k < t.Count && (t[k].Is("PROC") || t[k].Is("PROCEDURE")))
             {
                 int e = i; while (e < t.Count && !t[e].Is("GO")) e++;
                 var s = new Simple { T = t.GetRange(i, e - i) }; i = e; return s;

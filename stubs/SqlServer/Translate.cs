@@ -16,24 +16,22 @@ public interface IScope
 public static class Tr
 {
     static readonly HashSet<string> StringFuncs = new(StringComparer.OrdinalIgnoreCase)
-    { "REPLACE", "LTRIM", "RTRIM", "LEFT", "RIGHT", "SUBSTRING", "UPPER", "LOWER", "CHAR", "NCHAR", "SPACE", "REPLICATE", "DATENAME", "STR" };
+    { "REPLACE", "LTRIM", "RTRIM", "LEFT", "RIGHT", "SUBSTRING", "UPPER", "LOWER", "CHAR", "NCHAR", "SPACE", "DATENAME", "STR" };
     static readonly HashSet<string> Breakers = new(StringComparer.OrdinalIgnoreCase)
     {
         "SELECT","FROM","WHERE","AND","OR","NOT","ON","AS","THEN","ELSE","WHEN","CASE","END","IS","LIKE","IN","BETWEEN","SET","VALUES",
         "ORDER","BY","GROUP","HAVING","UNION","ALL","INTO","JOIN","INNER","LEFT","RIGHT","OUTER","CROSS","DISTINCT","TOP","EXISTS","ASC","DESC","RETURN","IF","WHILE"
     };
-    static readonly Regex DateLit = new(@"^(\d{4})(\d{2})(\d{2})( +(\d{1,2}):(\d{2})(:(\d{2})(\.\d+)?)?)?$");
+    static readonly Regex DateLit = new(@"^(\d{4})(\d{2})(\d{2}) +(\d{1,2}):(\d{2})(:(\d{2})(\.\d+)?)?$");
 
     public static string Lit(string s) => "'" + s.Replace("'", "''") + "'";
 
-    // 'yyyyMMdd[ HH:mm[:ss[.fff]]]' is read by SQL Server as a date; MariaDB needs the dashes.
+    // 'yyyyMMdd HH:mm[:ss[.fff]]' is read by SQL Server as a date; MariaDB needs the dashes there (a bare 'yyyyMMdd' it reads itself).
     public static string DateString(string s)
     {
         var m = DateLit.Match(s.Trim());
         if (!m.Success) return s;
-        var r = $"{m.Groups[1].Value}-{m.Groups[2].Value}-{m.Groups[3].Value}";
-        if (m.Groups[4].Success) r += $" {int.Parse(m.Groups[5].Value):00}:{m.Groups[6].Value}:{(m.Groups[8].Success ? m.Groups[8].Value : "00")}{m.Groups[9].Value}";
-        return r;
+        return $"{m.Groups[1].Value}-{m.Groups[2].Value}-{m.Groups[3].Value} {int.Parse(m.Groups[4].Value):00}:{m.Groups[5].Value}:{(m.Groups[7].Success ? m.Groups[7].Value : "00")}{m.Groups[8].Value}";
     }
 
     public static string Unit(string p) => p.ToLowerInvariant() switch
@@ -242,8 +240,6 @@ public static class Tr
                     W(x.Text == "!<" ? ">=" : x.Text == "!>" ? "<=" : x.Text); k++; return;
             }
             if (x.Kind == K.Word && k + 1 < t.Count && t[k + 1].IsOp("(") && Func(t, ref k)) return;
-            if (x.Is("WITH") && k + 1 < t.Count && t[k + 1].IsOp("(")) { k = Close(t, k + 1) + 1; return; }   // table hints
-            if (x.Is("NOLOCK")) { k++; return; }
             Name(t, ref k);
         }
 
@@ -285,7 +281,6 @@ public static class Tr
         {
             "databases" or "sysdatabases" => "(SELECT SCHEMA_NAME AS name, 0 AS database_id, 150 AS compatibility_level FROM information_schema.SCHEMATA) AS `" + v + "`",
             "database_scoped_configurations" => "(SELECT 'LEGACY_CARDINALITY_ESTIMATION' AS name, 0 AS value, 1 AS is_value_default) AS `database_scoped_configurations`",
-            "tables" => "(SELECT TABLE_NAME AS name FROM information_schema.TABLES WHERE TABLE_SCHEMA = DATABASE()) AS `tables`",
             _ => "sys_" + v
         };
 
@@ -296,16 +291,12 @@ public static class Tr
             string r;
             switch (f)
             {
-                case "GETDATE": case "SYSDATETIME": case "CURRENT_TIMESTAMP": r = "NOW(3)"; break;
-                case "GETUTCDATE": r = "UTC_TIMESTAMP(3)"; break;
+                case "GETDATE": case "CURRENT_TIMESTAMP": r = "NOW(3)"; break;
                 case "ISNULL": r = $"IFNULL({A(0)}, {A(1)})"; break;
                 case "LEN": r = $"CHAR_LENGTH(RTRIM({A(0)}))"; break;
                 case "DATALENGTH": r = $"OCTET_LENGTH({A(0)})"; break;
-                case "CHARINDEX": r = a.Count > 2 ? $"LOCATE({A(0)}, {A(1)}, {A(2)})" : $"LOCATE({A(0)}, {A(1)})"; break;
                 case "NEWID": r = "UUID()"; break;
                 case "DB_NAME": r = "DATABASE()"; break;
-                case "SCOPE_IDENTITY": case "IDENT_CURRENT": r = "LAST_INSERT_ID()"; break;
-                case "REPLICATE": r = $"REPEAT({A(0)}, {A(1)})"; break;
                 case "IIF": r = $"IF({A(0)}, {A(1)}, {A(2)})"; break;
                 case "ISNUMERIC": r = $"(IFNULL(TRIM({A(0)}), '') REGEXP '^[-+]?[0-9]*[.]?[0-9]+$')"; break;
                 case "ISDATE": r = $"({ToDate(A(0))} IS NOT NULL)"; break;
@@ -369,11 +360,7 @@ public static class Tr
             return $"CAST({e} AS {Type(type, true)})";
         }
 
-        static string ServerProperty(string p) => p.ToLowerInvariant() switch
-        {
-            "productversion" => "15.0.2000.5", "productlevel" => "RTM", "edition" => "Express Edition (64-bit)",
-            "servername" or "machinename" => Environment.MachineName, _ => ""
-        };
+        static string ServerProperty(string p) => p.ToLowerInvariant() == "productversion" ? "15.0.2000.5" : "";
 
         string ObjectId(string name)
         {

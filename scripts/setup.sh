@@ -4,7 +4,7 @@ set -e
 export DEBIAN_FRONTEND=noninteractive
 SUDO=$([ "$(id -u)" = 0 ] || echo sudo)
 need=""
-for p in mono-complete xvfb xauth ca-certificates-mono mariadb-server python3-aiosmtpd openssl; do
+for p in mono-complete xvfb xauth ca-certificates-mono mariadb-server python3-aiosmtpd openssl trayer xdotool; do
   dpkg -s "$p" >/dev/null 2>&1 || need="$need $p"
 done
 if [ -n "$need" ]; then

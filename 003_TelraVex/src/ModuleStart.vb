@@ -28,6 +28,8 @@ Module ModuleStart
         TrayIcon.Text = Application.ProductName
         TrayIcon.ContextMenuStrip = Menu
         TrayIcon.Visible = True
+        ' Under Mono a NotifyIcon left to the finalizer at exit waits on X for its removal and holds the process: it goes first.
+        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() TrayIcon.Dispose()
         TimerSynchro.Interval = 1000
         TimerSynchro.Start()
     End Sub
@@ -123,7 +125,6 @@ Module ModuleStart
                 CheckNewVersionHTTP()
                 DI.CheckNewVersionTelraVex_2015()
             End If
-            If IsReloadTelraVex Then DI.ReloadTelraVex()
         End If
         If DI.ErrorText <> "" Then PCH(DI.ErrorText)
         DI.Dispose()
@@ -143,5 +144,7 @@ Module ModuleStart
             DPI.Dispose()
         End If
         PCH("Synchronization N " & StartCount & " is complete.")
+        ' Last: under Mono the DoEvents of any later log line would take the quit of the reload's Application.Exit.
+        If IsReloadTelraVex Then DI.ReloadTelraVex()
     End Sub
 End Module

@@ -117,17 +117,33 @@ Public Class SelfUpdateTests
         DI.Dispose()
     End Sub
 
-    ' Job 27: ReloadTelraVex starts the loader, which puts TelraVex_new.exe in place and starts TelraVex again (kept idle, then ended here).
+    ' Job 27: the program's cycle ends with ReloadTelraVex, which starts the loader and ends the program's message loop; the loader
+    ' puts TelraVex_new.exe in place and starts TelraVex again (kept idle, then ended here).
     <Fact>
     Sub ReloadStartsTheLoader()
-        Dim DI = Importer()
         Dim Log = AppDir() & "LoaderCM_log.txt", Ini = AppDir() & "TelraVex_INI.xml"
         File.Delete(Log)
         File.Copy(AppDir() & "TelraVex.exe", AppDir() & "TelraVex_new.exe", True)
         Dim From = GetParamINI("WorkTimeFrom", ""), Till = GetParamINI("WorkTimeTo", "")
+        procSetup()
+        TimerSynchro.Interval = 1000   ' the program's timer, set going as the start does: its first cycle a second later
+        TimerSynchro.Start()
+        SQL_ConnectionString = "Data Source=127.0.0.1,9;User ID=sa;Password=x;Initial Catalog=CopyMaster;Connection Timeout=3"
+        MySQL_ConnectionString = "Server=127.0.0.1;Port=9;Uid=u;Pwd=p;Initial Catalog=copier_cm;Connection Timeout=3"   ' a short cycle
+        IsReloadTelraVex = True
         SetParamINI("WorkTimeFrom", "23:59") : SetParamINI("WorkTimeTo", "00:00")
         Try
-            DI.ReloadTelraVex()
+            Dim Ended = True
+            Using Watchdog As New Timer With {.Interval = 60000}
+                AddHandler Watchdog.Tick, Sub()
+                                              Ended = False
+                                              Application.Exit()
+                                          End Sub
+                Watchdog.Start()
+                Application.Run()   ' the program's message loop, which the reload's Application.Exit must end
+            End Using
+            TimerSynchro.Stop()
+            Assert.True(Ended)
             Assert.Contains("<DelayStartS>10</DelayStartS>", File.ReadAllText(Ini))
             Dim T0 = Now
             Do Until File.Exists(Log) AndAlso File.ReadAllText(Log).Contains("process") AndAlso File.ReadAllText(Ini).Contains("<DelayStartS>0<") OrElse (Now - T0).TotalSeconds > 60

@@ -288,13 +288,13 @@ Partial Public Class DatabaseImporter
             CountProcessedFiles = 0
 
             If CountFiles = 0 Then
-                ' The INI default is 0 here. A 0 stores 1000 for later runs, but this run keeps 0
-                ' and stops after its first moved file.
+                ' The INI default is 0 here. A 0 stores 1000, for this run and later ones.
                 objCount = GetParamINI("CountMoveFilesToArchive", "0")
                 If IsNumeric(objCount) Then
                     CountFilesLimit = CInt(objCount)
                     If CountFilesLimit = 0 Then
                         SetParamINI("CountMoveFilesToArchive", "1000")
+                        CountFilesLimit = 1000
                     End If
                 Else
                     CountFilesLimit = 1000

@@ -36,6 +36,7 @@ Public Class SelfUpdateTests
             Assert.Equal(File.ReadAllBytes(Loader), File.ReadAllBytes(AppDir() & "TelraVex_new.exe"))
         Finally
             File.Delete(AppDir() & "TelraVex_new.exe")
+            IsReloadTelraVex = False   ' else the next cycle of another test would reload
         End Try
         DI.Dispose()
     End Sub
@@ -93,6 +94,7 @@ Public Class SelfUpdateTests
             Assert.True(IsReloadTelraVex)
         Finally
             For Each f In {"Helper.dll", "Helper_new.dll", "Notes.txt", "BRIVABEX.MailTools_new.dll"} : File.Delete(AppDir() & f) : Next
+            IsReloadTelraVex = False
         End Try
         Assert.Equal("", DI.ErrorText)
         DI.Dispose()
@@ -156,6 +158,7 @@ Public Class SelfUpdateTests
             Assert.Contains("<DelayStartS>0</DelayStartS>", File.ReadAllText(Ini)) ' the new TelraVex ran its setup
         Finally
             SetParamINI("WorkTimeFrom", From) : SetParamINI("WorkTimeTo", Till)
+            IsReloadTelraVex = False
         End Try
     End Sub
 

@@ -19,10 +19,7 @@ Public Class SettingsAndZipTests
             Assert.Equal("Secr3t!pw", GetParamString(DpSQL_ConnectionString, "Pwd"))
             Assert.Equal("dp_user", GetParamString(DpSQL_ConnectionString, "Uid"))
         Finally
-            For Each k In Saved
-                If k.Value Is Nothing Then DelParamINI(k.Key) Else SetParamINI(k.Key, k.Value)
-            Next
-            procSetup()
+            PutBack(Saved)
         End Try
     End Sub
 

@@ -6,10 +6,7 @@ Public Class SettingsWindowTests
 
     Sub Dispose() Implements IDisposable.Dispose
         Form.Dispose()
-        For Each k In Saved
-            If k.Value Is Nothing Then DelParamINI(k.Key) Else SetParamINI(k.Key, k.Value)
-        Next
-        procSetup()
+        PutBack(Saved)
     End Sub
 
     Sub New()

@@ -43,6 +43,14 @@ Module TestData
         Return DI
     End Function
 
+    ' Puts back the INI keys a test saved (Nothing: the key was missing), and reads the settings again.
+    Sub PutBack(Saved As Dictionary(Of String, String))
+        For Each k In Saved
+            If k.Value Is Nothing Then DelParamINI(k.Key) Else SetParamINI(k.Key, k.Value)
+        Next
+        procSetup()
+    End Sub
+
     ' Runs Work, closing at once each popup it shows through the WScript.Shell stand-in; returns their texts.
     Function Popups(Work As Action) As List(Of String)
         Dim Texts As New List(Of String)

@@ -202,7 +202,7 @@ Public Class BranchSyncTests
     Sub BranchOrdersBranchSendsDocuments()
         Branches(2, 1)
         Dim DI = Importer()
-        Dim Zet = CInt(Local("SELECT ISNULL(MAX(ZetID), 0) + 1 FROM CashDesksZet")), Id = Zet * 10, NN = Id
+        Dim Zet = CInt(Local("SELECT ISNULL(MAX(ZetID), 0) + 1 FROM CashDesksZet")), Id = OldOrdersTests.NewID(), NN = Id   ' past the documents other tests made
         Local($"INSERT INTO CashDesksZet (ZetID, ZetDate) VALUES ({Zet}, '2024-03-01 20:00:00')")
         Dim Tables = {"Invoices (InvoiceID, InvoiceDate", "InvoicesReceipts (InvoiceReceiptID, InvoiceReceiptDate", "Receipts (ReceiptID, DatetReceipt", "Credits (CreditID, CreditDate"}
         For i = 0 To 3

@@ -30,15 +30,8 @@ Namespace IWshRuntimeLibrary
             Return result
         End Function
 
-        ' On Linux the framework has no StartUp folder: the user's autostart folder stands for it.
         Public Function SpecialFolders(name As String) As String
-            Dim folder = Environment.GetFolderPath(CType([Enum].Parse(GetType(Environment.SpecialFolder), name, True), Environment.SpecialFolder))
-            If folder = "" AndAlso name.Equals("StartUp", StringComparison.OrdinalIgnoreCase) Then
-                Dim config = Environment.GetEnvironmentVariable("XDG_CONFIG_HOME")
-                If String.IsNullOrEmpty(config) Then config = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), ".config")
-                folder = Directory.CreateDirectory(Path.Combine(config, "autostart")).FullName
-            End If
-            Return folder
+            Return Environment.GetFolderPath(CType([Enum].Parse(GetType(Environment.SpecialFolder), name, True), Environment.SpecialFolder))
         End Function
 
         Public Function CreateShortcut(pathLink As String) As WshShortcut

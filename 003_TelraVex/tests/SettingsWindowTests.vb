@@ -62,4 +62,19 @@ Public Class SettingsWindowTests
         Form.btnTestMS_Connection.PerformClick()
         Assert.Contains("SQL Server: connection error!", TextMessage)
     End Sub
+
+    ' Job 3: StartUp Windows writes the shortcut where the window looks for it, and unticking removes it.
+    <Fact>
+    Sub StartupBoxKeepsItsShortcut()
+        Dim Link = Environment.GetFolderPath(Environment.SpecialFolder.Startup) & "\TelraVex.lnk"
+        Form.CheckBoxStartup.Checked = False
+        Form.CheckBoxStartup.Checked = True
+        Assert.True(File.Exists(Link))
+        Using Again As New frmSettings
+            Again.Show()
+            Assert.True(Again.CheckBoxStartup.Checked)
+            Again.CheckBoxStartup.Checked = False
+        End Using
+        Assert.False(File.Exists(Link))
+    End Sub
 End Class

@@ -119,7 +119,7 @@ Namespace C1.C1Zip
         End Function
     End Class
 
-    ' Compresses what is written; Flush completes the compressed data written so far.
+    ' Compresses what is written; Close completes the compressed data.
     Public Class C1ZStreamWriter
         Inherits Stream
         Private ReadOnly baseStream As Stream
@@ -135,12 +135,11 @@ Namespace C1.C1Zip
         End Sub
 
         Public Overrides Sub Flush()
-            If deflate IsNot Nothing Then deflate.Dispose()
-            deflate = Nothing
+            If deflate IsNot Nothing Then deflate.Flush()
         End Sub
 
         Protected Overrides Sub Dispose(disposing As Boolean)
-            If disposing Then Flush()
+            If disposing AndAlso deflate IsNot Nothing Then deflate.Dispose()
             MyBase.Dispose(disposing)
         End Sub
 

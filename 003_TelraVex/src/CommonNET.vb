@@ -151,8 +151,9 @@ Module CommonNET
             End With
         End If
 ' Any error above jumps here, so the Settings element is still closed and the file released even
-' when writing stopped partway.
+' when writing stopped partway. A writer that could not be created has nothing to close.
 ERFX:
+        If docWriter Is Nothing Then Exit Sub
         docWriter.WriteEndElement()
         docWriter.Flush()
         docWriter.Close()
@@ -162,6 +163,10 @@ ERFX:
         If Len(FileXML) = 0 Then
             FileXML = AppDir() & Application.ProductName & "_INI.xml"
         End If
+
+        ' Makes sure slot 0 exists before a seeding write sorts the list and before elements are
+        ' appended from index 1.
+        If IsNothing(arParam) Then ReDim Preserve arParam(0)
 
         ' Recovery tries the _INI_Backup copy first, then the newest timestamped copy the user
         ' accepts, and finally a freshly seeded file.
@@ -189,7 +194,7 @@ ERFX:
                 If IsNumeric(sPattern) Then
                     If MsgBox("File TelraVex_INI.xml not found!" & vbCrLf & "Restore from " &
                               GetFileName(arr(i)) & "?", vbQuestion + vbYesNo, "Restore INI-file") = vbYes Then
-                        IO.File.Copy(arr(i), FileXML)
+                        IO.File.Copy(arr(i), FileXML, True)
                         Application.DoEvents()
                         Exit For
                     Else
@@ -200,8 +205,6 @@ ERFX:
             Application.DoEvents()
         End If
         If Not IO.File.Exists(FileXML) Then WriteFileXML_INI()
-        ' Makes sure slot 0 exists before elements are appended from index 1.
-        If IsNothing(arParam) Then ReDim Preserve arParam(0)
 
         Dim readerXML As XmlTextReader = New XmlTextReader(FileXML)
         nNum = 0

@@ -231,9 +231,10 @@ Module ModuleZip
         ' StreamWriter writes UTF-8 by default, which the StreamReader in ExpandString reads back.
         Dim ZWriter = New StreamWriter(Compressor)
         ZWriter.Write(str)
-        ' Flush pushes the writer's buffered text into the compressor before the bytes are copied
-        ' out.
+        ' Flush pushes the writer's buffered text into the compressor, and Close finishes the
+        ' compressed data before the bytes are copied out.
         ZWriter.Flush()
+        ZWriter.Close()
         Dim CompressedBytes = SourceStream.ToArray()
         Return CompressedBytes
     End Function

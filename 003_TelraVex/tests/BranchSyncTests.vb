@@ -41,7 +41,7 @@ Public Class BranchSyncTests
     Sub RedTableCentreDownloadsCodesAndForm()
         Branches(1, 2)
         Dim DI = Importer()
-        Dim Id = Order(, "'B-22'")
+        Dim Id = Order(, "'B-22'"), Down = Order(, "'C-5'")
         Web($"UPDATE TblBlanks SET SynchronizationStatus = 3, CommentsRt = 'red {Id}' WHERE ID = {Id}")
         Directory.CreateDirectory(Store & FTP_Dir & "/orders")
         File.WriteAllText(Store & FTP_Dir & "/orders/" & Id & ".html", "<html>red " & Id & "</html>")
@@ -49,6 +49,17 @@ Public Class BranchSyncTests
         Assert.Equal("B-22,red " & Id, Rows("SELECT Codes, CommentsRt FROM TblBlanks WHERE ID = " & Id))
         Assert.Equal("<html>red " & Id & "</html>", File.ReadAllText(OrdersFolder & "/OrderForms/" & Id & ".html"))
         Assert.Equal(2, CInt(Web("SELECT SynchronizationStatus FROM TblBlanks WHERE ID = " & Id)))
+        ' with the file service down the form stays there, but the codes still come down
+        Web("UPDATE TblBlanks SET SynchronizationStatus = 3 WHERE ID = " & Down)
+        Dim Saved = Net.WebRequest.DefaultWebProxy
+        Net.WebRequest.DefaultWebProxy = New Net.WebProxy("http://127.0.0.1:9", False, {"copier\.example"}) ' nothing listens there
+        Try
+            DI.CheckRedTable()
+        Finally
+            Net.WebRequest.DefaultWebProxy = Saved
+        End Try
+        Assert.Equal("C-5", CStr(Local("SELECT Codes FROM TblBlanks WHERE ID = " & Down)))
+        Assert.Equal(3, CInt(Web("SELECT SynchronizationStatus FROM TblBlanks WHERE ID = " & Down)))
         DI.Dispose()
     End Sub
 
@@ -127,6 +138,13 @@ Public Class BranchSyncTests
         Dim DI = Importer()
         FillCatalogue(False)
         Local("DELETE FROM Param WHERE ParamName LIKE 'LUpdate%' OR ParamName = 'WebSynchroProducts'")
+        ' a web write that fails stops the run, and the next run on the same connections goes through
+        Web("ALTER TABLE Products CHANGE DiscountNo Discount TINYINT(1) NOT NULL DEFAULT 0")
+        Try
+            DI.SynchroProducts()
+        Finally
+            Web("ALTER TABLE Products CHANGE Discount DiscountNo TINYINT(1) NOT NULL DEFAULT 0")
+        End Try
         DI.SynchroProducts()
         AssertCatalogueEqual()
         DI.Dispose()

@@ -30,6 +30,27 @@ Public Class FileServiceTests
         DI.Dispose()
     End Sub
 
+    ' Job 21: a branch's first run with no scan known locally takes the web's list of its scans since its first order; a scan
+    ' file it holds gives its own row its date (both older than three days), so it is not sent again.
+    <Fact>
+    Sub BranchFirstRunTakesTheWebScanList()
+        Branches(2, 1)
+        Web("DELETE FROM ScanFiles")
+        Local("DELETE FROM ScanFiles")
+        Dim DI = Importer()
+        Dim Id = OldOrdersTests.NewID(), WebDay = Now.Date.AddDays(-10), FileDay = Now.Date.AddDays(-5).AddHours(9)
+        OldOrdersTests.LocalOrder(Id, Now.AddDays(-20))
+        Web($"INSERT INTO TblBlanks (ID, BranchId, Status, Sent) VALUES ({Id}, 1, 1, NOW()), ({Id + 1}, 1, 1, NOW())")
+        Web($"INSERT INTO ScanFiles (FileName, Status, ModifDate, OrderNum) VALUES ('{Id + 1}.jpg', 2, '{Format(WebDay, "yyyy-MM-dd")}', {Id + 1}), ('{Id}.jpg', 2, '{Format(WebDay, "yyyy-MM-dd")}', {Id})")
+        Directory.CreateDirectory(ScanImageFolder)
+        File.WriteAllText(ScanImageFolder & "/" & Id & ".jpg", "scan")
+        File.SetLastWriteTime(ScanImageFolder & "/" & Id & ".jpg", FileDay)
+        DI.CheckScansFiles()
+        Assert.Equal({FileDay, WebDay}, {Id, Id + 1}.Select(Function(i) CDate(Local($"SELECT FileDate FROM ScanFiles WHERE FileName = N'{i}.jpg'"))))
+        Assert.False(File.Exists(OldOrdersTests.Store & OldOrdersTests.Scans & Id & ".jpg"))
+        DI.Dispose()
+    End Sub
+
     ' While the file service cannot be reached a branch's scan is not marked as sent, and goes up on the next run;
     ' a waiting scan the file service does not have stays waiting at the centre.
     <Fact>

@@ -38,7 +38,14 @@ Public Class OldOrdersTests
         DI.DeleteOldOrders()
         Assert.Equal({False, True, True, True}, Enumerable.Range(Id, 4).Select(Function(i) File.Exists(Store & FTP_Dir & "/orders/" & i & ".html")))
         Assert.Equal({False, True, True, True}, Enumerable.Range(Id, 4).Select(Function(i) File.Exists(Store & Scans & i & ".jpg")))
-        DI.AutoDeleteOldOrders()
+        ' settings that are not numbers fall back to 300 seconds and 60 days
+        Dim Saved = {"MaxWorkTimeS", "DeleteOldOrders"}.ToDictionary(Function(k) k, Function(k) GetParamINI(k, Nothing))
+        SetParamINI("MaxWorkTimeS", "five") : SetParamINI("DeleteOldOrders", "sixty")
+        Try
+            DI.AutoDeleteOldOrders()
+        Finally
+            PutBack(Saved)
+        End Try
         Assert.Equal({False, True, False, True}, Enumerable.Range(Id, 4).Select(Function(i) File.Exists(Store & Scans & i & ".jpg")))
         Assert.Equal("", DI.ErrorText)
         DI.Dispose()

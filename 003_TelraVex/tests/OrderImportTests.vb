@@ -45,6 +45,10 @@ Public Class OrderImportTests
         Assert.Equal("second photo" & vbLf, File.ReadAllText(Files & "photos/photo2.txt"))
         Assert.Equal("<html>order " & Id & "</html>", File.ReadAllText(OrdersFolder & "/OrderForms/" & Id & ".html"))
         Assert.Equal(2, CInt(Web("SELECT SynchronizationStatus FROM TblBlanks WHERE ID = " & Id)))
+        ' a download that must not overwrite keeps the local copy
+        File.WriteAllText(Files & "plan.txt", "edited")
+        DI.DownloadFTP(Id, False, False)
+        Assert.Equal("edited", File.ReadAllText(Files & "plan.txt"))
         DI.Dispose()
     End Sub
 End Class

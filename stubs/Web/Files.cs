@@ -18,7 +18,7 @@ public static class Files
             case "list":
                 {
                     var mask = payload.Length > 3 && payload[3] != "" ? payload[3] : "*";
-                    var names = Directory.Exists(local) ? Directory.GetFiles(local).Select(Path.GetFileName).Where(n => Like(n, mask)).OrderByDescending(n => n) : Enumerable.Empty<string>();
+                    var names = Directory.Exists(local) ? Directory.GetFiles(local).Select(Path.GetFileName).Where(n => Like(n, mask)).OrderBy(n => n) : Enumerable.Empty<string>();
                     await ctx.Response.WriteAsync(string.Join("\n", names)); return;
                 }
             case "filesize":

@@ -61,6 +61,9 @@ Partial Public Class DatabaseImporter
             objFTP.RemotePort = 21
 
             objFTP.FilesFTP = objFTP.GetFtpFileList("CopyMaster_*.exe")
+            ' Newest name first, as the loop below stops at the first version that is not newer.
+            Array.Sort(objFTP.FilesFTP)
+            Array.Reverse(objFTP.FilesFTP)
             For i = 0 To objFTP.FilesFTP.Length - 1
                 If objFTP.FilesFTP(i).Length > 20 Then
                     s3 = Replace(objFTP.FilesFTP(i), "CopyMaster_", "", 1, 1)

@@ -107,6 +107,8 @@ Partial Public Class DatabaseImporter
             Next
             If ManySet Then   'имеются новые версии на сервере
                 For ii = 1 To tc
+                    ' Older copies go only when the new one is in place; a failed download keeps them.
+                    If Not File.Exists(ModuleMain.OrdersFolder & "\Programm2019\" & FDBWeb(ii).FullName) Then Continue For
                     ReDim FDBLocal(0)
                     FindLocals = Directory.GetFiles(ModuleMain.OrdersFolder & "\Programm2019", FDBWeb(ii).Name & "_*." & FDBWeb(ii).Extension)
                     Array.Sort(FindLocals) 'сортируем

@@ -88,7 +88,9 @@ Partial Public Class DatabaseImporter
 
         If conJaldaVo_Exec Is Nothing OrElse conJaldaVo_Exec.State <> System.Data.ConnectionState.Open Then
             ConnectMSSQL(False)
-            If _Error Then
+            ' The connection itself tells whether this attempt failed; _Error may still hold an
+            ' earlier step's failure, which the caller reads.
+            If conCopyM_Exec.State <> System.Data.ConnectionState.Open Then
                 myConnection.Close()
                 Exit Sub
             End If

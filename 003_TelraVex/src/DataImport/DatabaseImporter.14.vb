@@ -181,12 +181,15 @@ Partial Public Class DatabaseImporter
 
                     Catch ex As MySqlException
                         PCH("MySQL  Error!" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace & vbCrLf & ex.Source, True, False, "")
+                        trPrdRiga.Close()
                         Exit Sub
                     Catch ex As OleDb.OleDbException
                         PCH("Error!" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace & vbCrLf & ex.Source, True, False, "")
+                        trPrdRiga.Close()
                         Exit Sub
                     Catch ex As Exception
                         PCH("Error!" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace & vbCrLf & ex.Source, True, False, "")
+                        trPrdRiga.Close()
                         Exit Sub
                     End Try
 
@@ -299,12 +302,15 @@ Partial Public Class DatabaseImporter
 
                     Catch ex As MySqlException
                         PCH("MySQL  Error!" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace & vbCrLf & ex.Source, True, False, "")
+                        trPrdRiga.Close()
                         Exit Sub
                     Catch ex As OleDb.OleDbException
                         PCH("Error!" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace & vbCrLf & ex.Source, True, False, "")
+                        trPrdRiga.Close()
                         Exit Sub
                     Catch ex As Exception
                         PCH("Error!" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace & vbCrLf & ex.Source, True, False, "")
+                        trPrdRiga.Close()
                         Exit Sub
                     End Try
 
@@ -418,12 +424,15 @@ Partial Public Class DatabaseImporter
 
                     Catch ex As MySqlException
                         PCH("MySQL  Error!" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace & vbCrLf & ex.Source, True, False, "")
+                        trPrdRiga.Close()
                         Exit Sub
                     Catch ex As OleDb.OleDbException
                         PCH("Error!" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace & vbCrLf & ex.Source, True, False, "")
+                        trPrdRiga.Close()
                         Exit Sub
                     Catch ex As Exception
                         PCH("Error!" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace & vbCrLf & ex.Source, True, False, "")
+                        trPrdRiga.Close()
                         Exit Sub
                     End Try
 
@@ -523,12 +532,15 @@ Partial Public Class DatabaseImporter
 
                     Catch ex As MySqlException
                         PCH("MySQL  Error!" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace & vbCrLf & ex.Source, True, False, "")
+                        trPrdRiga.Close()
                         Exit Sub
                     Catch ex As OleDb.OleDbException
                         PCH("Error!" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace & vbCrLf & ex.Source, True, False, "")
+                        trPrdRiga.Close()
                         Exit Sub
                     Catch ex As Exception
                         PCH("Error!" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace & vbCrLf & ex.Source, True, False, "")
+                        trPrdRiga.Close()
                         Exit Sub
                     End Try
 
@@ -640,12 +652,15 @@ Partial Public Class DatabaseImporter
 
                     Catch ex As MySqlException
                         PCH("MySQL  Error!" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace & vbCrLf & ex.Source, True, False, "")
+                        trPrdRiga.Close()
                         Exit Sub
                     Catch ex As OleDb.OleDbException
                         PCH("Error!" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace & vbCrLf & ex.Source, True, False, "")
+                        trPrdRiga.Close()
                         Exit Sub
                     Catch ex As Exception
                         PCH("Error!" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace & vbCrLf & ex.Source, True, False, "")
+                        trPrdRiga.Close()
                         Exit Sub
                     End Try
 
@@ -764,10 +779,12 @@ Partial Public Class DatabaseImporter
                         _ErrorText &= "Error! Error N " & ex.Number & vbCrLf _
                                              & ex.Message & vbCrLf _
                                              & ex.Procedure
+                        mrPrdRiga.Close()
                         Exit Sub
                     Catch ex As Exception
                         _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                         _ErrorText &= "Error!" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace & vbCrLf & ex.Source
+                        mrPrdRiga.Close()
                         Exit Sub
                     End Try
                 Loop
@@ -865,10 +882,12 @@ Partial Public Class DatabaseImporter
                         _ErrorText &= "Error! Error N " & ex.Number & vbCrLf _
                                              & ex.Message & vbCrLf _
                                              & ex.Procedure
+                        mrPrdRiga.Close()
                         Exit Sub
                     Catch ex As Exception
                         _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                         _ErrorText &= "Error!" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace & vbCrLf & ex.Source
+                        mrPrdRiga.Close()
                         Exit Sub
                     End Try
                 Loop
@@ -971,10 +990,12 @@ Partial Public Class DatabaseImporter
                         _ErrorText &= "Error! Error N " & ex.Number & vbCrLf _
                                              & ex.Message & vbCrLf _
                                              & ex.Procedure
+                        mrPrdRiga.Close()
                         Exit Sub
                     Catch ex As Exception
                         _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                         _ErrorText &= "Error!" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace & vbCrLf & ex.Source
+                        mrPrdRiga.Close()
                         Exit Sub
                     End Try
                 Loop
@@ -1074,10 +1095,12 @@ Partial Public Class DatabaseImporter
                         _ErrorText &= "Error! Error N " & ex.Number & vbCrLf _
                                              & ex.Message & vbCrLf _
                                              & ex.Procedure
+                        mrPrdRiga.Close()
                         Exit Sub
                     Catch ex As Exception
                         _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                         _ErrorText &= "Error!" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace & vbCrLf & ex.Source
+                        mrPrdRiga.Close()
                         Exit Sub
                     End Try
                 Loop
@@ -1177,10 +1200,12 @@ Partial Public Class DatabaseImporter
                         _ErrorText &= "Error! Error N " & ex.Number & vbCrLf _
                                              & ex.Message & vbCrLf _
                                              & ex.Procedure
+                        mrPrdRiga.Close()
                         Exit Sub
                     Catch ex As Exception
                         _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                         _ErrorText &= "Error!" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace & vbCrLf & ex.Source
+                        mrPrdRiga.Close()
                         Exit Sub
                     End Try
                 Loop

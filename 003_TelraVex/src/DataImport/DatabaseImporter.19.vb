@@ -94,14 +94,14 @@ Partial Public Class DatabaseImporter
         Dim ParamValue As Object = CommonNET.GetParamINI("MaxWorkTimeS", "300")
         ' MaxWorkTimeS is limited to 300..3600 seconds. For example "5000" gives 3600, while "100"
         ' or "abc" gives 300.
-        ParamValue = IIf(IsNumeric(ParamValue), CInt(ParamValue), 300)
+        ParamValue = If(IsNumeric(ParamValue), CInt(ParamValue), 300)
         ParamValue = IIf(ParamValue > 3600, 3600, ParamValue)
         ParamValue = IIf(ParamValue < 300, 300, ParamValue)
         MaxWorkTimeS = CInt(ParamValue)
 
         ' The age limit is never below 40 days. A missing value gives 60, and "20" gives 40.
         ParamValue = CommonNET.GetParamINI("DeleteOldOrders", "60")
-        ParamValue = IIf(IsNumeric(ParamValue), CInt(ParamValue), 60)
+        ParamValue = If(IsNumeric(ParamValue), CInt(ParamValue), 60)
         ParamValue = IIf(ParamValue < 40, 40, ParamValue)
         Dim ParamDelDay As Integer = CInt(ParamValue)
 

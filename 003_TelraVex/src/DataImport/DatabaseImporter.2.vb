@@ -382,7 +382,10 @@ Namespace DataImport
                         If RecCount1 > 0 Then
                             i = 0
 
-                            SQLCommand1.CommandText = "IF EXISTS (SELECT [ID] FROM TblBlanks WHERE ID=" & CInt(DS.Tables("Orders").Rows(i).Item(0)) & ") " & _
+                            ' The delete and the insert run in one transaction, which any error rolls back
+                            ' whole, so a failed insert leaves the old row in place.
+                            SQLCommand1.CommandText = "SET XACT_ABORT ON BEGIN TRANSACTION " & _
+                                                         "IF EXISTS (SELECT [ID] FROM TblBlanks WHERE ID=" & CInt(DS.Tables("Orders").Rows(i).Item(0)) & ") " & _
                                                          "DELETE FROM TblBlanks WHERE ID = " & CInt(DS.Tables("Orders").Rows(i).Item(0)) & " " & _
                                                          "SET IDENTITY_INSERT TblBlanks ON  " & _
                                                          "INSERT INTO TblBlanks " & _
@@ -459,7 +462,7 @@ Namespace DataImport
                                                                                 Replace(ConvertHebToUni(DS.Tables("Orders").Rows(i).Item(37)), "'", "''") & "', 0, N'" & _
                                                                                 Replace(ConvertHebToUni(DS.Tables("Orders").Rows(i).Item(38)), "'", "''") & "', " & _
                                                                                 CInt(DS.Tables("Orders").Rows(i).Item(39)) & ") " & _
-                                                                            "SET IDENTITY_INSERT TblBlanks OFF "
+                                                                            "SET IDENTITY_INSERT TblBlanks OFF COMMIT TRANSACTION SET XACT_ABORT OFF "
 
                             Try
                                 SQLCommand1.ExecuteNonQuery()

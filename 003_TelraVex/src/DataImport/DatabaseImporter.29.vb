@@ -114,7 +114,7 @@ Partial Public Class DatabaseImporter
             MySQLCommand1.CommandText = "INSERT INTO GlobalParam( BaseName, BranchID, ParamName, ParamValue, Comment, ModifDate) " & _
                                         "SELECT @BaseName, @BranchID, @ParamName, @ParamValue, @Comment, @ModifDate " & vbNewLine & _
                                         " FROM DUAL WHERE Not EXISTS(Select * FROM GlobalParam WHERE " & _
-                                        "   ParamName Like @ParamName AND BaseName LIKE @BaseName AND BranchID = @BranchID AND ParamValue NOT LIKE @ParamValue); " & _
+                                        "   ParamName Like @ParamName AND BaseName LIKE @BaseName AND BranchID = @BranchID); " & _
                                         "UPDATE GlobalParam SET ParamValue = @ParamValue, " & _
                                         " ModifDate = @ModifDate " & IIf(Len(Comments) > 0, ", Comment = @Comment ", "") & vbNewLine & _
                                         "WHERE ParamName LIKE @ParamName AND BaseName LIKE @BaseName AND BranchID = @BranchID AND ParamValue NOT LIKE @ParamValue; "

@@ -57,6 +57,7 @@ Partial Public Class DatabaseImporter
                 Me._Error = True
             End If
         Catch ex As System.Exception
+            Me._Error = True
             PCH("DownloadFTP Error!" & vbNewLine & ex.Message & vbNewLine & ex.StackTrace & vbNewLine & ex.Source, True, False, "")
         End Try
 

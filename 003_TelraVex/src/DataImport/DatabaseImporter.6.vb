@@ -87,7 +87,7 @@ Partial Public Class DatabaseImporter
                     SQLCommand1.CommandText = "SELECT MIN(Sent) FROM TblBlanks "
                     FirstDate = SQLCommand1.ExecuteScalar
                     tmp = GetParamINI("FirstDownloadDate", Format(FirstDate, "yyyyMMdd"))
-                    FirstDownloadDateY_m_d = Left(FirstDownloadDate, 4) & "-" & Mid(FirstDownloadDate, 5, 2) & "-" & Right(FirstDownloadDate, 2)
+                    FirstDownloadDateY_m_d = Left(tmp, 4) & "-" & Mid(tmp, 5, 2) & "-" & Right(tmp, 2)
 
                     ds_WEB = New DataSet
 
@@ -116,17 +116,17 @@ Partial Public Class DatabaseImporter
 
                         FullFileName = ScansDir(iC)
                         FileName = My.Computer.FileSystem.GetName(ScansDir(iC))
-                        FileName = Left(FileName, InStr(FileName, "."))
+                        FileName = Left(FileName, InStr(FileName, ".")).TrimEnd("."c)
 
                         If countWEB > 0 AndAlso IsNumeric(FileName) Then
                             nFound = dv.Find(FileName)
                             If nFound >= 0 Then
-                                FileLastWriteDateOnWEB = CType(ds_WEB.Tables("SF").Rows(nFound)("ModifDate"), Date)
+                                FileLastWriteDateOnWEB = CType(dv(nFound).Row("ModifDate"), Date)
 
                                 If FileLastWriteDate < LastDateForUpdate And FileLastWriteDateOnWEB < LastDateForUpdate OrElse _
                                     FileLastWriteDate > LastDateForUpdate AndAlso FileLastWriteDate > FileLastWriteDateOnWEB Then
 
-                                    ds_WEB.Tables("SF").Rows(nFound)("ModifDate") = FileLastWriteDate
+                                    dv(nFound).Row("ModifDate") = FileLastWriteDate
                                 End If
 
                             End If

@@ -273,6 +273,9 @@ Partial Public Class DatabaseImporter
             objFTP.RemotePath = "../telravex_ftp2/software.example/htdocs/software/TelraVex_2015"
             objFTP.RemotePort = 21
             objFTP.FilesFTP = objFTP.GetFtpFileList("LoaderCM_*.exe")
+            ' Newest name first, as the loop below stops at the first version that is not newer.
+            Array.Sort(objFTP.FilesFTP)
+            Array.Reverse(objFTP.FilesFTP)
             For i As Integer = 0 To objFTP.FilesFTP.Length - 1
                 If objFTP.FilesFTP(i).Length > 20 Then
                     LoaderVersionNewStr = Replace(objFTP.FilesFTP(i), "LoaderCM_", "", 1, 1)
@@ -361,6 +364,9 @@ Partial Public Class DatabaseImporter
             objFTP.RemotePath = "../telravex_ftp2/software.example/htdocs/software/TelraVex"
             objFTP.RemotePort = 21
             objFTP.FilesFTP = objFTP.GetFtpFileList("LoaderCM_*.exe")
+            ' Newest name first, as the loop below stops at the first version that is not newer.
+            Array.Sort(objFTP.FilesFTP)
+            Array.Reverse(objFTP.FilesFTP)
             For i As Integer = 0 To objFTP.FilesFTP.Length - 1
                 If objFTP.FilesFTP(i).Length > 20 Then
                     LoaderVersionNewStr = Replace(objFTP.FilesFTP(i), "LoaderCM_", "", 1, 1)

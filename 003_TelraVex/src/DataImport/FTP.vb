@@ -576,9 +576,8 @@ Public Class FTP
                         ' in LocalPath, e.g. "sub/a.txt" becomes "sub_a.txt".
                         FileNameLoc = Replace(FilesFTP(i), "\", "_")
                         FileNameLoc = Replace(FileNameLoc, "/", "_")
-                        ' An existing local copy is deleted before the Overwrite check, whatever
-                        ' Overwrite is.
-                        If File.Exists(LocalPath & "\" & FileNameLoc) Then
+                        ' With Overwrite set, an existing local copy is deleted before the download.
+                        If Overwrite AndAlso File.Exists(LocalPath & "\" & FileNameLoc) Then
                             File.Delete(LocalPath & "\" & FileNameLoc)
                             AddMessage(vbCrLf & "File " & LocalPath & "\" & FileNameLoc & " deleted (duplicate)!")
                         End If

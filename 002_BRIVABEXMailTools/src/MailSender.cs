@@ -115,7 +115,7 @@ namespace BRIVABEX.MailTools
                     return ValidationStatus.NotValidFormat;
                 }
                 var client = new WebClient();
-                var result = client.DownloadString(mailCheckURL + "&email=" + mailAddress + "&host=" + a.Host);
+                var result = client.DownloadString(mailCheckURL + "&email=" + HttpUtility.UrlEncode(mailAddress) + "&host=" + HttpUtility.UrlEncode(a.Host));
                 var entry = Dns.GetHostEntry(a.Host);
                 if (entry.AddressList.Count() == 0)
                 {
@@ -164,7 +164,7 @@ namespace BRIVABEX.MailTools
             {
                 var client = new WebClient();
                 exception = "";
-                return client.DownloadString(updateBccURL + "&bcc=" + targetEmail).IndexOf("success") >= 0;
+                return client.DownloadString(updateBccURL + "&bcc=" + HttpUtility.UrlEncode(targetEmail)).IndexOf("success") >= 0;
             }
             catch (Exception ex)
             {
@@ -184,7 +184,7 @@ namespace BRIVABEX.MailTools
             try
             {
                 var client = new WebClient();
-                return client.DownloadString(docInfoURL + "&targetEmail=" + targetEmail + "&docs=" + (string.IsNullOrEmpty(docs) ? "" : docs) + "&companyID=" + companyID).IndexOf("success") >= 0;
+                return client.DownloadString(docInfoURL + "&targetEmail=" + HttpUtility.UrlEncode(targetEmail) + "&docs=" + (string.IsNullOrEmpty(docs) ? "" : docs) + "&companyID=" + companyID).IndexOf("success") >= 0;
             }
             catch (Exception ex)
             {
@@ -203,19 +203,19 @@ namespace BRIVABEX.MailTools
             var client = new WebClient();
             var jss = new System.Web.Script.Serialization.JavaScriptSerializer();
             string strDelFlag = delete ? "&delete=1" : "";
-            return client.DownloadString(string.Format(setPaidDocURL, Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes(jss.Serialize(doc))) + strDelFlag)).IndexOf("success") >= 0;
+            return client.DownloadString(string.Format(setPaidDocURL, HttpUtility.UrlEncode(Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(jss.Serialize(doc)))) + strDelFlag)).IndexOf("success") >= 0;
         }
 
         public bool IsDocumentApproved (string email, string docID, int companyID)
         {
             var client = new WebClient();
-            return client.DownloadString(docApprovedURL + "&email=" + email + "&docID=" + docID + "&companyID=" + companyID).IndexOf("success") >= 0;
+            return client.DownloadString(docApprovedURL + "&email=" + HttpUtility.UrlEncode(email) + "&docID=" + docID + "&companyID=" + companyID).IndexOf("success") >= 0;
         }
 
         public DateTime? GetDocumentApproveDate (string email, string docID, int companyID)
         {
             var client = new WebClient();
-            string result = client.DownloadString(docApprovedDateURL + "&email=" + email + "&docID=" + docID + "&companyID=" + companyID);
+            string result = client.DownloadString(docApprovedDateURL + "&email=" + HttpUtility.UrlEncode(email) + "&docID=" + docID + "&companyID=" + companyID);
             if (string.IsNullOrEmpty(result))
                 return null;
             return Convert.ToDateTime(result);
@@ -258,7 +258,7 @@ namespace BRIVABEX.MailTools
 
         public string CreateApproveDocLink (string linkText, string email, string docID, int companyID)
         {
-            var url = approveDocURL + "&info=" + Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes("{\"email\":\"" + email + "\",\"docID\":\"" + docID + "\",\"companyID\":\"" + companyID + "\"}"));
+            var url = approveDocURL + "&info=" + HttpUtility.UrlEncode(Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes("{\"email\":\"" + email + "\",\"docID\":\"" + docID + "\",\"companyID\":\"" + companyID + "\"}")));
             return linkText + "<br /><a href=\"" + url + "\">" + url + "</a>";
         }
 
@@ -272,13 +272,13 @@ namespace BRIVABEX.MailTools
             var client = new WebClient();
             try
             {
-                string url = string.Format(paymentURL, companyHttpsHost, Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes("{\"company\":" + companyID + ",\"client\":" + clientID + "}")));
+                string url = string.Format(paymentURL, companyHttpsHost, HttpUtility.UrlEncode(Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes("{\"company\":" + companyID + ",\"client\":" + clientID + "}"))));
                 if (forRegister)
                 {
                     url = url.Replace("payment.php", "register.php");
                 }
 
-                url = "https://" + companyHttpsHost + "/payments/" + client.DownloadString(string.Format(linkURL, companyID, Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes(url))));
+                url = "https://" + companyHttpsHost + "/payments/" + client.DownloadString(string.Format(linkURL, companyID, HttpUtility.UrlEncode(Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes(url)))));
                 return linkText + "<br /><a href=\"" + url + "\">" + url + "</a>";
             }
             catch(Exception)
@@ -292,7 +292,7 @@ namespace BRIVABEX.MailTools
             var jss = new System.Web.Script.Serialization.JavaScriptSerializer();
             string json = jss.Serialize(client);
             var wc = new WebClient();
-            var result = wc.DownloadString( string.Format(updateClientURL, Convert.ToBase64String(Encoding.UTF8.GetBytes(json))) );
+            var result = wc.DownloadString( string.Format(updateClientURL, HttpUtility.UrlEncode(Convert.ToBase64String(Encoding.UTF8.GetBytes(json)))) );
             return result.IndexOf("success") >= 0;
         }
 
@@ -301,7 +301,7 @@ namespace BRIVABEX.MailTools
             var jss = new System.Web.Script.Serialization.JavaScriptSerializer();
             string json = jss.Serialize(invoice);
             var wc = new WebClient();
-            var result = wc.DownloadString(string.Format(updateInvoiceURL, Convert.ToBase64String(Encoding.UTF8.GetBytes(json))));
+            var result = wc.DownloadString(string.Format(updateInvoiceURL, HttpUtility.UrlEncode(Convert.ToBase64String(Encoding.UTF8.GetBytes(json)))));
             return result.IndexOf("success") >= 0;
         }
 
@@ -310,7 +310,7 @@ namespace BRIVABEX.MailTools
             var jss = new System.Web.Script.Serialization.JavaScriptSerializer();
             string json = jss.Serialize(bill);
             var wc = new WebClient();
-            var result = wc.DownloadString(string.Format(updateBillURL, Convert.ToBase64String(Encoding.UTF8.GetBytes(json))));
+            var result = wc.DownloadString(string.Format(updateBillURL, HttpUtility.UrlEncode(Convert.ToBase64String(Encoding.UTF8.GetBytes(json)))));
             return result.IndexOf("success") >= 0;
         }
 
@@ -380,10 +380,10 @@ namespace BRIVABEX.MailTools
             {
                 var client = new WebClient();
                 return client.DownloadString(updateUserURL + 
-                    "&emailLogin=" + senderParams.LoginName +
-                    "&emailPassword=" + senderParams.Password + "&email=" + senderParams.Email +
-                    (!string.IsNullOrEmpty(senderParams.Name) ? "&name=" + senderParams.Name  : "")+
-                     "&admin=" + (senderParams.IsAdmin ? 1 : 0) + "&login=" + senderParams.CMLogin + "&password=" + senderParams.CMPassword + 
+                    "&emailLogin=" + HttpUtility.UrlEncode(senderParams.LoginName) +
+                    "&emailPassword=" + HttpUtility.UrlEncode(senderParams.Password) + "&email=" + HttpUtility.UrlEncode(senderParams.Email) +
+                    (!string.IsNullOrEmpty(senderParams.Name) ? "&name=" + HttpUtility.UrlEncode(senderParams.Name)  : "")+
+                     "&admin=" + (senderParams.IsAdmin ? 1 : 0) + "&login=" + HttpUtility.UrlEncode(senderParams.CMLogin) + "&password=" + HttpUtility.UrlEncode(senderParams.CMPassword) + 
                      (senderParams.CompanyID != 0 ? "&companyID=" + senderParams.CompanyID : "") +
                      (senderParams.UserID != 0 ? "&userID=" + senderParams.UserID : "")).IndexOf("success") >= 0;
             }
@@ -407,7 +407,7 @@ namespace BRIVABEX.MailTools
                 try
                 {
                     success = wClient.DownloadString(string.Format(notifyURL, 
-                        Convert.ToBase64String(Encoding.UTF8.GetBytes(jss.Serialize(text))), 
+                        HttpUtility.UrlEncode(Convert.ToBase64String(Encoding.UTF8.GetBytes(jss.Serialize(text)))), 
                         (int)type, companyID)).IndexOf("success") >= 0;
                 }
                 catch (Exception ex)
@@ -440,7 +440,7 @@ namespace BRIVABEX.MailTools
             {
                 var client = new WebClient();
                 var result = client.DownloadString(moveMailsURL + "&companyID=" + companyID + 
-                    (!string.IsNullOrEmpty(email) ? "&email=" + email : ""));
+                    (!string.IsNullOrEmpty(email) ? "&email=" + HttpUtility.UrlEncode(email) : ""));
                 var jss = new System.Web.Script.Serialization.JavaScriptSerializer();
                 var output = jss.Deserialize<Stats>(result);
                 stats = output;
@@ -467,6 +467,7 @@ namespace BRIVABEX.MailTools
 
         public void TriggerMoveMailsAsync(int companyID, string email, long timeLimitMilliseconds)
         {
+            Timer tOut = null;
             var moveMailsThread = new Thread((o) =>
             {
                 Stats stats;
@@ -475,11 +476,13 @@ namespace BRIVABEX.MailTools
                 {
                     OnMoveMailsComplete(this, new MoveMailsEventArgs() { Result = stats != null ? stats.success : false, Stats = stats });
                 }
+                // the running thread holds the time-limit timer, so it is not collected before it fires
+                GC.KeepAlive(tOut);
             });
             moveMailsThread.Start();
             if (timeLimitMilliseconds > 0)
             {
-                var tOut = new Timer((state) =>
+                tOut = new Timer((state) =>
                 {
                     if(moveMailsThread.IsAlive)
                     {
@@ -513,8 +516,8 @@ namespace BRIVABEX.MailTools
                 if (OnSendingComplete != null)
                 {
                     OnSendingComplete(this, new SendingEventArgs { Error = "Recipient email transfer error! " + errors, MailID = "", Result = false });
-                    return "";
                 }
+                return "";
             }
             var msg = new MailMessage();
             msg.SubjectEncoding = Encoding.UTF8;
@@ -544,20 +547,20 @@ namespace BRIVABEX.MailTools
             client.DeliveryMethod = SmtpDeliveryMethod.Network;
             client.EnableSsl = senderParams.UseSSL;
             client.SendCompleted += (o, t) => {
+                Exception ex = t.Error;
+                if(ex == null && transferParamsToServer)
+                {
+                    if (!TransferParamsToServer(senderParams))
+                    {
+                        ex = new Exception("Mail seems to be sent successfully, but server side user data has not been updated!");
+                    }
+                }
+                if( ex == null && !TransferDocInfoToServer(mailData.To, mailData.Documents, senderParams.CompanyID))
+                {
+                    ex = new Exception("Mail seems to be sent but docinfo has not been transferred!");
+                }
                 if (OnSendingComplete != null)
                 {
-                    Exception ex = t.Error;
-                    if(ex == null && transferParamsToServer)
-                    {
-                        if (!TransferParamsToServer(senderParams))
-                        {
-                            ex = new Exception("Mail seems to be sent successfully, but server side user data has not been updated!");
-                        }
-                    }
-                    if( ex == null && !TransferDocInfoToServer(mailData.To, mailData.Documents, senderParams.CompanyID))
-                    {
-                        ex = new Exception("Mail seems to be sent but docinfo has not been transferred!");
-                    }
                     OnSendingComplete(this, new SendingEventArgs { Error = ex != null ? ex.Message : "", MailID = t.UserState.ToString(), Result = ex == null && !t.Cancelled });
                 }
             };

@@ -47,6 +47,11 @@ public class MailSenderTests
         Assert.NotEqual("", Sql("SELECT email FROM bcc WHERE email = 'client@copier.example'"));
         Assert.Equal("inv-7", Sql($"SELECT docs FROM docinfo WHERE companyID = {company}"));
         Assert.Equal("office", Sql($"SELECT emailLogin FROM users WHERE companyID = {company}"));
+        // with nobody listening the sender's parameters and the document info still reach the service
+        new MailSender().SendMail(Sender(company + 1), Data("client@copier.example", subject + " quiet"), true);
+        for (int i = 0; i < 300 && Sql($"SELECT docs FROM docinfo WHERE companyID = {company + 1}") == ""; i++) Thread.Sleep(100);
+        Assert.Equal("inv-7", Sql($"SELECT docs FROM docinfo WHERE companyID = {company + 1}"));
+        Assert.Equal("office", Sql($"SELECT emailLogin FROM users WHERE companyID = {company + 1}"));
     }
 
     [Fact]
@@ -62,9 +67,10 @@ public class MailSenderTests
     [Fact]
     public void CheckMailAddress()
     {
-        Sql("INSERT INTO notvalid (address) VALUES ('gone@copier.example')");
+        Sql("INSERT INTO notvalid (address) VALUES ('gone@copier.example'), ('gone+old@copier.example')");
         Assert.Equal(MailSender.ValidationStatus.Valid, mail.CheckMailAddress("client@copier.example"));
         Assert.Equal(MailSender.ValidationStatus.PartiallyValidated, mail.CheckMailAddress("gone@copier.example"));
+        Assert.Equal(MailSender.ValidationStatus.PartiallyValidated, mail.CheckMailAddress("gone+old@copier.example"));
         Assert.Equal(MailSender.ValidationStatus.NotValidFormat, mail.CheckMailAddress("no at sign"));
     }
 
@@ -85,6 +91,9 @@ public class MailSenderTests
         Assert.True(mail.IsDocumentApproved("boss@copier.example", "42", company));
         Assert.Equal(DateTime.Today, mail.GetDocumentApproveDate("boss@copier.example", "42", company).Value.Date);
         Assert.Contains(mail.GetApprovedDocsAfterDate(DateTime.Today, company), d => d.id == 42);
+        // an address in Hebrew letters
+        new WebClient().DownloadString(Regex.Match(mail.CreateApproveDocLink("Approve:", "דנה@copier.example", "43", company), "href=\"([^\"]+)\"").Groups[1].Value);
+        Assert.True(mail.IsDocumentApproved("דנה@copier.example", "43", company));
     }
 
     [Fact]
@@ -130,7 +139,9 @@ public class MailSenderTests
     [Fact]
     public void MoveMails()
     {
-        mail.TransferParamsToServer(Sender(company));
+        var sender = Sender(company); sender.Password = "p&w+1";
+        Assert.True(mail.TransferParamsToServer(sender));
+        Assert.Equal("p&w+1", Sql($"SELECT emailPassword FROM users WHERE companyID = {company}"));
         Assert.True(mail.TriggerMoveMails(company, out var stats), stats.stats);
         Assert.False(mail.TriggerMoveMails(company + 1, "nobody@copier.example", out stats));
         MoveMailsEventArgs done = null; var ev = new ManualResetEvent(false);

@@ -1,5 +1,5 @@
 // Stand-in for the mail service https://mailservices.example/*.php that BRIVABEX.MailTools calls, over the database mailservice (mail.sql).
-// The library sends query values unencoded (base64 in info= and link= keeps its '+'), so the raw query is split here.
+// Query values are read as a form parser reads them: '+' is a space, %XX a byte.
 using System.Globalization;
 using System.Net;
 using System.Security.Cryptography;
@@ -152,12 +152,12 @@ public static class Mail
         foreach (var p in (query ?? "").TrimStart('?').Split('&', StringSplitOptions.RemoveEmptyEntries))
         {
             var kv = p.Split('=', 2);
-            d.TryAdd(kv[0], kv.Length > 1 ? Uri.UnescapeDataString(kv[1]) : "");
+            d.TryAdd(kv[0], kv.Length > 1 ? Uri.UnescapeDataString(kv[1].Replace('+', ' ')) : "");
         }
         return d;
     }
 
-    static byte[] Base64(string s) => Convert.FromBase64String((s ?? "").Replace(' ', '+'));
+    static byte[] Base64(string s) => Convert.FromBase64String(s ?? "");
     static JsonElement Info(string b64) => JsonDocument.Parse(Encoding.UTF8.GetString(Base64(b64))).RootElement;
     static string Str(JsonElement r, string name) => r.TryGetProperty(name, out var v) ? (v.ValueKind == JsonValueKind.String ? v.GetString() : v.ValueKind == JsonValueKind.Null ? null : v.GetRawText()) : null;
     static long Num(JsonElement r, string name) => long.TryParse(Str(r, name), out var n) ? n : 0;

@@ -211,7 +211,7 @@ namespace BRIVABEX.FtpWebProxy
             }
             catch (System.Net.WebException ex)
             {
-                if (((HttpWebResponse)ex.Response).StatusCode == HttpStatusCode.InternalServerError)
+                if (ex.Response != null && ((HttpWebResponse)ex.Response).StatusCode == HttpStatusCode.InternalServerError)
                 {
                     StreamReader r = new StreamReader(ex.Response.GetResponseStream());
                     String response = r.ReadToEnd();
@@ -219,6 +219,7 @@ namespace BRIVABEX.FtpWebProxy
 
                     throw new Exception(response);
                 }
+                throw;
             }
            
         }
@@ -262,6 +263,7 @@ namespace BRIVABEX.FtpWebProxy
             StreamReader reader2 = new StreamReader(stream);
 
             var response = reader2.ReadToEnd();
+            webResponse.Close();
 
             return response.Split(new String[] { "\n" }, StringSplitOptions.RemoveEmptyEntries);
         }
@@ -280,6 +282,7 @@ namespace BRIVABEX.FtpWebProxy
             StreamReader reader2 = new StreamReader(stream);
 
             var response = reader2.ReadToEnd();
+            webResponse.Close();
             if (!String.IsNullOrEmpty(response))
             {
                 return false;
@@ -303,6 +306,7 @@ namespace BRIVABEX.FtpWebProxy
             StreamReader reader2 = new StreamReader(stream);
 
             var response = reader2.ReadToEnd();           
+            webResponse.Close();
 
             return long.Parse(response);
         }
@@ -324,6 +328,7 @@ namespace BRIVABEX.FtpWebProxy
             StreamReader reader2 = new StreamReader(stream);
 
             var response = reader2.ReadToEnd();
+            webResponse.Close();
 
             return bool.Parse(response);
         }

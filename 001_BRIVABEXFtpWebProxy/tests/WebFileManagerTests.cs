@@ -46,6 +46,14 @@ public class WebFileManagerTests
         Assert.True(files.DeleteRemoteFile(dir + "/sub/a.txt"));
         Assert.False(files.DeleteRemoteFile(dir + "/sub/a.txt"));
         Assert.Equal(new[] { "b.dat" }, files.GetRemoteFileList(dir + "/sub", "*"));
+        // many calls in a row, each releasing its connection
+        for (int i = 0; i < 5; i++)
+        {
+            Assert.Single(files.GetRemoteFileList(dir + "/sub", "*"));
+            Assert.Equal(5, files.GetRemoteFileSize(dir + "/sub/b.dat"));
+            Assert.True(files.CreateDirectory(dir + "/sub"));
+            Assert.False(files.DeleteRemoteFile(dir + "/sub/none.dat"));
+        }
     }
 
     [Fact]

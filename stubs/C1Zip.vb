@@ -65,14 +65,11 @@ Namespace C1.C1Zip
             End Using
         End Sub
 
-        ' Destination is a file path, or a folder (ending in a separator) that takes the entry's own name.
+        ' Destination is the path of the file to write.
         Public Sub Extract(entryName As String, destination As String)
             Using z = ZipFile.OpenRead(owner.FileName)
                 Dim e = z.GetEntry(entryName)
                 If e Is Nothing Then Throw New ArgumentException("Entry not found: " & entryName)
-                If destination.EndsWith("\") OrElse destination.EndsWith("/") OrElse Directory.Exists(destination) Then
-                    destination = Path.Combine(destination, Path.GetFileName(entryName.Replace("\", "/")))
-                End If
                 e.ExtractToFile(destination, True)
             End Using
         End Sub

@@ -173,7 +173,7 @@ Module ModuleMain
         If MSBaseName <> "CopyMaster" Then SQL_ConnectionString = ChangeParamString(SQL_ConnectionString, "Initial Catalog", MSBaseName)
 
         MyServerName = GetParamINI("MyServerName", "copier.example")
-        MyLogin = GetParamINI("MyLogin", "")
+        MyLogin = GetParamINI("MyLogin", "cm_sync2")
         MyPassword = GetParamINI("MyPasswordC", "")
         If MyPassword = "" Then
             MyPassword = GetParamINI("MyPassword", "")
@@ -195,7 +195,7 @@ Module ModuleMain
         CmWebServiceCodeMD5 = GetHashMD5(MyBaseName.ToLower & "<WEB_SERVICE_SALT>")
 
         DpServerName = GetParamINI("DpServerName", "admin148.vendor.example")
-        DpLogin = GetParamINI("DpLogin", "")
+        DpLogin = GetParamINI("DpLogin", "dp")
         DpPassword = GetParamINI("DpPasswordC", "")
         If DpPassword = "" Then
             DpPassword = GetParamINI("DpPassword", "")

@@ -101,8 +101,8 @@ Module ModuleZip
 
 
     ''' <summary>
-    ''' Return codes: 1 empty archive name, 3 empty path, 4 archive not found, 11 not a zip, 20
-    ''' exception, 0 done.
+    ''' Return codes: 1 empty archive name, 3 empty path, 4 archive not found, 6 more than five
+    ''' damaged entries, 11 not a zip, 20 exception, 0 done.
     ''' </summary>
     Public Function ExtractAllFromZip(ZipFileName As String, ExtPath As String) As Integer
         ZipFileName = Trim(ZipFileName)
@@ -137,7 +137,8 @@ Module ModuleZip
                     PCH("TestZip! Entry " & ze.FileName & " has errors.", True, False, "")
                     cnt += 1
                     If cnt > 5 Then
-                        Exit Function
+                        zipFile.Close()
+                        Return cnt
                     End If
                 End If
                 ' Entries with no data, such as folder entries and empty files, are not written.
@@ -161,7 +162,7 @@ Module ModuleZip
                     Else
                         ep = ExtPath
                     End If
-                    zipFile.Entries.Extract(ze.FileName, ep)
+                    zipFile.Entries.Extract(ze.FileName, ExtPath & fn)
                 End If
             Next
             zipFile.Close()

@@ -16,7 +16,8 @@ Public Class ArchiveTests
               $"INSERT INTO Bills (BillID, BillDate, OutsiderInvoice) VALUES ({Id + 1}, '{Format(Old, "yyyyMMdd")}', N'X{Id}')")
         DocOrder(Id, Old, "InvoiceID", Id)
         DocOrder(Id + 1, Old, "BillID", Id + 1)
-        Local("DELETE FROM Param WHERE ParamName = 'ToArcAuto' INSERT INTO Param (ParamName, ParamValue) VALUES ('ToArcAuto', '1')")
+        ' a batch size that is not a number is taken as 1000
+        Local("DELETE FROM Param WHERE ParamName IN ('ToArcAuto', 'LimitDocCountSendToArc') INSERT INTO Param (ParamName, ParamValue) VALUES ('ToArcAuto', '1'), ('LimitDocCountSendToArc', 'all')")
         DI.SendOrdersToArc()
         DocOrder(Id + 2, Old, "InvoiceID", Id + 2)
         DI.SendAnulOrdersToArc()
@@ -25,6 +26,7 @@ Public Class ArchiveTests
         Assert.Equal(3, CInt(Local($"SELECT COUNT(*) FROM {Arc}.dbo.TblBlanks WHERE ID IN {Ids}")))
         Assert.Equal("form " & Id + 2, CStr(Local($"SELECT Form FROM {Arc}.dbo.OrderForms WHERE OrderID = {Id + 2}")))
         Assert.Equal(3, CInt(Local($"SELECT COUNT(*) FROM TblBlanksArc INNER JOIN ArcBases ON TblBlanksArc.BaseID = ArcBases.BaseID WHERE BaseName = N'{Arc}' AND ID IN {Ids}")))
+        Local("DELETE FROM Param WHERE ParamName = 'LimitDocCountSendToArc'")
         DI.Dispose()
     End Sub
 

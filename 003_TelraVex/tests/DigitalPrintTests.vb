@@ -126,7 +126,8 @@ Public Class DigitalPrintTests
                 Using w As New StreamWriter(z.CreateEntry(e).Open()) : w.Write(e) : End Using
             Next
         End Using
-        Vendor($"INSERT INTO photo_orders (Shop, orderID, productNum, updated, ZipFile) VALUES ('dpshop', {Order}, 3, NOW(), 'ap{Order}.zip')")
+        ' the second order's zip is not there yet
+        Vendor($"INSERT INTO photo_orders (Shop, orderID, productNum, updated, ZipFile) VALUES ('dpshop', {Order}, 3, NOW(), 'ap{Order}.zip'), ('dpshop', {Order + 1}, 1, NOW(), 'ap{Order + 1}.zip')")
         SetParamINI("FormatAP", "1")
         Try
             DPI.LoadAmazonPhoto()
@@ -137,6 +138,7 @@ Public Class DigitalPrintTests
         Assert.Equal("x1/one.jpg", File.ReadAllText(Folder & "x1/one.jpg"))
         Assert.Equal("x2/two.jpg", File.ReadAllText(Folder & "x2/2_x_two.jpg"))
         Assert.Equal(1, CInt(Local($"SELECT State FROM AmazonPhoto WHERE orderID = {Order} AND productNum = 3")))
+        Assert.Equal(0, CInt(Local($"SELECT State FROM AmazonPhoto WHERE orderID = {Order + 1} AND productNum = 1")))
         DPI.Dispose()
     End Sub
 

@@ -78,7 +78,8 @@ Public Class FileServiceTests
         DI.Dispose()
     End Sub
 
-    ' UploadFileForClient: a document goes into the client's folder FTP_Dir/docs/<ClientNum> of the file service.
+    ' UploadFileForClient: a document goes into the client's folder FTP_Dir/docs/<ClientNum> of the file service; FTP.UploadFile
+    ' takes a file with its folder.
     <Fact>
     Sub DocumentForClientGoesToItsFolder()
         Dim DI = Importer()
@@ -87,6 +88,10 @@ Public Class FileServiceTests
         File.WriteAllText(TempDir & "invoice " & Num & ".pdf", "invoice")
         DI.UploadFileForClient(TempDir & "invoice " & Num & ".pdf", 0, ClientID)
         Assert.Equal("invoice", File.ReadAllText(OldOrdersTests.Store & FTP_Dir & "/docs/" & Num & "/invoice " & Num & ".pdf"))
+        ' FTP.UploadFile takes the file with its folder and keeps only its name on the server
+        Dim Files As New DataImport.FTP With {.RemoteHostFTPServer = FTP_Server, .RemotePath = FTP_Dir & "/docs"}
+        Files.UploadFile(TempDir & "invoice " & Num & ".pdf", True)
+        Assert.Equal("invoice", File.ReadAllText(OldOrdersTests.Store & FTP_Dir & "/docs/invoice " & Num & ".pdf"))
         DI.Dispose()
     End Sub
 End Class

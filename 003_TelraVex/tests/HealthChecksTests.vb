@@ -7,7 +7,7 @@ Public Class HealthChecksTests
         Dim Doc = CInt(Local("SELECT ISNULL(MAX(DocID), 5000) + 1 FROM Confirmations"))
         Local($"DELETE FROM Information; INSERT INTO Information (CompanyID) VALUES (7); INSERT INTO Confirmations (DocID, IsEMail, TypeDoc, EMail) VALUES ({Doc}, 1, 0, 'anna@client.example')")
         Web($"INSERT INTO mailservice.approvals (companyID, email, docID, approveDate, name, surname) VALUES (7, 'anna@client.example', '{Doc}', NOW() - INTERVAL 1 HOUR, 'Anna', 'O''Neil')")
-        DI.CheckConfirmDocs()
+        Assert.True(DI.CheckConfirmDocs())
         Web($"UPDATE mailservice.approvals SET surname = 'Later' WHERE docID = '{Doc}'")
         DI.CheckConfirmDocs()
         Assert.Equal("Anna O'Neil", CStr(Local($"SELECT ConfirmName FROM Confirmations WHERE DocID = {Doc}")))

@@ -26,6 +26,16 @@ Public Class OrderStateSyncTests
         DI.CheckCanceled()
         Assert.Equal("0 found", CStr(Web($"SELECT CONCAT(IsCancelled, ' ', CancelReason) FROM TblBlanks WHERE ID = {Own}")))
         Assert.Equal("", DI.ErrorText)
+        ' a web update that fails stops the run, and the next run on the same connections goes through
+        Local($"UPDATE TblBlanks SET IsCancelled = 1, CancelReason = N'again' WHERE ID = {Own}")
+        Web("ALTER TABLE TblBlanks CHANGE CancelReason Reason VARCHAR(500) NULL DEFAULT ''")
+        Try
+            DI.CheckCanceled()
+        Finally
+            Web("ALTER TABLE TblBlanks CHANGE Reason CancelReason VARCHAR(500) NULL DEFAULT ''")
+        End Try
+        DI.CheckCanceled()
+        Assert.Equal("1 again", CStr(Web($"SELECT CONCAT(IsCancelled, ' ', CancelReason) FROM TblBlanks WHERE ID = {Own}")))
         DI.Dispose()
     End Sub
 

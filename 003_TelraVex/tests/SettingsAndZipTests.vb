@@ -1,11 +1,12 @@
 Imports System.IO.Compression
 
 Public Class SettingsAndZipTests
-    ' Job 5: a plain password in the INI is stored Crypt'ed under DpPasswordC, and read back through DeCrypt.
+    ' Job 5: a plain password in the INI is stored Crypt'ed under DpPasswordC, and read back through DeCrypt; without login
+    ' entries the connection strings keep their own users.
     <Fact>
     Sub ProcSetupStoresPasswordCryptedAndReadsItBack()
         ' the keys it changes, put back afterwards for the other tests
-        Dim Saved = {"DpLogin", "DpPassword", "DpPasswordC"}.ToDictionary(Function(k) k, Function(k) GetParamINI(k, Nothing))
+        Dim Saved = {"DpLogin", "DpPassword", "DpPasswordC", "MyLogin"}.ToDictionary(Function(k) k, Function(k) GetParamINI(k, Nothing))
         Try
             DelParamINI("DpPasswordC")
             SetParamINI("DpLogin", "dp_user")
@@ -18,6 +19,10 @@ Public Class SettingsAndZipTests
             Assert.Equal("", GetParamINI("DpPassword", ""))
             Assert.Equal("Secr3t!pw", GetParamString(DpSQL_ConnectionString, "Pwd"))
             Assert.Equal("dp_user", GetParamString(DpSQL_ConnectionString, "Uid"))
+            DelParamINI("DpLogin") : DelParamINI("MyLogin")
+            procSetup()
+            Assert.Equal("dp", GetParamString(DpSQL_ConnectionString, "Uid"))
+            Assert.Equal("cm_sync2", GetParamString(MySQL_ConnectionString, "Uid"))
         Finally
             PutBack(Saved)
         End Try
@@ -43,6 +48,22 @@ Public Class SettingsAndZipTests
         Assert.Equal("plan", File.ReadAllText(Path.Combine(outDir, "plan.txt")))
         Assert.Equal("part", File.ReadAllText(Path.Combine(outDir, "sub", "part.txt")))
         Assert.Equal(11, ModuleZip.ExtractAllFromZip(Path.Combine(outDir, "plan.txt"), outDir))
+        ' six entries whose stored CRC-32 does not fit (in the local header at 14 and the central record at 16) fail it
+        Dim Six = Path.Combine(dir, "six.zip")
+        Using z = ZipFile.Open(Six, ZipArchiveMode.Create)
+            For i = 1 To 6
+                Using w As New StreamWriter(z.CreateEntry(i & ".txt").Open()) : w.Write("entry " & i) : End Using
+            Next
+        End Using
+        Dim Bytes = File.ReadAllBytes(Six)
+        For i = 0 To Bytes.Length - 20
+            Select Case BitConverter.ToInt32(Bytes, i)
+                Case &H4034B50 : Bytes(i + 14) = Bytes(i + 14) Xor 1
+                Case &H2014B50 : Bytes(i + 16) = Bytes(i + 16) Xor 1
+            End Select
+        Next
+        File.WriteAllBytes(Six, Bytes)
+        Assert.Equal(6, ModuleZip.ExtractAllFromZip(Six, outDir))
     End Sub
 
     ' Job 29: a zip made by CreateToZip lists, tests and extracts its file, and a stored CRC that does not fit fails TestZip;

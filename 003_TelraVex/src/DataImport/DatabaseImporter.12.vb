@@ -293,6 +293,7 @@ Partial Public Class DatabaseImporter
 
         Do
             _Error = False
+            objFTP.ErrorFTP = False
 
             SQLCommand1.CommandText = "SELECT TOP 1 ID FROM TblBlanks " _
                                     & "WHERE BranchId = " & Branch & " AND CodesChanged = 1 " _
@@ -315,8 +316,8 @@ Partial Public Class DatabaseImporter
 
             If OrderLast > 0 Then
 
-                ' Nothing is uploaded in this loop, so this test uses whatever FTP error state
-                ' earlier work left. _Error was reset at the top of the pass.
+                ' Nothing is uploaded in this loop; both error flags were reset at the top of the
+                ' pass.
                 If objFTP.ErrorFTP Or _Error Then
 
                     _Error = True

@@ -41,7 +41,7 @@ Partial Public Class DatabaseImporter
             sqlcmd1.CommandText = "UPDATE Param SET ParamValue = '" & Format(Now(), "yyyy-MM-dd HH:mm:ss") & "' WHERE ParamName LIKE N'LastSynchroActive'" & vbCrLf &
                     sqlcmd1.CommandText
             Dim ob1 As Object = sqlcmd1.ExecuteScalar()
-            GetParamSQL = IIf(IsDBNull(ob1), Replace(ob1, "''", "'"), ob1)
+            GetParamSQL = If(IsDBNull(ob1), "", Replace(ob1, "''", "'"))
         Catch exp1 As SqlClient.SqlException
             PCH(exp1.Message, True, False, "")
         Catch exp As Exception
@@ -192,14 +192,20 @@ Exitpoint:
                         _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                         _ErrorText &= "MySQL  Error!" & vbCrLf & exp2.Message & vbCrLf & exp2.StackTrace & vbCrLf & exp2.Source
                         PCH(_ErrorText, True, False, "")
+                        sqlDataReader1.Close()
+                        MmyConnection.Close()
                         Exit Sub
                     Catch exp1 As System.Data.OleDb.OleDbException
                         _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                         _ErrorText &= "Error!" & vbCrLf & exp1.Message & vbCrLf & exp1.StackTrace & vbCrLf & exp1.Source
+                        sqlDataReader1.Close()
+                        MmyConnection.Close()
                         Exit Sub
                     Catch exp As Exception
                         _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                         _ErrorText &= "Error!" & vbCrLf & exp.Message & vbCrLf & exp.StackTrace & vbCrLf & exp.Source
+                        sqlDataReader1.Close()
+                        MmyConnection.Close()
                         Exit Sub
                     End Try
                 Loop
@@ -209,10 +215,12 @@ Exitpoint:
             Catch exp As Data.SqlClient.SqlException
                 _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                 _ErrorText &= "Error ! Error N " & exp.Number & vbCrLf & exp.Message & vbCrLf & exp.Procedure & vbCrLf
+                MmyConnection.Close()
                 Exit Sub
             Catch exp As Exception
                 _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                 _ErrorText &= "Error!" & vbCrLf & exp.Message & vbCrLf & exp.StackTrace & vbCrLf & exp.Source & vbCrLf
+                MmyConnection.Close()
                 Exit Sub
             End Try
         Else
@@ -235,14 +243,20 @@ Exitpoint:
                     Catch exp2 As MySqlException
                         _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                         _ErrorText &= "MySQL  Error!" & vbCrLf & exp2.Message & vbCrLf & exp2.StackTrace & vbCrLf & exp2.Source
+                        sqlDataReader1.Close()
+                        MmyConnection.Close()
                         Exit Sub
                     Catch exp1 As System.Data.OleDb.OleDbException
                         _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                         _ErrorText &= "Error!" & vbCrLf & exp1.Message & vbCrLf & exp1.StackTrace & vbCrLf & exp1.Source
+                        sqlDataReader1.Close()
+                        MmyConnection.Close()
                         Exit Sub
                     Catch exp As Exception
                         _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                         _ErrorText &= "Error!" & vbCrLf & exp.Message & vbCrLf & exp.StackTrace & vbCrLf & exp.Source
+                        sqlDataReader1.Close()
+                        MmyConnection.Close()
                         Exit Sub
                     End Try
                 Loop
@@ -251,10 +265,12 @@ Exitpoint:
             Catch exp As Data.SqlClient.SqlException
                 _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                 _ErrorText &= "Error ! Error N " & exp.Number & vbCrLf & exp.Message & vbCrLf & exp.Procedure & vbCrLf
+                MmyConnection.Close()
                 Exit Sub
             Catch exp As Exception
                 _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                 _ErrorText &= "Error!" & vbCrLf & exp.Message & vbCrLf & exp.StackTrace & vbCrLf & exp.Source & vbCrLf
+                MmyConnection.Close()
                 Exit Sub
             End Try
             Dim r1 As MySqlDataReader
@@ -275,14 +291,17 @@ Exitpoint:
                 _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                 _ErrorText &= "MySQL  Error!" & vbCrLf & exp1.Message & vbCrLf & exp1.StackTrace & vbCrLf & exp1.Source
                 PCH(_ErrorText, True, False, "")
+                MmyConnection.Close()
                 Exit Sub
             Catch exp1 As System.Data.OleDb.OleDbException
                 _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                 _ErrorText &= "Error!" & vbCrLf & exp1.Message & vbCrLf & exp1.StackTrace & vbCrLf & exp1.Source
+                MmyConnection.Close()
                 Exit Sub
             Catch exp As Exception
                 _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                 _ErrorText &= "Error!" & vbCrLf & exp.Message & vbCrLf & exp.StackTrace & vbCrLf & exp.Source
+                MmyConnection.Close()
                 Exit Sub
             End Try
             CheckNum = 0
@@ -311,10 +330,12 @@ Exitpoint:
                 Catch exp1 As Data.SqlClient.SqlException
                     _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                     _ErrorText &= "Error! Error N " & exp1.Number & vbCrLf & exp1.Message & vbCrLf & exp1.Procedure
+                    MmyConnection.Close()
                     Exit Sub
                 Catch exp As Exception
                     _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                     _ErrorText &= "Error!" & vbCrLf & exp.Message & vbCrLf & exp.StackTrace & vbCrLf & exp.Source
+                    MmyConnection.Close()
                     Exit Sub
                 End Try
                 UpdateNum += IIf(RowsAffected > 0, 1, 0)

@@ -51,6 +51,7 @@ Partial Public Class DatabaseImporter
             _Error = False
             ConnectMSSQL(False)
             If _Error Then
+                conn.Close()
                 GoTo ReExit
             End If
         End If

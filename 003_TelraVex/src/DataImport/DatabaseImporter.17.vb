@@ -104,15 +104,21 @@ Namespace DataImport
 							_ErrorText &= "MySQL  Error!" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace & vbCrLf & ex.Source
 
 							PCH(_ErrorText, True, False, "")
+							readerMSSQL.Close()
+							myConnection.Close()
 							Exit Sub
 						Catch ex As OleDb.OleDbException
 							_ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
 							_ErrorText &= "Error!" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace & vbCrLf & ex.Source
+							readerMSSQL.Close()
+							myConnection.Close()
 							Exit Sub
 						Catch ex As Exception
 							_ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
 							_ErrorText &= "Error!" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace & vbCrLf & ex.Source
 
+							readerMSSQL.Close()
+							myConnection.Close()
 							Exit Sub
 						End Try
 

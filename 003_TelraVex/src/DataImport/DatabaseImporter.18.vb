@@ -59,9 +59,9 @@ Namespace DataImport
                 objFTP.RemotePort = 21
 
                 Dim RemotePath As String
-                ' A slash is added only when FTP_Dir does not start with one, so "site" gives
-                ' "site/orders".
-                RemotePath = FTP_Dir & IIf(Left(FTP_Dir, 1) = "/", "", "/") & "orders"
+                ' A slash is added only when FTP_Dir does not end with one, so "site" and "site/"
+                ' give "site/orders".
+                RemotePath = FTP_Dir & IIf(Right(FTP_Dir, 1) = "/", "", "/") & "orders"
                 objFTP.RemotePath = RemotePath
                 objFTP.CheckCloseConnection()
                 objFTP.Login()

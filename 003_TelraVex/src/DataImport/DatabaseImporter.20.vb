@@ -143,7 +143,8 @@ Partial Public Class DatabaseImporter
                     ArcBasePeriod = 0
                 End If
 
-                LimitDocCount = CInt(GetParamSQL("LimitDocCountSendToArc", CStr(1000), True, ""))
+                ' Stores the default when the setting is missing; the checked value above stands.
+                GetParamSQL("LimitDocCountSendToArc", CStr(1000), True, "")
 
 
                 PCH("DocumentName=" & IIf(DocumentName = 1, "Bill", "Invoice") & " " _

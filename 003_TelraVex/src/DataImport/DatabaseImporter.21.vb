@@ -87,7 +87,8 @@ Partial Public Class DatabaseImporter
             BaseType = 0
         End If
 
-        LimitDocCountSendToArc = GetParamSQL("LimitDocCountSendToArc", CStr(1000), True, "")
+        ' Stores the default when the setting is missing; the checked value above stands.
+        GetParamSQL("LimitDocCountSendToArc", CStr(1000), True, "")
 
         Try
 

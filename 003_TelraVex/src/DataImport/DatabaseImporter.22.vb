@@ -184,7 +184,7 @@ Partial Public Class DatabaseImporter
                             ' The count is tested after the move, so a run moves up to
                             ' CountFilesLimit + 1 files.
                             If CountProcessedFiles > CountFilesLimit Then
-                                If Now.Hour < 18 Or Now.Hour > 6 Then
+                                If Now.Hour < 18 And Now.Hour > 6 Then
                                     PCH("Time limit!", True, False, "")
                                     Exit For
                                 End If
@@ -405,7 +405,7 @@ Partial Public Class DatabaseImporter
                         ' This runs even when the archive folder could not be created, so the
                         ' count stays unchanged for that file.
                         If CountProcessedFiles > CountFilesLimit Then
-                            If Now.Hour < 18 Or Now.Hour > 6 Then
+                            If Now.Hour < 18 And Now.Hour > 6 Then
                                 PCH("*** Time limit! ***", True, False, "")
                                 Exit For
                             End If

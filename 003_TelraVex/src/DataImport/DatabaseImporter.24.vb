@@ -444,6 +444,7 @@ ExitErr:
 
 
             PCH("Check CheckConfirmDocs Finish ", True, False, "")
+            CheckConfirmDocs = True
 
             cnSQL.Close()
             cnSQL = Nothing

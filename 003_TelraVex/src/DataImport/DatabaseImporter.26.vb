@@ -179,7 +179,7 @@ Partial Public Class DatabaseImporter
             ' ConnectMSSQL reports failure only through _Error, so the flag is cleared first.
             _Error = False
             ConnectMSSQL(False)
-            If _Error Then Exit Sub
+            If _Error Then conWEB.Close() : conWEB.Dispose() : Exit Sub
         End If
 
 

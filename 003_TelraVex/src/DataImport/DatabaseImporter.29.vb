@@ -247,6 +247,7 @@ Partial Public Class DatabaseImporter
                     MySQLCommand1.ExecuteNonQuery()
                 Catch ex As MySqlException
                     ModuleMain.PCH("Error!" & vbNewLine & ex.Message & vbNewLine & ex.StackTrace & vbNewLine & ex.Source, True, False, "")
+                    dr_SQL.Close() : dr_SQL = Nothing
                     If InStr(ex.Message, "DataReader", CompareMethod.Text) > 0 Then conCopyM_Exec.Close()
                     Exit Sub
                 Catch ex As OleDb.OleDbException

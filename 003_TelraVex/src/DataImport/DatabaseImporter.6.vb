@@ -207,7 +207,7 @@ Partial Public Class DatabaseImporter
 
                             If src.Length < 10 AndAlso IsNumeric(src) Then
 
-                                SQLCommand1.CommandText = "SELECT FileDate FROM ScanFiles WHERE FileName LIKE N'" & Replace(ScansDir(iC), "'", "''") & "'"
+                                SQLCommand1.CommandText = "SELECT FileDate FROM ScanFiles WHERE FileName = N'" & Replace(ScansDir(iC), "'", "''") & "'"
                                 Try
                                     tmp = SQLCommand1.ExecuteScalar
                                 Catch ex_s As SqlException
@@ -246,8 +246,8 @@ Partial Public Class DatabaseImporter
                                             If _Error = False Then
 
                                                 'Update SQL
-                                                SQLCommand1.CommandText = "IF EXISTS(SELECT ID FROM ScanFiles WHERE FileName LIKE N'" & Replace(ScansDir(iC), "'", "''") & "') " & vbCrLf & _
-                                                "DELETE FROM ScanFiles WHERE FileName LIKE N'" & Replace(ScansDir(iC), "'", "''") & "' " & vbCrLf & _
+                                                SQLCommand1.CommandText = "IF EXISTS(SELECT ID FROM ScanFiles WHERE FileName = N'" & Replace(ScansDir(iC), "'", "''") & "') " & vbCrLf & _
+                                                "DELETE FROM ScanFiles WHERE FileName = N'" & Replace(ScansDir(iC), "'", "''") & "' " & vbCrLf & _
                                                 "INSERT INTO ScanFiles (FileName, FileDate, Status) " & _
                                                 "VALUES (N'" & Replace(ScansDir(iC), "'", "''") & "', N'" & Format(FileLastWriteDate, "yyyyMMdd HH:mm:ss") & "', 2)"
                                                 SQLCommand1.ExecuteNonQuery()

@@ -104,9 +104,9 @@ Namespace DataImport
                             ' The delete followed by the insert leaves one row per name, with
                             ' status 2 and the file's last write time formatted as yyyyMMdd
                             ' HH:mm:ss.
-                            SQLCommand1.CommandText = "IF EXISTS(SELECT ID FROM ScanFiles WHERE FileName LIKE N'" & fileName2 & "') " & vbCrLf & _
+                            SQLCommand1.CommandText = "IF EXISTS(SELECT ID FROM ScanFiles WHERE FileName = N'" & fileName2 & "') " & vbCrLf & _
                                         "DELETE FROM ScanFiles " & _
-                                        "WHERE FileName LIKE N'" & fileName2 & "' " & vbCrLf & _
+                                        "WHERE FileName = N'" & fileName2 & "' " & vbCrLf & _
                                         "INSERT INTO ScanFiles (FileName, FileDate, Status) " & _
                                         "VALUES (N'" & fileName2 & "', N'" & Format(FileDate, "yyyyMMdd HH:mm:ss") & "', 2)"
                             Try

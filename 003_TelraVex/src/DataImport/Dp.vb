@@ -1744,12 +1744,13 @@ Exet:
                                             End If
                                         Next
                                     End If
+                                    ' Only a photo set that came down and unpacked is done; any other stays for the next run.
+                                    SQLCommand1.CommandText = "UPDATE AmazonPhoto SET State = 1 WHERE orderID = " + CStr(orderID) + " AND productNum = " + CStr(productNum) + vbCrLf +
+                                                              "UPDATE Param SET ParamValue = '" & Format(Now(), "yyyy-MM-dd HH:mm:ss") & "' WHERE ParamName LIKE N'LastSynchroActive'"
+                                    SQLCommand1.ExecuteNonQuery()
+                                    System.Windows.Forms.Application.DoEvents()
                                 End If
                             End If
-                            System.Windows.Forms.Application.DoEvents()
-                            SQLCommand1.CommandText = "UPDATE AmazonPhoto SET State = 1 WHERE orderID = " + CStr(orderID) + " AND productNum = " + CStr(productNum) + vbCrLf +
-                                                      "UPDATE Param SET ParamValue = '" & Format(Now(), "yyyy-MM-dd HH:mm:ss") & "' WHERE ParamName LIKE N'LastSynchroActive'"
-                            SQLCommand1.ExecuteNonQuery()
                             System.Windows.Forms.Application.DoEvents()
 
                         Catch msSql As SqlClient.SqlException

@@ -323,9 +323,8 @@ Public Class FTP
     ''' <param name="bOverwrite"> Overwrite file or resume if it exists </param>
     Public Sub UploadFile(ByVal sFileName As String, ByVal bOverwrite As Boolean)
         Try
-            ' The same string is used as the local path and as the name appended to the remote
-            ' path.
-            FtpWebProxy.WebFileManager.GetInstance().TransferFile(sFileName, m_sRemotePath + "/" + sFileName, True, bOverwrite)
+            ' The file is read from the given path and keeps only its name on the server.
+            FtpWebProxy.WebFileManager.GetInstance().TransferFile(sFileName, m_sRemotePath + "/" + IO.Path.GetFileName(sFileName), True, bOverwrite)
         Catch exp As Exception
             _Error = True
             AddMessage(exp.Message)

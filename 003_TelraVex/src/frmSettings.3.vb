@@ -402,9 +402,11 @@ Partial Public Class frmSettings
             commMS_SQL.ExecuteNonQuery()
         Catch objException As SqlException
             PCH("Error! Error N " & CStr(objException.Number) & vbCrLf & objException.Message & vbCrLf & objException.Procedure, True)
+            comMS_SQL.Close()
             Exit Sub
         Catch objException As Exception
             PCH("Error!" & vbCrLf & objException.Message & vbCrLf & objException.StackTrace & vbCrLf & objException.Source, True)
+            comMS_SQL.Close()
             Exit Sub
         End Try
 
@@ -618,9 +620,11 @@ Partial Public Class frmSettings
             End If
         Catch objException As SqlException
             PCH("Error! Error N " & CStr(objException.Number) & vbCrLf & objException.Message & vbCrLf & objException.Procedure, True)
+            comMS_SQL.Close()
             Exit Sub
         Catch objException As Exception
             PCH("Error!" & vbCrLf & objException.Message & vbCrLf & objException.StackTrace & vbCrLf & objException.Source, True)
+            comMS_SQL.Close()
             Exit Sub
         End Try
 
@@ -664,8 +668,8 @@ Partial Public Class frmSettings
         If IsNumeric(txtDeleteOldOrders.Text) Then
             ' Assigning the clamped number raises TextChanged once more; the new text is in range,
             ' so it stops there. Non-numeric text is left untouched.
-            If CInt(txtDeleteOldOrders.Text) < 0 Then txtDeleteOldOrders.Text = 0
-            If CInt(txtDeleteOldOrders.Text) > 400 Then txtDeleteOldOrders.Text = 400
+            If CDbl(txtDeleteOldOrders.Text) < 0 Then txtDeleteOldOrders.Text = 0
+            If CDbl(txtDeleteOldOrders.Text) > 400 Then txtDeleteOldOrders.Text = 400
         End If
     End Sub
 

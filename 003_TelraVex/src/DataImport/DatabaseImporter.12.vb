@@ -452,10 +452,12 @@ Partial Public Class DatabaseImporter
         Catch ex As SqlException
             _ErrorText = _ErrorText & Format(Now, "dd/MM/yy HH:mm:ss ")
             _ErrorText = _ErrorText & "Error! Error N " & ex.Number & vbNewLine & ex.Message & vbNewLine & ex.Procedure
+            If dr IsNot Nothing Then dr.Close()
             Exit Sub
         Catch ex As Exception
             _ErrorText = _ErrorText & Format(Now, "dd/MM/yy HH:mm:ss ")
             _ErrorText = _ErrorText & "Error!" & vbNewLine & ex.Message & vbNewLine & ex.StackTrace & vbNewLine & ex.Source
+            If dr IsNot Nothing Then dr.Close()
             Exit Sub
         End Try
 
@@ -515,8 +517,12 @@ Partial Public Class DatabaseImporter
                         SetSynchronizationStatusWEB(Users(j), 2, False)
                     End If
 
-                    PCH(Users(j) & " - Ok", True, False, "")
-                    cntLenOK = cntLenOK + 1
+                    If _Error Then
+                        PCH(Users(j) & " - Error!", True, False, "")
+                    Else
+                        PCH(Users(j) & " - Ok", True, False, "")
+                        cntLenOK = cntLenOK + 1
+                    End If
                 Else
                     ' This counts orders where the download or code update set _Error, not orders
                     ' with no codes.

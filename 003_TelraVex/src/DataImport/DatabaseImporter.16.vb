@@ -74,14 +74,17 @@ Partial Public Class DatabaseImporter
             _ErrorText &= Format(Now(), "dd/MM/yy HH:mm:ss ")
             _ErrorText &= "MySQL  Error!" & vbNewLine & myerror.Message & vbNewLine & myerror.StackTrace & vbNewLine & myerror.Source
             PCH(_ErrorText, True, False, "")
+            conn.Close()
             Return
         Catch myerror As OleDb.OleDbException
             _ErrorText &= Format(Now(), "dd/MM/yy HH:mm:ss ")
             _ErrorText &= "Error!" & vbNewLine & myerror.Message & vbNewLine & myerror.StackTrace & vbNewLine & myerror.Source
+            conn.Close()
             Return
         Catch ex As Exception
             _ErrorText &= Format(Now(), "dd/MM/yy HH:mm:ss ")
             _ErrorText &= "Error!" & vbNewLine & ex.Message & vbNewLine & ex.StackTrace & vbNewLine & ex.Source
+            conn.Close()
             Return
         End Try
         TeltRec = 0
@@ -122,10 +125,12 @@ Partial Public Class DatabaseImporter
             Catch myerror As SqlException
                 _ErrorText &= Format(Now(), "dd/MM/yy HH:mm:ss ")
                 _ErrorText &= "Error! Error N " & myerror.Number & vbNewLine & myerror.Message & vbNewLine & myerror.Procedure
+                conn.Close()
                 Return
             Catch ex As Exception
                 _ErrorText &= Format(Now(), "dd/MM/yy HH:mm:ss ")
                 _ErrorText &= "Error!" & vbNewLine & ex.Message & vbNewLine & ex.StackTrace & vbNewLine & ex.Source
+                conn.Close()
                 Return
             End Try
             TeltRec += 1

@@ -134,6 +134,7 @@ Namespace DataImport
             End If
 
             PCH("Start Delete Old Scans.", True, False, "")
+            DelHTML = 0
             Try
                 objFTP.RemoteHostFTPServer = FTP_Server
                 objFTP.RemotePassword = ""
@@ -207,8 +208,6 @@ Namespace DataImport
                         End Try
                     End If
                 Next
-                ' DelHTML is not reset, so this count also includes pages deleted in the first
-                ' pass.
                 PCH("Deleted " & DelHTML & " SCAN files on server with RedTable!", True, False, "")
                 If IsUpdateSynchronizationStatusWEB Then
                     If Branch <> 0 Then

@@ -203,11 +203,13 @@ Partial Public Class DatabaseImporter
             ds.Tables("LPriceListItem").PrimaryKey = column
 
         Catch ex As SqlClient.SqlException
+            conWEB.Close() : conWEB.Dispose()
             _ErrorText += Format(Now, "dd/MM/yy HH:mm:ss ")
             _ErrorText += "Error! Error N " & ex.Number & vbNewLine & ex.Message & vbNewLine & ex.Procedure
             ModuleMain.PCH(_ErrorText, True, False, "")
             Exit Sub
         Catch ex As Exception
+            conWEB.Close() : conWEB.Dispose()
             _ErrorText += Format(Now, "dd/MM/yy HH:mm:ss ")
             _ErrorText += "Error!" & vbNewLine & ex.Message & vbNewLine & ex.StackTrace & vbNewLine & ex.Source
             ModuleMain.PCH(_ErrorText, True, False, "")

@@ -50,11 +50,11 @@ Namespace DataImport
 
 
                 ' ConnectMSSQL reports failure through _Error, so it is cleared first. On failure
-                ' the jump skips the query and the logging.
+                ' the web connection is closed and the jump skips the query and the logging.
                 If Me.conCopyM_Exec Is Nothing OrElse Not (Me.conCopyM_Exec.State = ConnectionState.Open) Then
                     _Error = False
                     ConnectMSSQL(False)
-                    If _Error Then GoTo error_Handler
+                    If _Error Then myConnector.Close() : GoTo error_Handler
                 End If
 
 

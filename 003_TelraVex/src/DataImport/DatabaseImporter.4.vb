@@ -68,7 +68,7 @@ Partial Public Class DatabaseImporter
                     If InStr(Web_ServerPath, ".webhost.example", CompareMethod.Text) > 0 Then
                         Web_ServerPath = FTP_Dir.Trim.ToLower
                         Web_ServerPath = CStr(IIf(Left(Web_ServerPath, 3).ToLower = "cm.", Mid(Web_ServerPath, 4), Web_ServerPath))
-                        Web_ServerPath = Left(Web_ServerPath, InStr(Web_ServerPath, "/upload", CompareMethod.Text) - 1)
+                        If InStr(Web_ServerPath, "/upload", CompareMethod.Text) > 0 Then Web_ServerPath = Left(Web_ServerPath, InStr(Web_ServerPath, "/upload", CompareMethod.Text) - 1)
                         Web_ServerPath = Replace(Web_ServerPath, "/htdocs", "", 1, 1)
                     ElseIf InStr(Web_ServerPath, ".legacyhost.example", CompareMethod.Text) > 0 Then
                         Web_ServerPath = Replace(Web_ServerPath, ".legacyhost.example", ".webhost.example", 1, 1)

@@ -603,9 +603,10 @@ Public Class FTP
                                 ErrorFTP = False
                                 DownloadFile(FilesFTP(i), LocalPath & "\" & FileNameLoc)
                                 If File.Exists(LocalPath & "\" & FileNameLoc) Then
-                                    ' A size mismatch is not retried; it ends the whole transfer.
+                                    ' A size mismatch is not retried; it ends the whole transfer. A size the
+                                    ' server could not give (-1) is not compared.
                                     ' Non-HTML files are deleted, but an HTML file is kept.
-                                    If CommonNET.GetFileSize(LocalPath & "\" & FileNameLoc) <> fileSize Then
+                                    If fileSize >= 0 AndAlso CommonNET.GetFileSize(LocalPath & "\" & FileNameLoc) <> fileSize Then
                                         _Error = True
                                         PCH("File: " & LocalPath & "\" & FileNameLoc & " no correct size! (<> " & fileSize & ")", True, False, "")
                                         Try
@@ -650,9 +651,8 @@ Public Class FTP
                     End If
                     Windows.Forms.Application.DoEvents()
                 Next
-                ' For "*.*" the count is compared with UBound, the file count minus one. For "*"
-                ' it is compared with Length.
-                If CountFiles <> UBound(FilesFTP) And FileName = "*.*" Then
+                ' For "*.*" and for "*" the count is compared with the number of files listed.
+                If CountFiles <> FilesFTP.Length And FileName = "*.*" Then
                     AddMessage("Error! In FTP~Directory " & UBound(FilesFTP) & " files. Download " & CountFiles & " files!")
                 End If
                 If CountFiles <> FilesFTP.Length And FileName = "*" Then

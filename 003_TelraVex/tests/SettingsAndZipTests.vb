@@ -1,6 +1,18 @@
 Imports System.IO.Compression
 
 Public Class SettingsAndZipTests
+    ' A copy of the zip with every entry's stored CRC-32 altered, in its local header (at 14) and its central directory record (at 16).
+    Shared Sub DamageCrcs(Zip As String, Copy As String)
+        Dim Bytes = File.ReadAllBytes(Zip)
+        For i = 0 To Bytes.Length - 20
+            Select Case BitConverter.ToInt32(Bytes, i)
+                Case &H4034B50 : Bytes(i + 14) = Bytes(i + 14) Xor 1
+                Case &H2014B50 : Bytes(i + 16) = Bytes(i + 16) Xor 1
+            End Select
+        Next
+        File.WriteAllBytes(Copy, Bytes)
+    End Sub
+
     ' Job 5: a plain password in the INI is stored Crypt'ed under DpPasswordC, and read back through DeCrypt; without login
     ' entries the connection strings keep their own users.
     <Fact>
@@ -48,21 +60,14 @@ Public Class SettingsAndZipTests
         Assert.Equal("plan", File.ReadAllText(Path.Combine(outDir, "plan.txt")))
         Assert.Equal("part", File.ReadAllText(Path.Combine(outDir, "sub", "part.txt")))
         Assert.Equal(11, ModuleZip.ExtractAllFromZip(Path.Combine(outDir, "plan.txt"), outDir))
-        ' six entries whose stored CRC-32 does not fit (in the local header at 14 and the central record at 16) fail it
+        ' six entries whose stored CRC-32 does not fit fail it
         Dim Six = Path.Combine(dir, "six.zip")
         Using z = ZipFile.Open(Six, ZipArchiveMode.Create)
             For i = 1 To 6
                 Using w As New StreamWriter(z.CreateEntry(i & ".txt").Open()) : w.Write("entry " & i) : End Using
             Next
         End Using
-        Dim Bytes = File.ReadAllBytes(Six)
-        For i = 0 To Bytes.Length - 20
-            Select Case BitConverter.ToInt32(Bytes, i)
-                Case &H4034B50 : Bytes(i + 14) = Bytes(i + 14) Xor 1
-                Case &H2014B50 : Bytes(i + 16) = Bytes(i + 16) Xor 1
-            End Select
-        Next
-        File.WriteAllBytes(Six, Bytes)
+        DamageCrcs(Six, Six)
         Assert.Equal(6, ModuleZip.ExtractAllFromZip(Six, outDir))
     End Sub
 
@@ -77,11 +82,7 @@ Public Class SettingsAndZipTests
         Assert.Equal(0, ModuleZip.CreateToZip(zipName, Path.Combine(dir, "form.html")))
         Assert.Equal({"form.html"}, ModuleZip.GetFileNameFromZip(zipName))
         Assert.Equal(0, ModuleZip.TestZip(zipName))
-        ' the entry's stored CRC-32 altered in its local header (at 14) and its central directory record (at 16)
-        Dim Bytes = File.ReadAllBytes(zipName), Central = Enumerable.Range(0, Bytes.Length - 4).First(Function(i) BitConverter.ToInt32(Bytes, i) = &H2014B50)
-        Bytes(14) = Bytes(14) Xor 1
-        Bytes(Central + 16) = Bytes(Central + 16) Xor 1
-        File.WriteAllBytes(Path.Combine(dir, "bad.zip"), Bytes)
+        DamageCrcs(zipName, Path.Combine(dir, "bad.zip"))
         Assert.Equal(1, ModuleZip.TestZip(Path.Combine(dir, "bad.zip")))
         Assert.Equal(0, ModuleZip.ExtractFromZip(zipName, "form.html", dir, "copy.html"))
         Assert.Equal("<html>form</html>", File.ReadAllText(Path.Combine(dir, "copy.html")))

@@ -60,6 +60,12 @@ Public Class BranchSyncTests
         End Try
         Assert.Equal("C-5", CStr(Local("SELECT Codes FROM TblBlanks WHERE ID = " & Down)))
         Assert.Equal(3, CInt(Web("SELECT SynchronizationStatus FROM TblBlanks WHERE ID = " & Down)))
+        ' an order the web does not hold keeps its codes and remarks
+        Dim Gone = Order("N'E-1'")
+        Local("UPDATE TblBlanks SET CommentsRt = N'kept' WHERE ID = " & Gone)
+        Web("DELETE FROM TblBlanks WHERE ID = " & Gone)
+        DI.UpdateCodes(Gone, False)
+        Assert.Equal("E-1,kept", Rows("SELECT Codes, CommentsRt FROM TblBlanks WHERE ID = " & Gone))
         DI.Dispose()
     End Sub
 

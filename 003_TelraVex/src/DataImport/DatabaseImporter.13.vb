@@ -184,8 +184,8 @@ Partial Public Class DatabaseImporter
 
         Else
             Try
-                ' If the row is missing, ExecuteScalar returns Nothing rather than DBNull, so the
-                ' NULL branch below is not taken and Trim turns the value into an empty string.
+                ' If the row is missing, ExecuteScalar returns Nothing rather than DBNull, and the
+                ' central row is left as it is.
                 mycmd.CommandText = "SELECT Codes FROM TblBlanks WHERE ID = " & OrderID
                 AMCode = mycmd.ExecuteScalar()
                 mycmd.CommandText = "SELECT CommentsRt FROM TblBlanks WHERE ID = " & OrderID
@@ -212,6 +212,7 @@ Partial Public Class DatabaseImporter
                 Exit Sub
             End Try
             Try
+                If AMCode Is Nothing Then Exit Try
                 ' SQLCommand1 is shared by the whole class, so parameters left over from an
                 ' earlier call are cleared before new ones are added.
                 SQLCommand1.Parameters.Clear()

@@ -74,7 +74,7 @@ namespace BRIVABEX.FtpWebProxy
             return instance;
         }
 
-        private string EncryptData(string input)
+        private string EncodeData(string input)
         {
             return HttpUtility.UrlEncode(Convert.ToBase64String(Encoding.UTF8.GetBytes(input)));
         }
@@ -90,10 +90,7 @@ namespace BRIVABEX.FtpWebProxy
         {
             String boundary = "----------------------------" + DateTime.Now.Ticks.ToString("x");
 
-            string url = webServiceScriptBaseUrl;
-            string uploadStringFormat = "?data=";
-
-            HttpWebRequest httpRequest = (HttpWebRequest)WebRequest.Create(url + uploadStringFormat + EncryptData(clientBaseData + "|upload|" + remotePath + "|" + overwrite));
+            HttpWebRequest httpRequest = (HttpWebRequest)WebRequest.Create(webServiceScriptBaseUrl + "?data=" + EncodeData(clientBaseData + "|upload|" + remotePath + "|" + overwrite));
             httpRequest.ContentType = "multipart/form-data; boundary=" + boundary;
             httpRequest.Method = "POST";
             httpRequest.KeepAlive = true;
@@ -151,11 +148,11 @@ namespace BRIVABEX.FtpWebProxy
 
             WebResponse webResponse = httpRequest.GetResponse();
 
-            Stream stream2 = webResponse.GetResponseStream();
+            Stream stream = webResponse.GetResponseStream();
 
-            StreamReader reader2 = new StreamReader(stream2);
+            StreamReader reader = new StreamReader(stream);
 
-            var response = reader2.ReadToEnd();
+            var response = reader.ReadToEnd();
             webResponse.Close();
             httpRequest = null;
             webResponse = null;
@@ -175,7 +172,7 @@ namespace BRIVABEX.FtpWebProxy
                     throw new Exception("Error: overwrite parameter is set to False, file " + localPath + " already exists");
                 }
             }
-            HttpWebRequest httpRequest = (HttpWebRequest)WebRequest.Create(webServiceScriptBaseUrl + "?data=" + EncryptData(clientBaseData + "|download|" + remotePath));
+            HttpWebRequest httpRequest = (HttpWebRequest)WebRequest.Create(webServiceScriptBaseUrl + "?data=" + EncodeData(clientBaseData + "|download|" + remotePath));
             httpRequest.Method = "GET";
             httpRequest.KeepAlive = true;
             httpRequest.Credentials = System.Net.CredentialCache.DefaultCredentials;
@@ -186,7 +183,7 @@ namespace BRIVABEX.FtpWebProxy
             {
                 webResponse = httpRequest.GetResponse();
 
-                Stream stream2 = webResponse.GetResponseStream();
+                Stream stream = webResponse.GetResponseStream();
 
                 FileStream downloadFileStream = new FileStream(localPath, FileMode.Create, FileAccess.Write);
 
@@ -194,7 +191,7 @@ namespace BRIVABEX.FtpWebProxy
                 int bytesRead;
                 while (true)
                 {
-                    bytesRead = stream2.Read(buffer, 0, 1024);
+                    bytesRead = stream.Read(buffer, 0, buffer.Length);
 
                     if (bytesRead > 0)
                     {
@@ -203,7 +200,7 @@ namespace BRIVABEX.FtpWebProxy
                     else
                     {
                         downloadFileStream.Close();
-                        stream2.Close();
+                        stream.Close();
 
                         break;
                     }
@@ -248,10 +245,7 @@ namespace BRIVABEX.FtpWebProxy
 
         public String[] GetRemoteFileList(string remotePath, string mask)
         {
-            string url = webServiceScriptBaseUrl;
-            string uploadStringFormat = "?data=";
-
-            HttpWebRequest httpRequest = (HttpWebRequest)WebRequest.Create(url + uploadStringFormat + EncryptData(clientBaseData + "|list|" + remotePath + "|" + mask));
+            HttpWebRequest httpRequest = (HttpWebRequest)WebRequest.Create(webServiceScriptBaseUrl + "?data=" + EncodeData(clientBaseData + "|list|" + remotePath + "|" + mask));
             httpRequest.Method = "GET";
             httpRequest.KeepAlive = true;
             httpRequest.Credentials = System.Net.CredentialCache.DefaultCredentials;
@@ -260,9 +254,9 @@ namespace BRIVABEX.FtpWebProxy
 
             Stream stream = webResponse.GetResponseStream();
 
-            StreamReader reader2 = new StreamReader(stream);
+            StreamReader reader = new StreamReader(stream);
 
-            var response = reader2.ReadToEnd();
+            var response = reader.ReadToEnd();
             webResponse.Close();
 
             return response.Split(new String[] { "\n" }, StringSplitOptions.RemoveEmptyEntries);
@@ -270,7 +264,7 @@ namespace BRIVABEX.FtpWebProxy
 
         public bool CreateDirectory(string remotePath)
         {
-            HttpWebRequest httpRequest = (HttpWebRequest)WebRequest.Create(webServiceScriptBaseUrl + "?data=" + EncryptData(clientBaseData + "|create|" + remotePath));
+            HttpWebRequest httpRequest = (HttpWebRequest)WebRequest.Create(webServiceScriptBaseUrl + "?data=" + EncodeData(clientBaseData + "|create|" + remotePath));
             httpRequest.Method = "GET";
             httpRequest.KeepAlive = true;
             httpRequest.Credentials = System.Net.CredentialCache.DefaultCredentials;
@@ -279,9 +273,9 @@ namespace BRIVABEX.FtpWebProxy
 
             Stream stream = webResponse.GetResponseStream();
 
-            StreamReader reader2 = new StreamReader(stream);
+            StreamReader reader = new StreamReader(stream);
 
-            var response = reader2.ReadToEnd();
+            var response = reader.ReadToEnd();
             webResponse.Close();
             if (!String.IsNullOrEmpty(response))
             {
@@ -294,7 +288,7 @@ namespace BRIVABEX.FtpWebProxy
       
         public long GetRemoteFileSize(string fileName)
         {
-            HttpWebRequest httpRequest = (HttpWebRequest)WebRequest.Create(webServiceScriptBaseUrl + "?data=" + EncryptData(clientBaseData + "|filesize|" + fileName));
+            HttpWebRequest httpRequest = (HttpWebRequest)WebRequest.Create(webServiceScriptBaseUrl + "?data=" + EncodeData(clientBaseData + "|filesize|" + fileName));
             httpRequest.Method = "GET";
             httpRequest.KeepAlive = true;
             httpRequest.Credentials = System.Net.CredentialCache.DefaultCredentials;
@@ -303,9 +297,9 @@ namespace BRIVABEX.FtpWebProxy
 
             Stream stream = webResponse.GetResponseStream();
 
-            StreamReader reader2 = new StreamReader(stream);
+            StreamReader reader = new StreamReader(stream);
 
-            var response = reader2.ReadToEnd();           
+            var response = reader.ReadToEnd();           
             webResponse.Close();
 
             return long.Parse(response);
@@ -316,7 +310,7 @@ namespace BRIVABEX.FtpWebProxy
 
         public bool DeleteRemoteFile(string fileName)
         {
-            HttpWebRequest httpRequest = (HttpWebRequest)WebRequest.Create(webServiceScriptBaseUrl + "?data=" + EncryptData(clientBaseData + "|delete|" + fileName));
+            HttpWebRequest httpRequest = (HttpWebRequest)WebRequest.Create(webServiceScriptBaseUrl + "?data=" + EncodeData(clientBaseData + "|delete|" + fileName));
             httpRequest.Method = "GET";
             httpRequest.KeepAlive = true;
             httpRequest.Credentials = System.Net.CredentialCache.DefaultCredentials;
@@ -325,9 +319,9 @@ namespace BRIVABEX.FtpWebProxy
 
             Stream stream = webResponse.GetResponseStream();
 
-            StreamReader reader2 = new StreamReader(stream);
+            StreamReader reader = new StreamReader(stream);
 
-            var response = reader2.ReadToEnd();
+            var response = reader.ReadToEnd();
             webResponse.Close();
 
             return bool.Parse(response);

@@ -92,8 +92,7 @@ namespace BRIVABEX.MailTools
             {
                 var client = new WebClient();
                 var data = client.DownloadData(string.Format(getLogoURL, companyID));
-                string base64Str = System.Text.Encoding.UTF8.GetString(data);
-                return base64Str;
+                return System.Text.Encoding.UTF8.GetString(data);
             }
             catch(Exception)
             {
@@ -330,7 +329,7 @@ namespace BRIVABEX.MailTools
             }
         }
 
-        string ParseAll(string input)
+        string SkipToJsonArray(string input)
         {
             var index = input.IndexOf("[");
             if (index >= 0)
@@ -361,7 +360,7 @@ namespace BRIVABEX.MailTools
             var jss = new System.Web.Script.Serialization.JavaScriptSerializer();
             var wc = new WebClient();
             var result = wc.DownloadString(getPaidOrdersURL + "&fromDate=" + fromDate.ToString("yyyy-MM-dd") + "&clientID=" + clientID + "&companyID=" + companyID);
-            result = ParseAll(result);
+            result = SkipToJsonArray(result);
             result = result.Replace("0000-00-00", DateTime.MinValue.ToString("d"));
             try
             {
@@ -442,10 +441,9 @@ namespace BRIVABEX.MailTools
                 var result = client.DownloadString(moveMailsURL + "&companyID=" + companyID + 
                     (!string.IsNullOrEmpty(email) ? "&email=" + HttpUtility.UrlEncode(email) : ""));
                 var jss = new System.Web.Script.Serialization.JavaScriptSerializer();
-                var output = jss.Deserialize<Stats>(result);
-                stats = output;
-                if (output != null)
-                    return output.success;
+                stats = jss.Deserialize<Stats>(result);
+                if (stats != null)
+                    return stats.success;
                 return false;
             }
             catch (Exception ex)

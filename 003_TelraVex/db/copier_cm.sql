@@ -13,7 +13,7 @@ ALTER DATABASE copier_cm CHARACTER SET utf8mb4 COLLATE utf8mb4_general_ci;
 --    not run with NO_BACKSLASH_ESCAPES.
 
 -- Web orders. Columns 0..39 are, in this order, what Procedure/getNewFromTblBlanks and
--- Procedure/getOrderFromTblBlanks return (read by position in DatabaseImporter.2.vb); the
+-- Procedure/getOrderFromTblBlanks return (read by position in StartImport); the
 -- columns after them are the sync/status columns the direct SQL and the Blanks/* services use.
 CREATE TABLE IF NOT EXISTS TblBlanks (
   ID                    INT           NOT NULL AUTO_INCREMENT,   -- 0; the local copy keeps this ID
@@ -39,7 +39,7 @@ CREATE TABLE IF NOT EXISTS TblBlanks (
   Status                INT           NOT NULL DEFAULT 0,        -- 20; 1 = sent by the customer
   Sent                  DATETIME      NULL DEFAULT NULL,         -- 21; services send it as 'yyyyMMdd HH:mm:ss' ('00000000 00:00:00' when unset)
   IsCancelled           INT           NOT NULL DEFAULT 0,        -- 22; 0/1
-  CancelReason          VARCHAR(500)  NULL DEFAULT '',           -- 23; read with IFNULL (DatabaseImporter.15.vb)
+  CancelReason          VARCHAR(500)  NULL DEFAULT '',           -- 23; read with IFNULL (CheckCanceled)
   ConfirmDate           DATETIME      NULL DEFAULT NULL,         -- 24; Blanks/udpadeConfirmDate; NULL = not confirmed
   DstDelCompany         VARCHAR(255)  NOT NULL DEFAULT '',       -- 25
   DstDelName            VARCHAR(255)  NOT NULL DEFAULT '',       -- 26
@@ -57,11 +57,11 @@ CREATE TABLE IF NOT EXISTS TblBlanks (
   AlternateID           VARCHAR(50)   NOT NULL DEFAULT '',       -- 38
   IsAlternate           INT           NOT NULL DEFAULT 0,        -- 39
   SynchronizationStatus INT           NOT NULL DEFAULT 0,        -- Blanks/udpadeSynchronizationStatus: 0 new, 1 imported, 2 files loaded, 3 codes changed (Blanks/getOrdersWithStatus)
-  State                 INT           NOT NULL DEFAULT 0,        -- order state, both directions (DatabaseImporter.17.vb)
-  Codes                 TEXT          NULL DEFAULT NULL,         -- UpdateCodes (DatabaseImporter.13.vb); Blanks/getCodesLength
+  State                 INT           NOT NULL DEFAULT 0,        -- order state, both directions (CheckState)
+  Codes                 TEXT          NULL DEFAULT NULL,         -- UpdateCodes; Blanks/getCodesLength
   CodesUpdateDate       DATETIME      NULL DEFAULT NULL,         -- set once by the center (NOW())
   CommentsRt            TEXT          NULL DEFAULT NULL,
-  IsPaidOnline          TINYINT(1)    NOT NULL DEFAULT 0,        -- DatabaseImporter.29.vb CheckIsPaidOnline
+  IsPaidOnline          TINYINT(1)    NOT NULL DEFAULT 0,        -- CheckIsPaidOnline
   Updated               DATETIME      NOT NULL DEFAULT CURRENT_TIMESTAMP ON UPDATE CURRENT_TIMESTAMP,  -- last change on the web
   PRIMARY KEY (ID),
   KEY IX_TblBlanks_BranchId (BranchId),
@@ -110,7 +110,7 @@ CREATE TABLE IF NOT EXISTS Param (
   UNIQUE KEY UX_Param_ParamName (ParamName)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
 
--- Per-database, per-branch parameters (DatabaseImporter.29.vb Set/GetGlobalParamWeb).
+-- Per-database, per-branch parameters (Set/GetGlobalParamWeb).
 -- No unique key: SetGlobalParamWeb's INSERT ... WHERE NOT EXISTS(... ParamValue NOT LIKE ...)
 -- re-inserts an unchanged value, which a unique key would turn into a duplicate-key error.
 CREATE TABLE IF NOT EXISTS GlobalParam (
@@ -150,7 +150,7 @@ CREATE TABLE IF NOT EXISTS UpdateMySQLBase (
   PRIMARY KEY (ID)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
 
--- Catalog tables copied from the center's SQL Server (DatabaseImporter.14.vb SynchroProducts):
+-- Catalog tables copied from the center's SQL Server (SynchroProducts):
 -- REPLACE INTO by ID, so the IDs come from SQL Server and are the primary keys.
 CREATE TABLE IF NOT EXISTS Products (
   ProductID     INT            NOT NULL,
@@ -194,7 +194,7 @@ CREATE TABLE IF NOT EXISTS JobTypesForSize (
   PRIMARY KEY (JobTypeID)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
 
--- The center's casual-customer price list (DatabaseImporter.26.vb SynchroPriceList); IDs and NN
+-- The center's casual-customer price list (SynchroPriceList); IDs and NN
 -- come from SQL Server (REPLACE INTO / DELETE by key). System/showTables {TableName} only checks
 -- that a table exists.
 CREATE TABLE IF NOT EXISTS PriceList (
@@ -216,7 +216,7 @@ CREATE TABLE IF NOT EXISTS PriceListItem (
   KEY IX_PriceListItem_PriceListID (PriceListID)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
 
--- Branch documents (DatabaseImporter.28.vb SynchroBranchOrders). A branch writes them with
+-- Branch documents (SynchroBranchOrders). A branch writes them with
 -- GeneralID = Branch * 1000000 + local document ID (INSERT IGNORE, so GeneralID is the key);
 -- TypeDocument 0 invoice, 1 invoice-receipt, 2 receipt, 3 credit. ExportID: 0 being written,
 -- 1 complete (the center imports these), 2 imported by the center.
@@ -302,7 +302,7 @@ CREATE TABLE IF NOT EXISTS DocumentBranchReceiptsDetails (
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
 
 -- Internet payments of web orders, read only through procedure GetInternetPay
--- (DatabaseImporter.27.vb CheckInternetPay). One row per payment; ModifDate moves on every change.
+-- (CheckInternetPay). One row per payment; ModifDate moves on every change.
 -- IsInternetPayment is copied into the local TblBlanks.IsInternetPayment (1 = paid on the web);
 -- Status 4 (payment cancelled/refunded) makes the program store 0 instead.
 -- Procedure/checkStructureBase reports IsInternetPayment = 1 when this table exists and

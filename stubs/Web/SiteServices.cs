@@ -41,7 +41,7 @@ public static partial class Site
         _ => null
     };
 
-    // Columns 0..39 of an order, in the order the program reads them by position (DatabaseImporter.2.vb);
+    // Columns 0..39 of an order, in the order the program reads them by position (StartImport);
     // Sent and ConfirmDate as the 'yyyyMMdd HH:mm:ss' text it splices into T-SQL (Sent '00000000 00:00:00' when unset).
     const string Blank40 = "ID, BranchId, Address, Owner, Telephone, Client, Project, Email, Payment, PaymentAddr, PaymentPhone, FileInfo, DocInfo, " +
         "RequestType, PaperType, PaperComment, Thickness, ColourNumber, PenInfo, SendTo, Status, " +
@@ -49,7 +49,7 @@ public static partial class Site
         "DATE_FORMAT(ConfirmDate, '%Y%m%d %H:%i:%s') AS ConfirmDate, DstDelCompany, DstDelName, DstDelPhone, DstDelAddress, DstDelCity, DstDelComments, " +
         "SrcDelCompany, SrcDelName, SrcDelPhone, SrcDelWtg, SrcDelAddress, SrcDelCity, SrcDelComments, AlternateID, IsAlternate";
 
-    // Orders a branch serves: its own and those of branches whose AlternateID points to it (as DatabaseImporter.17.vb reads them).
+    // Orders a branch serves: its own and those of branches whose AlternateID points to it (as CheckState reads them).
     static string OfBranch(string p) => $"(BranchId = {p} OR BranchId IN (SELECT ID FROM TblBranches WHERE AlternateID = {p}))";
 
     static string IsoDate(string column) => $"DATE_FORMAT({column}, '%Y-%m-%dT%H:%i:%s') AS {column}";

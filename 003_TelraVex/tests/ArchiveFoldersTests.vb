@@ -1,5 +1,5 @@
 Public Class ArchiveFoldersTests
-    ' Job 20 at the centre: the scans and forms of archived orders move into Archive\<n \ 1000>, all of them also on the first
+    ' At the centre: the scans and forms of archived orders move into Archive\<n \ 1000>, all of them also on the first
     ' run (no CountMoveFilesToArchive yet); the automatic pass moves those numbered below the oldest order of the last
     ' KeepMonthOldFiles months (0 here), and files left in an Archive folder go into their sub-folder.
     <Fact>

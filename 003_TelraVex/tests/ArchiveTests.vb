@@ -5,7 +5,7 @@ Public Class ArchiveTests
         Local($"INSERT INTO Orders (OrderID, OrderNum, OrderDate, {Column}) VALUES ({Id}, {Id}, '{Format(Old, "yyyyMMdd")}', {Doc}) INSERT INTO OrderForms (OrderID, Form, State) VALUES ({Id}, N'form {Id}', 1)")
     End Sub
 
-    ' Job 19: invoices, and bills with an outside invoice, older than CountMonthNoSendToArc months move with their orders and
+    ' Invoices, and bills with an outside invoice, older than CountMonthNoSendToArc months move with their orders and
     ' forms into the archive database of their year, which CreateArcBase makes; SendAnulOrdersToArc moves them the same way.
     <Fact>
     Sub OldDocumentsMoveToTheirArchiveDatabase()
@@ -51,7 +51,7 @@ Public Class ArchiveTests
         DI.Dispose()
     End Sub
 
-    ' Job 19: the day's first archive run finds an order that stands both in CopyMaster and in its archive database, and
+    ' The day's first archive run finds an order that stands both in CopyMaster and in its archive database, and
     ' an archive entry of an order its archive database lacks; MoveLostArcRecordToDup leaves the order only in the archive
     ' and drops the entry.
     <Fact>

@@ -20,7 +20,7 @@ Public Class BranchSyncTests
         Return String.Join(";", T.Rows.Cast(Of System.Data.DataRow).Select(Function(r) String.Join(",", r.ItemArray)))
     End Function
 
-    ' Job 9, branch: an order whose codes changed sends its form and codes up and gets web status 3.
+    ' Branch: an order whose codes changed sends its form and codes up and gets web status 3.
     <Fact>
     Sub RedTableBranchUploadsCodesAndForm()
         Branches(2, 1)
@@ -36,7 +36,7 @@ Public Class BranchSyncTests
         DI.Dispose()
     End Sub
 
-    ' Job 9, centre: an order with web status 3 brings its form and codes down and gets web status 2.
+    ' Centre: an order with web status 3 brings its form and codes down and gets web status 2.
     <Fact>
     Sub RedTableCentreDownloadsCodesAndForm()
         Branches(1, 2)
@@ -69,7 +69,7 @@ Public Class BranchSyncTests
         DI.Dispose()
     End Sub
 
-    ' Job 9: the centre, set to upload, sends the codes of its own flagged orders once.
+    ' The centre, set to upload, sends the codes of its own flagged orders once.
     <Fact>
     Sub RedTableUploadFromCenterSendsCodesOnce()
         Branches(1, 2)
@@ -86,7 +86,7 @@ Public Class BranchSyncTests
         DI.Dispose()
     End Sub
 
-    ' Job 9: the centre fetches the codes and form of a loaded order without codes once the web has them.
+    ' The centre fetches the codes and form of a loaded order without codes once the web has them.
     <Fact>
     Sub RedTableForCentreFullFetchesMissingCodes()
         Branches(1, 2)
@@ -102,7 +102,7 @@ Public Class BranchSyncTests
         DI.Dispose()
     End Sub
 
-    ' Job 10: the centre's TblBranches becomes the web's.
+    ' The centre's TblBranches becomes the web's.
     <Fact>
     Sub BranchTableMirrorsTheWeb()
         Branches(1, 2, 5)
@@ -137,7 +137,7 @@ Public Class BranchSyncTests
         Next
     End Sub
 
-    ' Job 11, centre: the local catalogue goes to the web.
+    ' Centre: the local catalogue goes to the web.
     <Fact>
     Sub ProductsCentrePushes()
         Branches(1, 2)
@@ -156,7 +156,7 @@ Public Class BranchSyncTests
         DI.Dispose()
     End Sub
 
-    ' Job 11, branch: the web catalogue, newer than the branch's last sync, comes down.
+    ' Branch: the web catalogue, newer than the branch's last sync, comes down.
     <Fact>
     Sub ProductsBranchPulls()
         Branches(2, 1)
@@ -169,7 +169,7 @@ Public Class BranchSyncTests
         DI.Dispose()
     End Sub
 
-    ' Job 22: the centre's casual-customer price list goes to the web with its items.
+    ' The centre's casual-customer price list goes to the web with its items.
     <Fact>
     Sub PriceListCentrePushes()
         Branches(1, 2)
@@ -185,7 +185,7 @@ Public Class BranchSyncTests
         DI.Dispose()
     End Sub
 
-    ' Job 24: the centre runs the web database's new update scripts and counts them.
+    ' The centre runs the web database's new update scripts and counts them.
     <Fact>
     Sub UpdateMySQLBaseRunsNewScripts()
         Branches(1, 2)
@@ -198,7 +198,7 @@ Public Class BranchSyncTests
         DI.Dispose()
     End Sub
 
-    ' Job 18 (CheckSynchroParams): the centre's settings go to the web, a branch takes the web's.
+    ' CheckSynchroParams: the centre's settings go to the web, a branch takes the web's.
     <Fact>
     Sub SynchroParamsCentrePushesBranchPulls()
         Branches(1, 2)
@@ -220,7 +220,7 @@ Public Class BranchSyncTests
         DI.Dispose()
     End Sub
 
-    ' Job 23, branch: its invoices, invoice-receipts (one free, without payments), receipts and credits go to the web with
+    ' Branch: its invoices, invoice-receipts (one free, without payments), receipts and credits go to the web with
     ' their lines, each line once, and are marked sent.
     <Fact>
     Sub BranchOrdersBranchSendsDocuments()
@@ -244,7 +244,7 @@ Public Class BranchSyncTests
         DI.Dispose()
     End Sub
 
-    ' Job 23, centre: the branches' finished documents come into the local DocumentsBranches with their lines, and are marked taken on the web.
+    ' Centre: the branches' finished documents come into the local DocumentsBranches with their lines, and are marked taken on the web.
     <Fact>
     Sub BranchOrdersCentreTakesDocuments()
         Branches(1, 2)
@@ -260,7 +260,7 @@ Public Class BranchSyncTests
         DI.Dispose()
     End Sub
 
-    ' Job 9, error paths: a branch order whose form is missing, or whose form has no htdocs folder to go to, stays flagged
+    ' Error paths: a branch order whose form is missing, or whose form has no htdocs folder to go to, stays flagged
     ' with nothing sent, and goes on a later cycle.
     <Fact>
     Sub RedTableBranchKeepsUnsentOrdersFlagged()
@@ -284,7 +284,7 @@ Public Class BranchSyncTests
         DI.Dispose()
     End Sub
 
-    ' Job 9, error path: while the web service refuses, the centre's full check fetches nothing.
+    ' Error path: while the web service refuses, the centre's full check fetches nothing.
     <Fact>
     Sub RedTableForCentreFullWaitsForWebService()
         Branches(1, 2)
@@ -299,7 +299,7 @@ Public Class BranchSyncTests
         DI.Dispose()
     End Sub
 
-    ' Job 24, rules: a branch runs no web scripts; the centre stops at a failing one and counts only those that ran.
+    ' Rules: a branch runs no web scripts; the centre stops at a failing one and counts only those that ran.
     <Fact>
     Sub UpdateMySQLBaseStopsAtFailingScript()
         Branches(2, 1)
@@ -318,7 +318,7 @@ Public Class BranchSyncTests
         DI.Dispose()
     End Sub
 
-    ' Job 22, rules: a branch sends no price list, nor a centre without its casual-customer list, which then stops looking for it.
+    ' Rules: a branch sends no price list, nor a centre without its casual-customer list, which then stops looking for it.
     <Fact>
     Sub PriceListGoesOnlyFromCentreWithItsList()
         Branches(2, 1)

@@ -1,6 +1,6 @@
 Imports System.IO.Compression
 
-' Jobs 30-35: DataImport.DP as the start's cycle makes it, against the vendor stand-in (store dpvendor, shop dpshop) and CopyMaster.
+' DataImport.DP as the start's cycle makes it, against the vendor stand-in (store dpvendor, shop dpshop) and CopyMaster.
 Public Class DigitalPrintTests
     ' The file store of the web stand-in; the photo uploader serves vendor/photos/ from it.
     Shared ReadOnly Store As String = Path.GetFullPath(AppDir() & "../../../../../.servers/files/")
@@ -27,7 +27,7 @@ Public Class DigitalPrintTests
         Return Id
     End Function
 
-    ' Job 30: a registered client's order comes in with the client added (and the vendor told), an occasional client's order
+    ' A registered client's order comes in with the client added (and the vendor told), an occasional client's order
     ' is linked to the shop's client of the RandomClientNum, and both forms are written.
     <Fact>
     Sub LoadNewOrdersImportsOrdersClientsAndForms()
@@ -52,7 +52,7 @@ Public Class DigitalPrintTests
         DPI.Dispose()
     End Sub
 
-    ' Job 31: an order of the last week missing locally comes in with its form; a local order already archived is marked done.
+    ' An order of the last week missing locally comes in with its form; a local order already archived is marked done.
     <Fact>
     Sub CheckLostOrdersImportsMissedOrdersAndMarksArchived()
         Dim DPI = Dp()
@@ -66,7 +66,7 @@ Public Class DigitalPrintTests
         DPI.Dispose()
     End Sub
 
-    ' Job 32: the receipt of an internet-paid DP order is reported to the vendor; other document types are not.
+    ' The receipt of an internet-paid DP order is reported to the vendor; other document types are not.
     <Fact>
     Sub CheckInternetOrdersReceiptReportsReceipts()
         Dim DPI = Dp()
@@ -80,7 +80,7 @@ Public Class DigitalPrintTests
         DPI.Dispose()
     End Sub
 
-    ' Job 33: CheckPaidOrders sends the invoice receipt, the receipt and the outside invoice of DP orders; CheckPaidOrdersFull
+    ' CheckPaidOrders sends the invoice receipt, the receipt and the outside invoice of DP orders; CheckPaidOrdersFull
     ' sends again a document the vendor lost.
     <Fact>
     Sub CheckPaidOrdersSendsDocumentsAndFullResendsLostOnes()
@@ -101,7 +101,7 @@ Public Class DigitalPrintTests
         DPI.Dispose()
     End Sub
 
-    ' Job 34: an order returned in the shop (State 3) is returned to the vendor and leaves TblBlanks; others stay.
+    ' An order returned in the shop (State 3) is returned to the vendor and leaves TblBlanks; others stay.
     <Fact>
     Sub ReturnOrdersDPReturnsAndDeletes()
         Dim DPI = Dp()
@@ -115,7 +115,7 @@ Public Class DigitalPrintTests
         DPI.Dispose()
     End Sub
 
-    ' Job 35: a new photo order's zip is fetched and unpacked under Files\<order>\<product>, its copies folders renamed as FormatAP asks.
+    ' A new photo order's zip is fetched and unpacked under Files\<order>\<product>, its copies folders renamed as FormatAP asks.
     <Fact>
     Sub LoadAmazonPhotoUnpacksAndRenames()
         Dim DPI = Dp(True, True)
@@ -142,7 +142,7 @@ Public Class DigitalPrintTests
         DPI.Dispose()
     End Sub
 
-    ' The jobs refuse to run before Initialize; a vendor that does not answer stops the import and leaves the returned order and
+    ' The DP calls refuse to run before Initialize; a vendor that does not answer stops the import and leaves the returned order and
     ' the receipt mark as they were.
     <Fact>
     Sub JobsNeedInitializeAndKeepStateWhenVendorDoesNotAnswer()

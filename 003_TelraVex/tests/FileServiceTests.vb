@@ -1,5 +1,5 @@
 Public Class FileServiceTests
-    ' Job 21: a branch uploads its new scans from ScanImageFolder (also the first time, with no scan known yet on either side);
+    ' A branch uploads its new scans from ScanImageFolder (also the first time, with no scan known yet on either side);
     ' the centre downloads those waiting for it and, in the full check, the recent ones it lacks.
     <Fact>
     Sub BranchUploadsScansAndCentreDownloadsThem()
@@ -30,7 +30,7 @@ Public Class FileServiceTests
         DI.Dispose()
     End Sub
 
-    ' Job 21: a branch's first run with no scan known locally takes the web's list of its scans since its first order; a scan
+    ' A branch's first run with no scan known locally takes the web's list of its scans since its first order; a scan
     ' file it holds gives its own row its date (both older than three days), so it is not sent again.
     <Fact>
     Sub BranchFirstRunTakesTheWebScanList()

@@ -1,5 +1,5 @@
 Public Class HealthChecksTests
-    ' Job 25: a document approved by mail is recorded once in Confirmations, with the approver's name and time, by ConfirmationDocument.
+    ' A document approved by mail is recorded once in Confirmations, with the approver's name and time, by ConfirmationDocument.
     <Fact>
     Sub ApprovedDocumentIsRecordedOnce()
         Branches(1, 2)
@@ -15,7 +15,7 @@ Public Class HealthChecksTests
         DI.Dispose()
     End Sub
 
-    ' Job 26: the versions of SQL Server, .NET and the base level land as this branch's web parameters; the web base check answers.
+    ' The versions of SQL Server, .NET and the base level land as this branch's web parameters; the web base check answers.
     <Fact>
     Sub VersionReportsLandAsWebParameters()
         Dim DI = Importer()
@@ -32,7 +32,7 @@ Public Class HealthChecksTests
         DI.Dispose()
     End Sub
 
-    ' Job 26: CheckStartCM warns through MsgBoxEx only when CopyMaster's heartbeat is older than CheckStartCM minutes.
+    ' CheckStartCM warns through MsgBoxEx only when CopyMaster's heartbeat is older than CheckStartCM minutes.
     <Fact>
     Sub StaleHeartbeatWarns()
         Dim DI = Importer()

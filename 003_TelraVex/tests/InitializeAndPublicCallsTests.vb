@@ -1,5 +1,5 @@
 Public Class InitializeAndPublicCallsTests
-    ' Job 6: Initialize reads the centre flag from the web service and runs the base updates the web hands out.
+    ' Initialize reads the centre flag from the web service and runs the base updates the web hands out.
     <Fact>
     Sub InitializeRunsUpdatesAndReadsCentre()
         Dim DI = Importer(False)
@@ -19,7 +19,7 @@ Public Class InitializeAndPublicCallsTests
         DI.Dispose()
     End Sub
 
-    ' Job 28: the public calls change and read the rows they name.
+    ' The public calls change and read the rows they name.
     <Fact>
     Sub PublicCallsChangeTheirRows()
         Branches(1, 2)

@@ -1,5 +1,5 @@
 Public Class LogWindowTests
-    ' Job 2: the log window shows the log and the state, and Exit closes it.
+    ' The log window shows the log and the state, and Exit closes it.
     <Fact>
     Sub ShowsMessagesAndCloses()
         ' the program's log window, as the start opens it after procSetup

@@ -18,7 +18,7 @@ Public Class OldOrdersTests
         File.WriteAllText(Store & Remote, Remote)
     End Sub
 
-    ' Job 18 at the centre: the pages and scans on the file service of orders sent more than DeleteOldOrders days ago go;
+    ' At the centre: the pages and scans on the file service of orders sent more than DeleteOldOrders days ago go;
     ' an archived order is looked up in its archive database, and its scan is kept while that database is not there.
     <Fact>
     Sub CentreDeletesOldPagesAndScans()
@@ -69,7 +69,7 @@ Public Class OldOrdersTests
         DI.Dispose()
     End Sub
 
-    ' Job 18 at a branch: with DeleteRedTableDay set, it deletes the forms and clears the codes of orders sent before the
+    ' At a branch: with DeleteRedTableDay set, it deletes the forms and clears the codes of orders sent before the
     ' cut-off (also of an order whose form is missing), and keeps the cut-off.
     <Fact>
     Sub BranchTakesSettingsAndClearsOldForms()

@@ -27,7 +27,7 @@ Public Class OrderImportTests
         File.WriteAllText(Folder & Id & ".html", "<html>order " & Id & "</html>")
     End Sub
 
-    ' Jobs 7 and 8: new web orders of this branch come into TblBlanks with their files, unpacked, and their forms.
+    ' New web orders of this branch come into TblBlanks with their files, unpacked, and their forms.
     <Fact>
     Sub StartImportLoadsNewOrdersWithFiles()
         Branches(2, 1)

@@ -1,4 +1,4 @@
-' The order-state syncs (jobs 12-17) between CopyMaster's TblBlanks and the web's, for the centre and a branch.
+' The order-state syncs between CopyMaster's TblBlanks and the web's, for the centre and a branch.
 Public Class OrderStateSyncTests
     ' An order on both sides, as StartImport leaves it: the web row and its local copy.
     Shared Function BothOrder(Branch As Integer, Optional Sent As String = "NOW()") As Integer
@@ -8,7 +8,7 @@ Public Class OrderStateSyncTests
         Return Id
     End Function
 
-    ' Job 12: the centre sends its own cancellations and takes the other branches'; a branch sends its own, cancelled or restored.
+    ' The centre sends its own cancellations and takes the other branches'; a branch sends its own, cancelled or restored.
     <Fact>
     Sub CheckCanceledMovesCancellations()
         Branches(1, 2)
@@ -39,7 +39,7 @@ Public Class OrderStateSyncTests
         DI.Dispose()
     End Sub
 
-    ' Job 13: web orders sent over an hour ago that CopyMaster lacks get a placeholder row to download; loaded ones are reported to the web.
+    ' Web orders sent over an hour ago that CopyMaster lacks get a placeholder row to download; loaded ones are reported to the web.
     <Fact>
     Sub CheckLostOrdersRestoresMissingOrders()
         Branches(1, 2)
@@ -55,7 +55,7 @@ Public Class OrderStateSyncTests
         DI.Dispose()
     End Sub
 
-    ' Job 14: the centre sends the local states to the web; a branch takes the web states of its orders.
+    ' The centre sends the local states to the web; a branch takes the web states of its orders.
     <Fact>
     Sub CheckStateMovesStates()
         Branches(1, 2)
@@ -74,7 +74,7 @@ Public Class OrderStateSyncTests
         DI.Dispose()
     End Sub
 
-    ' Job 15: a confirm date set or cleared in CopyMaster goes to the web.
+    ' A confirm date set or cleared in CopyMaster goes to the web.
     <Fact>
     Sub CheckConfirmDateSendsLocalDates()
         Dim DI = Importer()
@@ -88,7 +88,7 @@ Public Class OrderStateSyncTests
         DI.Dispose()
     End Sub
 
-    ' Job 16: web payments set the local payment flag and state; a cancelled payment (status 4) clears the flag.
+    ' Web payments set the local payment flag and state; a cancelled payment (status 4) clears the flag.
     <Fact>
     Sub CheckInternetPayTakesWebPayments()
         Dim DI = Importer()
@@ -102,7 +102,7 @@ Public Class OrderStateSyncTests
         DI.Dispose()
     End Sub
 
-    ' Job 17: the centre sends paid-online flags to the web; a branch takes them from it.
+    ' The centre sends paid-online flags to the web; a branch takes them from it.
     <Fact>
     Sub CheckIsPaidOnlineMovesFlags()
         Branches(1, 2)

@@ -20,7 +20,7 @@ Public Class SelfUpdateTests
         Return CStr(Web($"SELECT ParamValue FROM Param WHERE ParamName = '{Name}'"))
     End Function
 
-    ' Job 27: an older TelraVex on the file service is left there; a newer one (its file version checked) becomes TelraVex_new.exe and asks for a reload.
+    ' An older TelraVex on the file service is left there; a newer one (its file version checked) becomes TelraVex_new.exe and asks for a reload.
     <Fact>
     Sub NewerTelraVexIsFetched()
         Dim DI = Importer()
@@ -41,7 +41,7 @@ Public Class SelfUpdateTests
         DI.Dispose()
     End Sub
 
-    ' Job 27: the newer LoaderCM and CopyMaster come in (the loader into the program folder, the old one kept as LoaderCM_old.exe),
+    ' The newer LoaderCM and CopyMaster come in (the loader into the program folder, the old one kept as LoaderCM_old.exe),
     ' older ones do not, and the versions in use are reported.
     <Fact>
     Sub NewerLoaderAndCopyMasterAreFetched()
@@ -68,7 +68,7 @@ Public Class SelfUpdateTests
         DI.Dispose()
     End Sub
 
-    ' Job 27: other versioned files: a newer one replaces the older copy in Programm and Programm2019 and waits in the program folder
+    ' Other versioned files: a newer one replaces the older copy in Programm and Programm2019 and waits in the program folder
     ' as <Name>_new; an older one is not fetched; a file the program folder lacks is copied in.
     <Fact>
     Sub NewerOtherFilesAreFetched()
@@ -100,7 +100,7 @@ Public Class SelfUpdateTests
         DI.Dispose()
     End Sub
 
-    ' Job 27: with no other files to install, CheckNewVersionOther still puts a waiting LoaderCM_new.exe in place.
+    ' With no other files to install, CheckNewVersionOther still puts a waiting LoaderCM_new.exe in place.
     <Fact>
     Sub WaitingLoaderIsPutInPlace()
         Dim DI = Importer()
@@ -119,7 +119,7 @@ Public Class SelfUpdateTests
         DI.Dispose()
     End Sub
 
-    ' Job 27: the program's cycle ends with ReloadTelraVex, which starts the loader and ends the program's message loop; the loader
+    ' The program's cycle ends with ReloadTelraVex, which starts the loader and ends the program's message loop; the loader
     ' puts TelraVex_new.exe in place and starts TelraVex again (kept idle, then ended here).
     <Fact>
     Sub ReloadStartsTheLoader()
@@ -182,7 +182,7 @@ Public Class SelfUpdateTests
         Return L
     End Function
 
-    ' Job 27, error paths: with the file service down nothing is fetched and the check ends quietly; a download of the wrong size is
+    ' Error paths: with the file service down nothing is fetched and the check ends quietly; a download of the wrong size is
     ' thrown away and asks for no reload.
     <Fact>
     Sub FileServiceFailuresFetchNothing()
@@ -206,7 +206,7 @@ Public Class SelfUpdateTests
         DI.Dispose()
     End Sub
 
-    ' Job 27: the site's last DIS2019 is fetched as DIS2019_new.exe only when its version is above the program's.
+    ' The site's last DIS2019 is fetched as DIS2019_new.exe only when its version is above the program's.
     <Fact>
     Sub NewerDisIsFetched()
         procSetup()

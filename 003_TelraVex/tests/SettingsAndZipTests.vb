@@ -13,7 +13,7 @@ Public Class SettingsAndZipTests
         File.WriteAllBytes(Copy, Bytes)
     End Sub
 
-    ' Job 5: a plain password in the INI is stored Crypt'ed under DpPasswordC, and read back through DeCrypt; without login
+    ' A plain password in the INI is stored Crypt'ed under DpPasswordC, and read back through DeCrypt; without login
     ' entries the connection strings keep their own users.
     <Fact>
     Sub ProcSetupStoresPasswordCryptedAndReadsItBack()
@@ -40,7 +40,7 @@ Public Class SettingsAndZipTests
         End Try
     End Sub
 
-    ' Job 29: ExtractAllFromZip unpacks every entry, sub-folders included, through the C1Zip stand-in.
+    ' ExtractAllFromZip unpacks every entry, sub-folders included, through the C1Zip stand-in.
     <Fact>
     Sub ExtractAllFromZipUnpacksEntries()
         Dim dir = Path.Combine(Path.GetTempPath(), "tvzip" & Guid.NewGuid.ToString("N"))
@@ -71,7 +71,7 @@ Public Class SettingsAndZipTests
         Assert.Equal(6, ModuleZip.ExtractAllFromZip(Six, outDir))
     End Sub
 
-    ' Job 29: a zip made by CreateToZip lists, tests and extracts its file, and a stored CRC that does not fit fails TestZip;
+    ' A zip made by CreateToZip lists, tests and extracts its file, and a stored CRC that does not fit fails TestZip;
     ' strings survive CompressString/ExpandString.
     <Fact>
     Sub CreateListTestAndExtractOneFile()

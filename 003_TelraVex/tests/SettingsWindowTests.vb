@@ -17,7 +17,7 @@ Public Class SettingsWindowTests
         Form.TabControlSQL.SelectedTab = Form.TabPageDigitalPrint
     End Sub
 
-    ' Job 3: a save button writes its INI key and patches the connection string; the INI is backed up on close.
+    ' A save button writes its INI key and patches the connection string; the INI is backed up on close.
     <Fact>
     Sub SaveButtonWritesIniAndConnectionString()
         Dim Start = Now.AddSeconds(-1)
@@ -33,7 +33,7 @@ Public Class SettingsWindowTests
         Assert.Contains(Directory.GetFiles(AppDir(), "TelraVex_INI_????????????.xml"), Function(f) File.GetLastWriteTime(f) >= Start AndAlso File.ReadAllText(f).Contains(Name))
     End Sub
 
-    ' Job 3: a password goes into the INI only through Crypt.
+    ' A password goes into the INI only through Crypt.
     <Fact>
     Sub PasswordIsSavedCrypted()
         Form.txtDpPassword.Text = "dp-secret"
@@ -43,7 +43,7 @@ Public Class SettingsWindowTests
         Assert.Equal("dp-secret", GetParamString(DpSQL_ConnectionString, "Pwd"))
     End Sub
 
-    ' Job 3: a checkbox without a save button sets its flag at once.
+    ' A checkbox without a save button sets its flag at once.
     <Fact>
     Sub CheckBoxSetsFlag()
         Form.CheckBoxDpEnabled.Checked = Not DpEnabled
@@ -52,7 +52,7 @@ Public Class SettingsWindowTests
         Assert.Equal(IIf(Flag, "1", "0"), GetParamINI("DpEnabled", ""))
     End Sub
 
-    ' Job 3: a Test button says whether its connection opens.
+    ' A Test button says whether its connection opens.
     <Fact>
     Sub TestButtonsSayTheResult()
         Form.btnTestDp_Connection.PerformClick()
@@ -63,7 +63,7 @@ Public Class SettingsWindowTests
         Assert.Contains("SQL Server: connection error!", TextMessage)
     End Sub
 
-    ' Job 3: StartUp Windows writes the shortcut where the window looks for it, and unticking removes it.
+    ' StartUp Windows writes the shortcut where the window looks for it, and unticking removes it.
     <Fact>
     Sub StartupBoxKeepsItsShortcut()
         Dim Link = Environment.GetFolderPath(Environment.SpecialFolder.Startup) & "\TelraVex.lnk"

@@ -1,5 +1,5 @@
 Public Class StartTests
-    ' Job 1: the tray menu opens each window and pauses the work.
+    ' The tray menu opens each window and pauses the work.
     <Fact>
     Sub TrayMenuOpensWindowsAndPauses()
         StartUp()
@@ -21,7 +21,7 @@ Public Class StartTests
         frmAbout1.Close()
     End Sub
 
-    ' Job 1: a cycle with an unreachable SQL Server logs the failure and ends.
+    ' A cycle with an unreachable SQL Server logs the failure and ends.
     <Fact>
     Sub CycleLogsConnectionFailure()
         procSetup()
@@ -36,7 +36,7 @@ Public Class StartTests
         Assert.Contains("Error", TextMessage.Substring(TextMessage.IndexOf("Synchronization N " & StartCount & vbCrLf)))
     End Sub
 
-    ' Job 1: the program as it starts, in a child process on a display with a system tray: Settings from the tray icon's menu,
+    ' The program as it starts, in a child process on a display with a system tray: Settings from the tray icon's menu,
     ' then Exit, and the process ends.
     <Fact>
     Sub TrayExitAfterSettingsEndsTheProgram()

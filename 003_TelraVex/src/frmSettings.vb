@@ -1,7 +1,5 @@
 Imports System.Windows.Forms
 Imports C1
-Imports CM.Global
-Imports CM.DB
 Imports Microsoft.VisualBasic
 Imports System.Drawing
 

@@ -1,11 +1,8 @@
 Imports System.Data.SqlClient
-Imports TelraVex.DataImport.ModuleMain
-Imports BRIVABEX.FTP
 
 Imports MySql.Data.MySqlClient
 Imports System.Drawing.Imaging
 Imports BRIVABEX.MailTools
-Imports CommonNET
 Imports Newtonsoft.Json
 Imports System.Security.Cryptography
 Imports C1.C1Zip

@@ -3,8 +3,6 @@ Imports MySql.Data.MySqlClient
 Imports System.Data.SqlClient
 Imports System.IO
 Imports BRIVABEX.MailTools
-Imports Fiscal
-Imports TelraVex.Tools
 Imports Newtonsoft
 Imports BRIVABEX.FtpWebProxy
 

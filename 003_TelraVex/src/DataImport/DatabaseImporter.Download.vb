@@ -1,8 +1,5 @@
 Imports System.IO
-Imports BRIVABEX.Core
-Imports BRIVABEX.Common
 Imports System.Data.SqlClient
-Imports TelraVex.Common
 
 Namespace DataImport
 Partial Public Class DatabaseImporter

@@ -3,11 +3,6 @@ Imports System.Data.SqlClient ' Provides linkage between our code and SQL Server
 Imports System.Data.OleDb ' Provides linkage between our code and other data sources
 Imports System.IO
 Imports Newtonsoft.Json
-Imports CM.WebCallBackSrv
-Imports CM.Common
-Imports CM.Data
-Imports MySql.Data.Implementations
-Imports CM.Data.Model
 
 Namespace DataImport
 Partial Public Class DatabaseImporter

@@ -1,6 +1,5 @@
 Imports C1.C1Zip
 Imports System.Data.SqlClient
-Imports CommonNET
 Imports BRIVABEX.MailTools
 Imports BRIVABEX.FtpWebProxy
 

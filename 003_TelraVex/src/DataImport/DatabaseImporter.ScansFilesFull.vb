@@ -1,10 +1,7 @@
-Imports TelraVex.LoginForm
 Imports System.IO
 Imports MySql.Data.MySqlClient
-Imports CM.CommonDataImport
 Imports BRIVABEX.FtpWebProxy
 Imports BRIVABEX.MailTools
-Imports CM.Suspects
 
 Namespace DataImport
     Partial Public Class DatabaseImporter

@@ -1,9 +1,5 @@
-Imports CM.Framework.IO
-Imports CommonNET
-Imports CommonWebNET
 Imports MySql.Data.MySqlClient
 Imports Newtonsoft
-Imports TelraVex.DataImport.ModuleMain
 Namespace DataImport
 Partial Public Class DatabaseImporter
 

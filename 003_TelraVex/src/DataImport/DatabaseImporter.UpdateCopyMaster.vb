@@ -1,11 +1,9 @@
 Imports System.Data.SqlClient
 Imports System.Data.OleDb
 Imports System.IO
-Imports System.DirectoryServices.AccountManagement
 Imports MySql.Data.MySqlClient
 Imports BRIVABEX.MailTools
 Imports BRIVABEX.FtpWebProxy
-Imports Ionic.Zip
 Imports C1.C1Zip
 Imports System.Data.Common
 

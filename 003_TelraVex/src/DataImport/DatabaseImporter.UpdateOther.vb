@@ -4,10 +4,7 @@ Imports Newtonsoft.Json.Linq
 Imports MySql.Data.MySqlClient
 Imports C1.C1Zip
 Imports System.Threading
-Imports TelraVex.FTP_Com
-Imports TelraVex.MailTools
 Imports BRIVABEX.FtpWebProxy
-Imports CM.MailToolsNet
 
 
 Namespace DataImport

@@ -5,7 +5,6 @@ Imports BRIVABEX.MailTools
 Imports MySql.Data
 Imports MySql.Data.MySqlClient
 Imports Newtonsoft.Json
-Imports TelraVex.Crypto.CryptoNew
 Imports System.Net
 Imports Newtonsoft.Json.Linq
 Imports C1.C1Zip

@@ -215,11 +215,11 @@ Module ModuleMain
         If DpPassword <> "***" Then DpSQL_ConnectionString = ChangeParamString(DpSQL_ConnectionString, "Pwd", DpPassword)
         If DpBaseName <> "dp" Then DpSQL_ConnectionString = ChangeParamString(DpSQL_ConnectionString, "Initial Catalog", DpBaseName)
         DpCode = GetHashMD5(DpBaseName & ".upload.vendor.example")
-        DpEnabled = IIf(GetParamINI("DpEnabled", "0") = "1", True, False)
-        ApEnabled = IIf(GetParamINI("ApEnabled", "0") = "1" And DpEnabled, True, False)
-        ResizeAP = IIf(GetParamINI("ResizeAP", "0") = "1" And ApEnabled, True, False)
+        DpEnabled = (GetParamINI("DpEnabled", "0") = "1")
+        ApEnabled = (GetParamINI("ApEnabled", "0") = "1" And DpEnabled)
+        ResizeAP = (GetParamINI("ResizeAP", "0") = "1" And ApEnabled)
         CurrentLogFile = GetParamINI("CurrentLogFile", "0")
-        FullMessage = IIf(GetParamINI("FullMessage", "0") = "1", True, False)
+        FullMessage = (GetParamINI("FullMessage", "0") = "1")
         Dim strBranch As String = Val(GetParamINI("Branch", "0"))
         If IsNumeric(strBranch) Then
             Branch = CInt(strBranch)
@@ -709,7 +709,7 @@ Module ModuleMain
         Return strResult_.ToString()
     End Function
     Public Function Check_x64() As Boolean
-        Check_x64 = IIf(IntPtr.Size = 8, True, False)
+        Check_x64 = (IntPtr.Size = 8)
     End Function
     Public Sub Text_to_File(PathFile As String, TextMes As String, Optional AddToFile As Boolean = True)
         Try

@@ -186,7 +186,7 @@ CheckBoxStartup3Enabled:
         txtDeleteOldOrders.Text = DeleteOldOrders.ToString
         txtDeleteOldOrders.BackColor = ColorTxtBackDef
 
-        chRemoveWeekend.Checked = IIf(IsRemoveWeekend, True, False)
+        chRemoveWeekend.Checked = IsRemoveWeekend
 
         dtpWorkFrom.Value = WorkTimeFrom
         dtpWorkTo.Value = WorkTimeTo
@@ -225,7 +225,7 @@ CheckBoxStartup3Enabled:
         ' number within the combo's item count.
         ComboBoxFormatAP.SelectedIndex = GetParamINI("FormatAP", "0")
         ' Only an exact "1" checks the box; any other stored value leaves it unchecked.
-        CheckBoxResizeAP.Checked = IIf(GetParamINI("ResizeAP", "0") = "1", True, False)
+        CheckBoxResizeAP.Checked = (GetParamINI("ResizeAP", "0") = "1")
 
         ' IsLoad is set back to False only here, after every control has been filled.
         IsLoad = False

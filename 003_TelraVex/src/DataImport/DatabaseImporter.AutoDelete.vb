@@ -208,7 +208,6 @@ Partial Public Class DatabaseImporter
             End Try
         End If
 
-        Dim ServerPath As String
         If CInt(DateDiff(DateInterval.Second, DTBegin, Now)) < MaxWorkTimeS Then
             PCH("Start Auto Delete Old Scans.", True, False, "")
             Try
@@ -224,7 +223,6 @@ Partial Public Class DatabaseImporter
                 Else
                     objFTP.RemotePath = "../telravex/Scans/" & Left(FTP_Dir, InStr(FTP_Dir, "/htdocs/", CompareMethod.Text) - 1)
                 End If
-                ServerPath = objFTP.RemotePath
                 objFTP.RemotePort = 21
                 objFTP.CheckCloseConnection()
                 objFTP.Login()
@@ -242,12 +240,12 @@ Partial Public Class DatabaseImporter
             End If
 
             Try
-                Dim SQLCommand As String
+                Dim StateQuery As String
 
                 For i As Integer = 0 To UBound(HTMLFiles)
                     ' Reset on each file so one file's archive query never carries over to the
                     ' next.
-                    SQLCommand = ""
+                    StateQuery = ""
                     If CInt(DateDiff(DateInterval.Second, DTBegin, Now)) > MaxWorkTimeS Then
                         Exit For
                     End If
@@ -287,7 +285,7 @@ Partial Public Class DatabaseImporter
 
                                         ' Remembers the archive table so the State check reads the
                                         ' same database the Sent date came from.
-                                        SQLCommand = "SELECT State FROM " & sBaseQuoted & ".dbo.TblBlanks WHERE ID = "
+                                        StateQuery = "SELECT State FROM " & sBaseQuoted & ".dbo.TblBlanks WHERE ID = "
 
                                     End If
                                 Catch myerror As SqlException
@@ -304,8 +302,8 @@ Partial Public Class DatabaseImporter
                                 DateSent = Now
                             End If
                             If CInt(DateDiff(DateInterval.Day, DateSent, Now)) > ParamDelDay Then
-                                If Len(SQLCommand) > 0 Then
-                                    SQLCommand1.CommandText = SQLCommand & CStr(ID)
+                                If Len(StateQuery) > 0 Then
+                                    SQLCommand1.CommandText = StateQuery & CStr(ID)
                                 Else
                                     SQLCommand1.CommandText = "SELECT State FROM TblBlanks WHERE ID = " & ID
                                 End If

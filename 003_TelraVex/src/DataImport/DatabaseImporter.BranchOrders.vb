@@ -23,7 +23,7 @@ Partial Public Class DatabaseImporter
 
         If IsBranchOrders = TypeCheck.NotCheck Then CheckStructureBase()
 
-        CheckLostDocs = IIf(StartCount <> 1 AndAlso StartCount Mod 500 = 1, True, False)
+        CheckLostDocs = (StartCount <> 1 AndAlso StartCount Mod 500 = 1)
 
         PCH("Synchro BranchOrders for Branch: " & Branch & ", IsCenter: " & IsCenter & ", IsBranchOrders: " & IsBranchOrders & ", CheckLostDocs: " & CheckLostDocs, True, False, "")
         If IsBranchOrders <> TypeCheck.Enable Then

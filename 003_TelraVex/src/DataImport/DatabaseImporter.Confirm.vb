@@ -305,7 +305,7 @@ ExitErr:
         Dim i As Integer, iDoc As Integer, ii As Integer
         Dim t As Integer, iRes As Integer
         Dim ListDocs As List(Of MailSender.Doc)
-        Dim CurrentRegNumber As String
+        Dim LastCheckParamName As String
         Dim LastDateConfirmation As DateTime
         Dim CompanyIDList() As Integer
 
@@ -376,15 +376,15 @@ ExitErr:
             cmdSQLConfirm.Parameters("@NNConfirm").Value = 0
             cmdSQLConfirm.Parameters("@TypeOperation").Value = 2
             Dim s As String
-            Dim DboObject As Object
+            Dim ApproveDate As Object
 
             For i = 0 To CompanyIDList.Length - 1
                 t = 0
                 iRes = 0
                 If CompanyIDList(i) > 0 Then
-                    CurrentRegNumber = "LastCheckDateConfirm_" & CompanyIDList(i).ToString.Trim
+                    LastCheckParamName = "LastCheckDateConfirm_" & CompanyIDList(i).ToString.Trim
 
-                    LastDateConfirmation = GetParamDateSQL(CurrentRegNumber, Format(DateAdd(DateInterval.Month, DefaultMonthFromCurrent, Now), "yyyyMMdd"), True, "Last checked confirmation documents for CompanyID=" & CompanyIDList(i).ToString.Trim)
+                    LastDateConfirmation = GetParamDateSQL(LastCheckParamName, Format(DateAdd(DateInterval.Month, DefaultMonthFromCurrent, Now), "yyyyMMdd"), True, "Last checked confirmation documents for CompanyID=" & CompanyIDList(i).ToString.Trim)
                     ' Going back 10 minutes before the saved point gives an overlap. It does no
                     ' harm because the query below only picks confirmations that still have no
                     ' ReceiptDate.
@@ -410,8 +410,8 @@ ExitErr:
                         If readerSQL.HasRows Then
                             iRes += 1
                             ' Column 6 is EMail from the query above.
-                            DboObject = MailSend.GetDocumentApproveDate(readerSQL.GetValue(6), iDoc, CompanyIDList(i))
-                            If IsDate(DboObject) Then
+                            ApproveDate = MailSend.GetDocumentApproveDate(readerSQL.GetValue(6), iDoc, CompanyIDList(i))
+                            If IsDate(ApproveDate) Then
                                 s = Trim(ListDocs(ii).name & " " & ListDocs(ii).surname)
 
                                 If s.Length > 0 Then
@@ -421,7 +421,7 @@ ExitErr:
 
                                 cmdSQLConfirm.Parameters("@DocID").Value = iDoc
                                 cmdSQLConfirm.Parameters("@ConfirmName").Value = s
-                                cmdSQLConfirm.Parameters("@ReceiptDate").Value = DboObject
+                                cmdSQLConfirm.Parameters("@ReceiptDate").Value = ApproveDate
 
                                 cmdSQLConfirm.ExecuteNonQuery()
 
@@ -433,7 +433,7 @@ ExitErr:
                     Next
                     ' The checkpoint is the time the run started, not ended, so approvals made
                     ' while this loop ran fall after it and are fetched next time.
-                    SetParamSQL(CurrentRegNumber, Format(dLastTime, "yyyyMMdd HH:mm:ss"), "Last checked confirmation documents for CompanyID=" & CompanyIDList(i).ToString.Trim)
+                    SetParamSQL(LastCheckParamName, Format(dLastTime, "yyyyMMdd HH:mm:ss"), "Last checked confirmation documents for CompanyID=" & CompanyIDList(i).ToString.Trim)
                     PCH("Check CheckConfirmDocs CompanyID=" & CompanyIDList(i) & " Finish " & t & "/" & iRes, True, False, "")
                 Else
                     PCH("Check CheckConfirmDocs CompanyID = " & CompanyIDList(i) & " SKIP! ", True, False, "")

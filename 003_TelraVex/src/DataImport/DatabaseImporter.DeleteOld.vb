@@ -149,7 +149,6 @@ Namespace DataImport
                 Else
                     objFTP.RemotePath = "../telravex/Scans/" & Left(FTP_Dir, InStr(FTP_Dir, "/htdocs/", CompareMethod.Text) - 1)
                 End If
-                Dim RemotePath As String = objFTP.RemotePath
                 objFTP.RemotePort = 21
                 objFTP.CheckCloseConnection()
                 objFTP.Login()
@@ -250,9 +249,9 @@ Namespace DataImport
                 End If
 
                 tmpDeleteDay = CommonNET.GetParamINI("RedTableKeepMonths", "1")
-                Dim KeepDay As Integer = If(IsNumeric(tmpDeleteDay), CInt(tmpDeleteDay), 1)
+                Dim KeepMonths As Integer = If(IsNumeric(tmpDeleteDay), CInt(tmpDeleteDay), 1)
                 ' At least one month is always kept.
-                KeepDay = IIf(KeepDay < 1, 1, KeepDay)
+                KeepMonths = IIf(KeepMonths < 1, 1, KeepMonths)
 
                 Dim dDel As Date
                 ' DateSerial rolls an overflowing day into the next month, so DeleteDay 31 in a
@@ -260,13 +259,13 @@ Namespace DataImport
                 ' all month.
                 dDel = DateSerial(Year(Now), Month(Now), DeleteDay)
                 If Now > dDel Then
-                    ' Cut-off is the first of the month KeepDay months back once today is past day
+                    ' Cut-off is the first of the month KeepMonths months back once today is past day
                     ' DeleteDay, otherwise one month further back. With DeleteDay 10 and one month
                     ' kept, on the 15th forms sent before the first of last month are cleared; on
                     ' the 5th, those sent before the first of the month before that.
-                    dDel = DateAdd(DateInterval.Month, -1 * KeepDay, DateSerial(Year(Now), Month(Now), 1))
+                    dDel = DateAdd(DateInterval.Month, -1 * KeepMonths, DateSerial(Year(Now), Month(Now), 1))
                 Else
-                    dDel = DateAdd(DateInterval.Month, -1 * KeepDay - 1, DateSerial(Year(Now), Month(Now), 1))
+                    dDel = DateAdd(DateInterval.Month, -1 * KeepMonths - 1, DateSerial(Year(Now), Month(Now), 1))
                 End If
                 Dim tmpFirstKeepDateRedTable As Object = CommonNET.GetParamINI("FirstKeepDateRedTable", "20000101")
                 Dim FirstKeepDateRedTable As String

@@ -6,7 +6,7 @@ Partial Public Class DatabaseImporter
 
     Sub DownloadFTP(ByVal OrderID As Integer, Optional ByVal BlankOnly As Boolean = False, Optional ByVal Overwrite As Boolean = True)
 
-        Dim FTPFolder, Value As String
+        Dim LocalFolder, RemoteFolder As String
         ' Str puts a leading space before a non-negative number, so Trim is needed. For example,
         ' Str(42) gives " 42", which becomes "42".
         Dim lStr As String = Str(OrderID).Trim
@@ -16,11 +16,11 @@ Partial Public Class DatabaseImporter
         objFTP.RemoteUser = FTP_Login
         objFTP.RemotePort = 21
 
-        FTPFolder = OrdersFolder & "\Files\" & lStr
+        LocalFolder = OrdersFolder & "\Files\" & lStr
 
-        If Not System.IO.Directory.Exists(FTPFolder) Then
+        If Not System.IO.Directory.Exists(LocalFolder) Then
             Try
-                System.IO.Directory.CreateDirectory(FTPFolder)
+                System.IO.Directory.CreateDirectory(LocalFolder)
             Catch ex As Exception
                 Me._Error = True
                 Me._ErrorText += "Error!" & vbNewLine & ex.Message & vbNewLine & ex.StackTrace & vbNewLine & ex.Source & vbNewLine
@@ -40,14 +40,14 @@ Partial Public Class DatabaseImporter
 
         ' A slash is added only when FTP_Dir lacks one. Both "in" and "in/" give "in/" plus the
         ' folder name.
-        Value = FTP_Dir & IIf(Right(FTP_Dir, 1) = "/", "", "/") & NewFolder
+        RemoteFolder = FTP_Dir & IIf(Right(FTP_Dir, 1) = "/", "", "/") & NewFolder
 
         PCH("Start download Order:" & OrderID.ToString, True, False, "")
         Try
             If BlankOnly = True Then
-                objFTP.TransfertFile(FTPFolder, Value, OrderID.ToString & ".html", False, Overwrite, False)
+                objFTP.TransfertFile(LocalFolder, RemoteFolder, OrderID.ToString & ".html", False, Overwrite, False)
             Else
-                objFTP.TransfertFile(FTPFolder, Value, "*", False, Overwrite, False)
+                objFTP.TransfertFile(LocalFolder, RemoteFolder, "*", False, Overwrite, False)
             End If
             If objFTP.ErrorFTP Then
                 PCH("Error! TransfertFile", True, False, "")
@@ -61,7 +61,7 @@ Partial Public Class DatabaseImporter
     End Sub
 
     Sub DownloadHTML(ByVal OrderID As Integer)
-        Dim FTPFolder, Value As String
+        Dim LocalFolder, RemoteFolder As String
 
         Dim lStr As String = Str(OrderID).Trim
 
@@ -70,11 +70,11 @@ Partial Public Class DatabaseImporter
         objFTP.RemoteUser = FTP_Login
         objFTP.RemotePort = 21
 
-        FTPFolder = OrdersFolder & "\Files\" & lStr
+        LocalFolder = OrdersFolder & "\Files\" & lStr
 
-        If Not System.IO.Directory.Exists(FTPFolder) Then
+        If Not System.IO.Directory.Exists(LocalFolder) Then
             Try
-                System.IO.Directory.CreateDirectory(FTPFolder)
+                System.IO.Directory.CreateDirectory(LocalFolder)
             Catch ex As Exception
                 Me._Error = True
                 Me._ErrorText += "Error!" & vbNewLine & ex.Message & vbNewLine & ex.StackTrace & vbNewLine & ex.Source & vbNewLine
@@ -82,11 +82,11 @@ Partial Public Class DatabaseImporter
             End Try
         End If
 
-        Value = FTP_Dir & IIf(Right(FTP_Dir, 1) = "/", "", "/") & "orders"
+        RemoteFolder = FTP_Dir & IIf(Right(FTP_Dir, 1) = "/", "", "/") & "orders"
 
         PCH("Start download OrderBlank:" & OrderID.ToString, True, False, "")
         ' This call is outside the Try, so any exception it throws reaches the caller.
-        objFTP.TransfertFile(FTPFolder, Value, OrderID.ToString & ".html", False, True, False)
+        objFTP.TransfertFile(LocalFolder, RemoteFolder, OrderID.ToString & ".html", False, True, False)
         If objFTP.ErrorFTP Then
             Me._Error = True
             Exit Sub

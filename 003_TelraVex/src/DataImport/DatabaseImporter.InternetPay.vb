@@ -15,12 +15,12 @@ Namespace DataImport
 
                 PCH("CheckInternetPay", True, False, "")
                 Dim SQL As String
-                Dim value As Integer
+                Dim UpdatedCount As Integer
 
                 Dim mycom As New MySqlCommand
                 Dim myConnector As New MySql.Data.MySqlClient.MySqlConnection
                 Dim rd As MySqlDataReader
-                Dim nHttps As Integer
+                Dim CheckedCount As Integer
                 Dim TimeNow = Now
 
                 Dim dLastSynchro As String
@@ -58,7 +58,7 @@ Namespace DataImport
                 End If
 
 
-                nHttps = 0
+                CheckedCount = 0
                 Try
 
                     mycom.Connection = myConnector
@@ -69,10 +69,10 @@ Namespace DataImport
                     mycom.CommandText = "GetInternetPay"
                     rd = mycom.ExecuteReader
 
-                    nHttps = 0
+                    CheckedCount = 0
                     ' This local shadows the member of the same name for the rest of the loop.
                     Dim IsInternetPayment As Integer
-                    Dim nError As Integer
+                    Dim RowsAffected As Integer
                     While rd.Read
 
                         ' The flag is reset so the next call starts normally. The saved check time
@@ -105,7 +105,7 @@ Namespace DataImport
                                     CInt(IIf(rd.Item(3) = 4, 0, rd.Item(1))) & ", State = @State " & _
                                     ", IsInternetPaymentUpdated = N'" & Replace(Format(rd.Item(2), "yyyyMMdd HH:mm:ss"), "'", "''") & _
                                     "' WHERE ID =" & CLng(rd.Item(0))
-                            nError = SQLCommand1.ExecuteNonQuery()
+                            RowsAffected = SQLCommand1.ExecuteNonQuery()
                         Catch exP As SqlException
                             _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                             _ErrorText &= "Error! Error N " & exP.Number & vbNewLine & _
@@ -120,11 +120,11 @@ Namespace DataImport
                                 ex.Source
                             Exit Sub
                         End Try
-                        ' value counts only rows whose UPDATE touched a form. nHttps counts every
-                        ' row read.
-                        value += IIf(nError > 0, 1, 0)
+                        ' UpdatedCount counts only rows whose UPDATE touched a form, CheckedCount every row
+                        ' read.
+                        UpdatedCount += IIf(RowsAffected > 0, 1, 0)
 
-                        nHttps += 1
+                        CheckedCount += 1
                     End While
                     rd.Close()
 
@@ -160,7 +160,7 @@ Namespace DataImport
                 ' this run are checked again next time. A run started at 10:30 stores 09:30. Every
                 ' early Exit Sub above skips this line, so the next run repeats the same window.
                 SetParamSQL("LastSynchroCheckInternetPay", Format(DateAdd(DateInterval.Hour, -1, TimeNow), "yyyy-MM-dd HH:mm:ss"), "Date Web Synchro InternetPay Orders")
-                ModuleMain.PCH("Checked:" & nHttps & " / Updated:" & value, True, False, "")
+                ModuleMain.PCH("Checked:" & CheckedCount & " / Updated:" & UpdatedCount, True, False, "")
                 ModuleMain.PCH("Check InternetPay finish!", True, False, "")
                 Application.DoEvents()
             End If

@@ -17,13 +17,13 @@ Partial Public Class DatabaseImporter
 
         Dim obj1 As Object
         Dim OrderID As Integer
-        Dim FileDownloadStatus As Short
+        Dim DownloadStatus As Short
 
         Dim intACounter, intBCounter As Integer
         Dim strFiles() As String
         Dim strNewDirectory As String
 
-        Dim CN10SQLReader As SqlClient.SqlDataReader
+        Dim ReloadReader As SqlClient.SqlDataReader
 
         Dim CheckPassOrder As Boolean
         Dim OrderIDBlank(), CurentBranch As Integer
@@ -36,16 +36,16 @@ Partial Public Class DatabaseImporter
 
             SQLCommand1.CommandText = "SELECT ID FROM TblBlanks WHERE FileDownloadStatus = 4 AND DigitalPrint = 0 "
 
-            CN10SQLReader = SQLCommand1.ExecuteReader
+            ReloadReader = SQLCommand1.ExecuteReader
             ReDim OrderIDBlank(0)
-            While CN10SQLReader.Read
+            While ReloadReader.Read
                 ReDim Preserve OrderIDBlank(OrderIDBlank.Length)
 
-                OrderIDBlank(OrderIDBlank.Length - 1) = CN10SQLReader.GetValue(0)
+                OrderIDBlank(OrderIDBlank.Length - 1) = ReloadReader.GetValue(0)
 
             End While
-            CN10SQLReader.Close()
-            CN10SQLReader = Nothing
+            ReloadReader.Close()
+            ReloadReader = Nothing
 
             For intACounter = 1 To OrderIDBlank.Length - 1
 
@@ -184,27 +184,27 @@ Partial Public Class DatabaseImporter
                 Exit Do
             End Try
 
-            FileDownloadStatus = 0
+            DownloadStatus = 0
             If IsNumeric(obj1) Then
-                FileDownloadStatus = CLng(obj1)
+                DownloadStatus = CLng(obj1)
             Else
-                FileDownloadStatus = 0
+                DownloadStatus = 0
             End If
             If _Error Then PCH("Error! FileDownloadStatus", True, False, "")
 
             _Error = False
 
-            If FileDownloadStatus = 4 Then
+            If DownloadStatus = FileDownloadStatus.ReloadBlank Then
                 Try
-                    PCH("FileDownloadStatus = " & FileDownloadStatus & ", OrderID = " & OrderID & ", obj1 = " & obj1, True, False, "")
+                    PCH("FileDownloadStatus = " & DownloadStatus & ", OrderID = " & OrderID & ", obj1 = " & obj1, True, False, "")
                 Catch ex As Exception
-                    PCH("FileDownloadStatus = " & FileDownloadStatus & ", OrderID = " & OrderID, True, False, "")
+                    PCH("FileDownloadStatus = " & DownloadStatus & ", OrderID = " & OrderID, True, False, "")
                 End Try
             End If
 
             If FullMessage Then PCH("Start download Order " & OrderID, True, False, "")
 
-            If FileDownloadStatus = 0 Then
+            If DownloadStatus = FileDownloadStatus.NotLoaded Then
                 SQLCommand1.CommandText = "Update TblBlanks SET FileDownloadStatus = 1 WHERE FileDownloadStatus = 0 AND [ID] = " & OrderID
 
 
@@ -298,8 +298,8 @@ Partial Public Class DatabaseImporter
                 ReDim objFTP.FilesFTPfromBase(0)
                 If _Error Then PCH("Error! C1", True, False, "")
 
-                If FileDownloadStatus = 4 Or IsDownloadOrderOnly Or CheckPassOrder Then
-                    PCH("FDS=" & FileDownloadStatus & ", DOO=" & IsDownloadOrderOnly & ", NDF=" & CheckPassOrder, True, False, "")
+                If DownloadStatus = FileDownloadStatus.ReloadBlank Or IsDownloadOrderOnly Or CheckPassOrder Then
+                    PCH("FDS=" & DownloadStatus & ", DOO=" & IsDownloadOrderOnly & ", NDF=" & CheckPassOrder, True, False, "")
                     If _Error Then PCH("Error! C2", True, False, "")
                     DownloadFTP(OrderID, True, True)
                     Complete = True
@@ -398,7 +398,7 @@ Partial Public Class DatabaseImporter
                             If Not (objFTP.FilesFTP(intACounter) = "") Then
 
 
-                                If ((Not IsDownloadOrderOnly And FileDownloadStatus < 2) _
+                                If ((Not IsDownloadOrderOnly And DownloadStatus < FileDownloadStatus.Loaded) _
                                         OrElse InStr(objFTP.FilesFTP(intACounter), OrderID & ".html", CompareMethod.Text) > 0) AndAlso Not File.Exists(OrdersFolder & "\Files\" & OrderID & "\" & objFTP.FilesFTP(intACounter)) Then
 
                                     _Error = True
@@ -411,7 +411,7 @@ Partial Public Class DatabaseImporter
 
                         Next intACounter
 
-                        If FileDownloadStatus <> 5 Then
+                        If DownloadStatus <> FileDownloadStatus.ReloadFiles Then
 
                             If File.Exists(OrdersFolder & "\Files\" & OrderID & "\" & OrderID & ".html") Then
 

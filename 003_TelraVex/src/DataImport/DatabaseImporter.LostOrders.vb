@@ -51,8 +51,8 @@ Partial Public Class DatabaseImporter
             End If
         End If
 
-        Dim TeltRec As Integer
-        TeltRec = 0
+        Dim RecCount As Integer
+        RecCount = 0
 
         com1.Connection = conn
         com1.CommandType = CommandType.Text
@@ -82,7 +82,7 @@ Partial Public Class DatabaseImporter
             conn.Close()
             Return
         End Try
-        TeltRec = 0
+        RecCount = 0
         While dr1.Read
             ' The flag is cleared before leaving so the next run is not stopped at once.
             If _terminate Then
@@ -112,9 +112,9 @@ Partial Public Class DatabaseImporter
                 CurStatus = CInt(SQLCommand1.ExecuteScalar)
                 ' Status 0 means the row still needs downloading and is only logged. Status 2 is
                 ' passed back to the web for this order.
-                If CurStatus = 0 Then
+                If CurStatus = FileDownloadStatus.NotLoaded Then
                     PCH("Restore LostOrderID: " & LastOrderID, True, False, "")
-                ElseIf CurStatus = 2 Then
+                ElseIf CurStatus = FileDownloadStatus.Loaded Then
                      Call SetSynchronizationStatusWEB(LastOrderID, 2,True)
                 End If
             Catch myerror As SqlException
@@ -128,7 +128,7 @@ Partial Public Class DatabaseImporter
                 conn.Close()
                 Return
             End Try
-            TeltRec += 1
+            RecCount += 1
         End While
         dr1.Close()
 
@@ -162,7 +162,7 @@ Partial Public Class DatabaseImporter
                                "Sent > '" & Format(DateAdd(DateInterval.Day, -CheckLostOrdersDay, Now()), "yyyy-MM-dd HH:mm:ss") & "' AND Sent < '" & Format(DateAdd(DateInterval.Hour, -1, Now()), "yyyy-MM-dd HH:mm:ss") & "' ORDER BY ID"
             DS11.Confirm.Clear()
             DS11.Docs.Clear()
-            TeltRec = da11.Fill(DS11.Docs)
+            RecCount = da11.Fill(DS11.Docs)
             If conJaldaVo_Exec Is Nothing OrElse Not conJaldaVo_Exec.State = ConnectionState.Open Then
                 _Error = False
                 ConnectMSSQL(False)
@@ -178,11 +178,11 @@ Partial Public Class DatabaseImporter
             da12.SelectCommand.Connection = conCopyM_Exec
             ' The local query gets 600 seconds against the 20 seconds allowed on the web side.
             da12.SelectCommand.CommandTimeout = 600
-            TeltRec = da12.Fill(DS11.Confirm)
+            RecCount = da12.Fill(DS11.Confirm)
 
             ' The count is reset so the finish message reports only placeholders added by this
             ' second pass.
-            TeltRec = 0
+            RecCount = 0
             For DocID = 0 To DS11.Docs.Count - 1
                 if ( DS11.Confirm.FindByID( CInt(DS11.Tables("Docs").Rows(DocID)("DocID")))) Is Nothing Then
                     ' There is no existence check here, so this relies on Confirm holding every
@@ -193,7 +193,7 @@ Partial Public Class DatabaseImporter
                                   "VALUES (" & DS11.Tables("Docs").Rows(DocID)("DocID") & ", 0, getdate(), 0, 0, '', '', '', '', '', '') " & vbCrLf & _
                                   "SET IDENTITY_INSERT  TblBlanks OFF "
                     SQLCommand1.ExecuteNonQuery()
-                    TeltRec += 1
+                    RecCount += 1
                 End If
             Next
             da12.Dispose()
@@ -220,7 +220,7 @@ Partial Public Class DatabaseImporter
         conn.Close()
         conn = Nothing
 
-        PCH("Check Lost Orders finish(" & TeltRec & ")!", True, False, "")
+        PCH("Check Lost Orders finish(" & RecCount & ")!", True, False, "")
         ' This lets the form handle pending messages after the long run.
         Application.DoEvents()
 ReExit:

@@ -279,7 +279,7 @@ Exitpoint:
             ' The pull query gets 20 seconds before it times out.
             MmyCmd.CommandTimeout = 20
             Try
-                ' IFNULL keeps CStr at 275 from meeting a database NULL. This query pulls other
+                ' IFNULL keeps the CStr of the reason below from meeting a database NULL. This query pulls other
                 ' branches' rows, both cancelled and restored, filtered on the central column
                 ' Updated.
                 MmyCmd.CommandText = "SELECT ID, IsCancelled, IFNULL(CancelReason, '') FROM TblBlanks WHERE BranchId <> " & Branch & " AND Updated > @LSCanceled ORDER BY ID"

@@ -412,17 +412,15 @@ Partial Public Class DatabaseImporter
                 ModuleMain.WParams(0).ParamName = "TableName" : ModuleMain.WParams(0).ParamValue = Chr(34) & "TblBlanks" & Chr(34)
                 wr = ModuleMain.GetPostCM("System", "showTables", ModuleMain.WParams, "telravex", False)
                 wr.JsonStr = ModuleMain.ReplQuotes(wr.JsonStr)
-                Dim ttt As Object
                 ' Only HTTP 200 counts as found. Any other code disables the price-list sync.
                 If wr.ReturnCode = 200 Then
-                    ttt = 1
+                    ModuleMain.SynchPriceList = TypeCheck.Enable
                 Else
                     _Error = True
                     ModuleMain.PCH("Error! WebService MySQL showTables is error!", True, False, "")
-                    ttt = 0
+                    ModuleMain.SynchPriceList = TypeCheck.Disable
                 End If
 
-                ModuleMain.SynchPriceList = IIf(ttt = 0, TypeCheck.Disable, TypeCheck.Enable)
                 ModuleMain.PCH("Table PriceList " & IIf(ModuleMain.SynchPriceList = TypeCheck.Enable, "is found!", "not found!"), True, False, "")
             End If
 

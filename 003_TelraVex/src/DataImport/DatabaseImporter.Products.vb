@@ -94,14 +94,14 @@ Partial Public Class DatabaseImporter
                 dLocalSynchro = DateSerial(2000, 12, 12)
             End If
 
-            Dim itRowLocal As Integer
             Dim itRowWeb As Integer
+            Dim itRowLocal As Integer
             Try
                 MySQLCommand1.CommandText = "SELECT COUNT(*) FROM Products"
-                itRowLocal = MySQLCommand1.ExecuteScalar
+                itRowWeb = MySQLCommand1.ExecuteScalar
 
                 SQLCommand1.CommandText = "SELECT COUNT(*) FROM Products"
-                itRowWeb = SQLCommand1.ExecuteScalar
+                itRowLocal = SQLCommand1.ExecuteScalar
 
             Catch ex As MySqlException
                 _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
@@ -128,7 +128,7 @@ Partial Public Class DatabaseImporter
             Dim k As Integer
             Dim strStart As String
 
-            If dWebSynchro < dLocalSynchro OrElse dLocalSynchro > dWebTableUpdate OrElse itRowLocal <> itRowWeb Then
+            If dWebSynchro < dLocalSynchro OrElse dLocalSynchro > dWebTableUpdate OrElse itRowWeb <> itRowLocal Then
 
                 itCount = 0
 

@@ -424,7 +424,7 @@ Partial Public Class DatabaseImporter
 
         Dim dr As SqlDataReader
 
-        Dim Users() As Integer
+        Dim OrderIDs() As Integer
 
         Try
 
@@ -436,18 +436,18 @@ Partial Public Class DatabaseImporter
                                     & "AND Sent > '" & Format(dtCount, "yyyyMMdd") & "' ORDER BY ID "
             dr = SQLCommand1.ExecuteReader
 
-            ' Users starts with one slot at index 0 that is never filled, and each row grows the
+            ' OrderIDs starts with one slot at index 0 that is never filled, and each row grows the
             ' array by one. With 3 rows the length is 4 and the IDs sit at indexes 1 to 3.
-            Users = New Integer(0) {}
+            OrderIDs = New Integer(0) {}
             Do While dr.Read
-                ReDim Preserve Users(Users.Length)
-                Users(Users.Length - 1) = CInt(dr.GetValue(0))
+                ReDim Preserve OrderIDs(OrderIDs.Length)
+                OrderIDs(OrderIDs.Length - 1) = CInt(dr.GetValue(0))
             Loop
 
             dr.Close()
             dr = Nothing
 
-            PCH("From " & Format(dtCount, "dd/MM/yy") & " for check: " & Users.Length & " records", True, False, "")
+            PCH("From " & Format(dtCount, "dd/MM/yy") & " for check: " & OrderIDs.Length & " records", True, False, "")
 
         Catch ex As SqlException
             _ErrorText = _ErrorText & Format(Now, "dd/MM/yy HH:mm:ss ")
@@ -462,17 +462,17 @@ Partial Public Class DatabaseImporter
         End Try
 
         Dim countCodes As Integer
-        Dim cntLenNULL As Integer = 0
+        Dim cntError As Integer = 0
         Dim cntLenOK As Integer = 0
 
         ' Starting at 1 skips the empty slot 0. When no rows were read, UBound is 0 and the loop
         ' does not run.
-        For j = 1 To UBound(Users)
+        For j = 1 To UBound(OrderIDs)
 
             Try
                 WParams = New WParam(1) {}
                 WParams(0).ParamName = "OrderID"
-                WParams(0).ParamValue = Users(j)
+                WParams(0).ParamValue = OrderIDs(j)
                 wr = GetPostCM("Blanks", "getCodesLength", WParams, "telravex", False)
                 ' A non-200 reply or a non-numeric body counts as zero codes. The order is then
                 ' skipped instead of ending the run.
@@ -504,36 +504,36 @@ Partial Public Class DatabaseImporter
                 _Error = False
 
                 PCH("---", True, False, "")
-                PCH(CStr(Users(j)), True, False, "")
-                DownloadHTML(Users(j))
-                UpdateCodes(Users(j), False)
+                PCH(CStr(OrderIDs(j)), True, False, "")
+                DownloadHTML(OrderIDs(j))
+                UpdateCodes(OrderIDs(j), False)
 
                 'start UploadStatus
                 If Not _Error Then
 
-                    SetSynchronizationStatusWEB(Users(j), 2, False)
+                    SetSynchronizationStatusWEB(OrderIDs(j), 2, False)
                     If _Error Then
                         _Error = False
-                        SetSynchronizationStatusWEB(Users(j), 2, False)
+                        SetSynchronizationStatusWEB(OrderIDs(j), 2, False)
                     End If
 
                     If _Error Then
-                        PCH(Users(j) & " - Error!", True, False, "")
+                        PCH(OrderIDs(j) & " - Error!", True, False, "")
                     Else
-                        PCH(Users(j) & " - Ok", True, False, "")
+                        PCH(OrderIDs(j) & " - Ok", True, False, "")
                         cntLenOK = cntLenOK + 1
                     End If
                 Else
                     ' This counts orders where the download or code update set _Error, not orders
                     ' with no codes.
-                    cntLenNULL = cntLenNULL + 1
+                    cntError = cntError + 1
                 End If
 
             End If
 
         Next
 
-        PCH("Updated:" & cntLenOK & "-Ok, " & cntLenNULL & "-NoCorrect", True, False, "")
+        PCH("Updated:" & cntLenOK & "-Ok, " & cntError & "-NoCorrect", True, False, "")
         PCH("Check RedTableFull finish!", True, False, "")
         System.Windows.Forms.Application.DoEvents()
 

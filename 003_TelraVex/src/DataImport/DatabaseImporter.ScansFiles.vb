@@ -20,7 +20,7 @@ Partial Public Class DatabaseImporter
         _ErrorText = ""
         _Error = False
 
-        Dim sast As Date = Now
+        Dim ScanStartTime As Date = Now
         Dim tmp As Object
         Dim iC As Integer
         Dim countWEB As Integer
@@ -192,7 +192,7 @@ Partial Public Class DatabaseImporter
 
             For iC = 0 To ScansDir.Length - 1
 
-                If DateDiff(DateInterval.Minute, sast, Now) < 15 Then
+                If DateDiff(DateInterval.Minute, ScanStartTime, Now) < 15 Then
 
                     FileLastWriteDate = GetFileLastWriteDate(ScansDir(iC))
 
@@ -324,7 +324,7 @@ Partial Public Class DatabaseImporter
                         Exit Sub
                     End If
 
-                    If DateDiff(DateInterval.Minute, sast, Now) > 15 Then
+                    If DateDiff(DateInterval.Minute, ScanStartTime, Now) > 15 Then
                         PCH("Time for download > 15 min.", True)
                         Exit For
                     End If

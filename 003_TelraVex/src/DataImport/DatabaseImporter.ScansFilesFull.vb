@@ -278,10 +278,10 @@ Namespace DataImport
                         "<br>You can download it from Administration Panel." & vbCrLf & vbCrLf & _
                         "</body>" & vbCrLf & _
                         "</html>" & vbCrLf
-                    Dim wr As StreamWriter = File.CreateText(OrdersFolder & "\OrderForms\" & OrderID & ".html")
-                    wr.Write(strForm)
-                    wr.Flush()
-                    wr.Close()
+                    Dim writer As StreamWriter = File.CreateText(OrdersFolder & "\OrderForms\" & OrderID & ".html")
+                    writer.Write(strForm)
+                    writer.Flush()
+                    writer.Close()
                     PCH("File " & OrdersFolder & "\OrderForms\" & OrderID & ".html is created!", True, False, "")
                 End If
             Catch ex As Exception

@@ -32,7 +32,7 @@ Partial Public Class DatabaseImporter
         PCH("Auto send old anul orders to archive!", True, False, "")
 
         Dim conCopyM As New SqlConnection
-        Dim conCopyM_Exec As New SqlCommand
+        Dim cmdCopyM As New SqlCommand
         Static CurrentArcBaseName As String = ""
         Dim ArcBaseName As String = ""
         Dim ArcName As String
@@ -41,7 +41,7 @@ Partial Public Class DatabaseImporter
         Dim ArcBaseName_Exec As String
         Dim ArcName_Exec As String
         Dim QuarterNum As Integer
-        Dim Year As String
+        Dim BasePeriod As String
         Dim da0_Exec As SqlDataAdapter
         Dim DS_Exec As DataSetWeb
         Dim DocID As Integer
@@ -94,11 +94,11 @@ Partial Public Class DatabaseImporter
 
             conCopyM.ConnectionString = _localConnectionString
             conCopyM.Open()
-            conCopyM_Exec.Connection = conCopyM
+            cmdCopyM.Connection = conCopyM
             ' 0 means no time limit for the count and the per-document commands.
-            conCopyM_Exec.CommandTimeout = 0
-            conCopyM_Exec.CommandText = "SELECT MAX(C) AS CountInv FROM (SELECT COUNT(*) AS C FROM Invoices UNION SELECT COUNT(*) AS C FROM InvoicesReceipts ) AS U "
-            DocumentName = IIf(conCopyM_Exec.ExecuteScalar > 0, 2, 1)
+            cmdCopyM.CommandTimeout = 0
+            cmdCopyM.CommandText = "SELECT MAX(C) AS CountInv FROM (SELECT COUNT(*) AS C FROM Invoices UNION SELECT COUNT(*) AS C FROM InvoicesReceipts ) AS U "
+            DocumentName = IIf(cmdCopyM.ExecuteScalar > 0, 2, 1)
 
             ' The unseparated yyyyMMdd form is read by SQL Server the same way under any language
             ' or date format setting.
@@ -110,7 +110,7 @@ Partial Public Class DatabaseImporter
 
             Select Case DocumentName
                 Case 1
-                    conCopyM_Exec.CommandText = "SELECT Count(*) " &
+                    cmdCopyM.CommandText = "SELECT Count(*) " &
                     "FROM (SELECT TOP " & LimitDocCountSendToArc & " BillID AS DocID, BillDate AS DocDate " &
                         "FROM  " & vbCrLf &
                         "(SELECT Bills.BillID, Bills.BillDate  " &
@@ -126,7 +126,7 @@ Partial Public Class DatabaseImporter
                         "WHERE Bills.BillDate < '" & d & "' " & vbCrLf &
                         ") U WHERE NOT (BillID IS NULL)) C"
                 Case 2
-                    conCopyM_Exec.CommandText = "SELECT COUNT(*) FROM (SELECT  TOP " & LimitDocCountSendToArc & " InvoiceID AS DocID," &
+                    cmdCopyM.CommandText = "SELECT COUNT(*) FROM (SELECT  TOP " & LimitDocCountSendToArc & " InvoiceID AS DocID," &
                           " InvoiceDate AS DocDate FROM " & vbCrLf &
                           "(SELECT Invoices.InvoiceID, Invoices.InvoiceDate " & vbCrLf &
                           "FROM Invoices INNER JOIN " & vbCrLf &
@@ -167,10 +167,10 @@ Partial Public Class DatabaseImporter
                     Exit Sub
             End Select
 
-            conCopyM_Exec.CommandType = CommandType.Text
+            cmdCopyM.CommandType = CommandType.Text
             ' COUNT(*) always returns a row, so this is 0 only when no document qualifies. The
             ' count is used only to decide whether to load the list at all.
-            If CInt(conCopyM_Exec.ExecuteScalar) = 0 Then
+            If CInt(cmdCopyM.ExecuteScalar) = 0 Then
                 PCH("Empty!", True, False, "")
                 Exit Sub
             End If
@@ -179,8 +179,8 @@ Partial Public Class DatabaseImporter
             ' calls. Every archive database name starts with it.
             If BaseName = "" Then
 
-                conCopyM_Exec.CommandText = "SELECT db_name()"
-                BaseName = CStr(conCopyM_Exec.ExecuteScalar)
+                cmdCopyM.CommandText = "SELECT db_name()"
+                BaseName = CStr(cmdCopyM.ExecuteScalar)
 
             End If
 
@@ -290,14 +290,14 @@ Partial Public Class DatabaseImporter
                         ' gives Orders_2024, 1 gives Orders_20243 (year plus quarter digit), 2
                         ' gives Orders_202408.
                         Case 0
-                            Year = Format(DocDate, "yyyy")
-                            ArcBaseName = BaseName & "_" & Year
+                            BasePeriod = Format(DocDate, "yyyy")
+                            ArcBaseName = BaseName & "_" & BasePeriod
                         Case 1
-                            Year = Format(DocDate, "yyyy") & DatePart(DateInterval.Quarter, DocDate)
-                            ArcBaseName = BaseName & "_" & Year
+                            BasePeriod = Format(DocDate, "yyyy") & DatePart(DateInterval.Quarter, DocDate)
+                            ArcBaseName = BaseName & "_" & BasePeriod
                         Case 2
-                            Year = Format(DocDate, "yyyyMM")
-                            ArcBaseName = BaseName & "_" & Year
+                            BasePeriod = Format(DocDate, "yyyyMM")
+                            ArcBaseName = BaseName & "_" & BasePeriod
                     End Select
 
                     ' Trim makes the comparison with the previous name ignore stray spaces.
@@ -308,13 +308,13 @@ Partial Public Class DatabaseImporter
                     ' runs. Sorting by date keeps rows for the same period next to each other.
                     If CurrentArcBaseName_Exec <> ArcBaseName Then
 
-                        conCopyM_Exec.CommandText = "EXEC [dbo].[CreateArcBase] @BaseName " & vbCrLf &
+                        cmdCopyM.CommandText = "EXEC [dbo].[CreateArcBase] @BaseName " & vbCrLf &
                         "SELECT  BaseID FROM ArcBases WHERE BaseName LIKE @BaseName "
-                        conCopyM_Exec.Parameters.Clear()
-                        conCopyM_Exec.Parameters.AddWithValue("@BaseName", ArcBaseName)
+                        cmdCopyM.Parameters.Clear()
+                        cmdCopyM.Parameters.AddWithValue("@BaseName", ArcBaseName)
 
-                        conCopyM_Exec.CommandType = CommandType.Text
-                        ArcBaseID = CInt(conCopyM_Exec.ExecuteScalar)
+                        cmdCopyM.CommandType = CommandType.Text
+                        ArcBaseID = CInt(cmdCopyM.ExecuteScalar)
                         CurrentArcBaseName_Exec = ArcBaseName
 
                     End If
@@ -349,7 +349,7 @@ Partial Public Class DatabaseImporter
         Finally
             conCopyM.Close()
             conCopyM.Dispose()
-            conCopyM_Exec.Dispose()
+            cmdCopyM.Dispose()
             _DS_.Dispose()
         End Try
 
@@ -361,21 +361,20 @@ Partial Public Class DatabaseImporter
     ''' </summary>
     Private Sub CheckIncorectRecordInArcBase()
 
-        Dim conCopyM_Exec As New SqlCommand
+        Dim cmdCopyM As New SqlCommand
 
         PCH("Start CheckIncorectRecordInArcBase.", True, False, "")
 
-        ' Me is needed because the local command has the same name as the field. The field
-        ' connection must already be open.
-        conCopyM_Exec.Connection = Me.conCopyM_Exec
-        conCopyM_Exec.CommandType = CommandType.StoredProcedure
-        conCopyM_Exec.CommandTimeout = 900
+        ' The field connection must already be open.
+        cmdCopyM.Connection = conCopyM_Exec
+        cmdCopyM.CommandType = CommandType.StoredProcedure
+        cmdCopyM.CommandTimeout = 900
 
         Try
 
-            conCopyM_Exec.CommandText = "MoveLostArcRecordToDup"
+            cmdCopyM.CommandText = "MoveLostArcRecordToDup"
             ' The scalar result is not used; only the side effects of the procedure matter.
-            conCopyM_Exec.ExecuteScalar()
+            cmdCopyM.ExecuteScalar()
 
             PCH("Finish CheckIncorectRecordInArcBase.", True, False, "")
 
@@ -385,7 +384,7 @@ Partial Public Class DatabaseImporter
             PCH(ex.Message, True, False, "")
         Finally
 
-            conCopyM_Exec.Dispose()
+            cmdCopyM.Dispose()
 
         End Try
 

@@ -5,8 +5,8 @@ Partial Public Class DatabaseImporter
 
     Private Sub CheckUpdateBaseNew()
         Dim gOb As Object
-        Dim UpdateBaseNumLocal As Integer
         Dim UpdateBaseNumWEB As Integer
+        Dim UpdateBaseNumLocal As Integer
         Dim UpdateBaseNum As Integer
         Dim CommandText As String
         Dim Status As Short
@@ -28,9 +28,9 @@ Partial Public Class DatabaseImporter
             End If
 
             If IsNumeric(gOb) Then
-                UpdateBaseNumLocal = CType(CInt(gOb), Integer)
+                UpdateBaseNumWEB = CInt(gOb)
             Else
-                UpdateBaseNumLocal = 0
+                UpdateBaseNumWEB = 0
             End If
         Catch ex As Exception
             _Error = True
@@ -44,9 +44,9 @@ Partial Public Class DatabaseImporter
             SQLCommand1.CommandText = "SELECT ParamValue FROM Param WHERE ParamName LIKE 'UpdateBase'"
             gOb = SQLCommand1.ExecuteScalar
             If IsNumeric(gOb) Then
-                UpdateBaseNumWEB = CType(CInt(gOb), Integer)
+                UpdateBaseNumLocal = CInt(gOb)
             Else
-                UpdateBaseNumWEB = 0
+                UpdateBaseNumLocal = 0
             End If
         Catch sqlex As SqlClient.SqlException
             _ErrorText = _ErrorText & Format(Now, "dd/MM/yy HH:mm:ss ")
@@ -58,7 +58,7 @@ Partial Public Class DatabaseImporter
             Exit Sub
         End Try
 
-        PCH("CheckUpdateBase L/I: " & UpdateBaseNumWEB & "/" & UpdateBaseNumLocal, True, False, "")
+        PCH("CheckUpdateBase L/I: " & UpdateBaseNumLocal & "/" & UpdateBaseNumWEB, True, False, "")
         If StartCount < 2 OrElse StartCount Mod 10 = 2 Then
             Try
                 If Branch = 0 Then
@@ -68,12 +68,12 @@ Partial Public Class DatabaseImporter
                 End If
 
                 If IsNumeric(strUpdateBaseNumWEB) Then
-                    UpdateBaseNum = CType(CInt(strUpdateBaseNumWEB), Integer)
-                    If UpdateBaseNumWEB <> UpdateBaseNum Then
+                    UpdateBaseNum = CInt(strUpdateBaseNumWEB)
+                    If UpdateBaseNumLocal <> UpdateBaseNum Then
                         If Branch <> 0 Then
-                            SetParamWEB("UpdateBase" & Format(Branch, "000"), UpdateBaseNumWEB.ToString, "")
+                            SetParamWEB("UpdateBase" & Format(Branch, "000"), UpdateBaseNumLocal.ToString, "")
                         Else
-                            SetParamWEB("UpdateBase", UpdateBaseNumWEB, "")
+                            SetParamWEB("UpdateBase", UpdateBaseNumLocal, "")
                         End If
                     End If
                 End If
@@ -81,11 +81,11 @@ Partial Public Class DatabaseImporter
             End Try
         End If
 
-        If UpdateBaseNumWEB < UpdateBaseNumLocal Then
+        If UpdateBaseNumLocal < UpdateBaseNumWEB Then
             Try
                 ReDim WParams(1)
                 WParams(0).ParamName = "LocalUpdateBaseNum"
-                WParams(0).ParamValue = CStr(UpdateBaseNumWEB)
+                WParams(0).ParamValue = CStr(UpdateBaseNumLocal)
                 wr = GetPostCM("UpdateBase", "dbUpdates", WParams, "telravex", True)
                 If wr.ReturnCode <> 200 Then
                     PCH("Error WebService dbUpdates!", True, False, "")
@@ -116,7 +116,7 @@ Partial Public Class DatabaseImporter
 
                     Dim Comment As String = CType(DS.Tables("UpdateBase").Rows(i).Item("Comment"), String)
                     Dim ModifDate As DateTime = CType(DS.Tables("UpdateBase").Rows(i).Item("ModifDate"), DateTime)
-                    If UpdateBaseNum <= UpdateBaseNumWEB Then
+                    If UpdateBaseNum <= UpdateBaseNumLocal Then
                         Continue For
                     End If
 
@@ -132,8 +132,8 @@ Partial Public Class DatabaseImporter
                                 SQLCommand1.CommandTimeout = 50
                                 SQLCommand1.CommandText = "UPDATE Param SET ParamValue = " & UpdateBaseNum.ToString & " WHERE ParamName LIKE 'UpdateBase'  "
                                 gOb = SQLCommand1.ExecuteNonQuery
-                                UpdateBaseNumWEB = UpdateBaseNum
-                                ModuleMain.UpdateBaseNum = UpdateBaseNumWEB
+                                UpdateBaseNumLocal = UpdateBaseNum
+                                ModuleMain.UpdateBaseNum = UpdateBaseNumLocal
                                 PCH("UpdateBase N " & UpdateBaseNum, True, False, "")
                             Catch sqlex As SqlClient.SqlException
                                 _ErrorText = _ErrorText & Format(Now, "dd/MM/yy HH:mm:ss ") & "UpdateBase N " & UpdateBaseNum & " "
@@ -146,8 +146,8 @@ Partial Public Class DatabaseImporter
                                             gOb = SQLCommand1.ExecuteScalar
                                             SQLCommand1.CommandText = "UPDATE Param SET ParamValue = " & UpdateBaseNum.ToString & " WHERE ParamName LIKE 'UpdateBase'  "
                                             gOb = SQLCommand1.ExecuteNonQuery
-                                            UpdateBaseNumWEB = UpdateBaseNum
-                                            ModuleMain.UpdateBaseNum = UpdateBaseNumWEB
+                                            UpdateBaseNumLocal = UpdateBaseNum
+                                            ModuleMain.UpdateBaseNum = UpdateBaseNumLocal
                                             PCH("UpdateBase N " & UpdateBaseNum, True, False, "")
                                             Continue For
                                         Catch ex As Exception
@@ -165,7 +165,7 @@ Partial Public Class DatabaseImporter
                                 Exit Sub
                             End Try
                         Case 2
-                            UpdateBaseNumWEB = UpdateBaseNumWEB + 1
+                            UpdateBaseNumLocal = UpdateBaseNumLocal + 1
                     End Select
                 Next
             Catch sqlex As SqlClient.SqlException
@@ -181,9 +181,9 @@ Partial Public Class DatabaseImporter
         Try
             If IsUpdateSynchronizationStatusWEB Then
                 If Branch <> 0 Then
-                    SetParamWEB("UpdateBase" & Format(Branch, "000"), UpdateBaseNumWEB.ToString, "")
+                    SetParamWEB("UpdateBase" & Format(Branch, "000"), UpdateBaseNumLocal.ToString, "")
                 Else
-                    SetParamWEB("UpdateBase", UpdateBaseNumWEB, "")
+                    SetParamWEB("UpdateBase", UpdateBaseNumLocal, "")
                 End If
             End If
         Catch ex As Exception

@@ -34,7 +34,7 @@ Partial Public Class DatabaseImporter
                 If objFTP.Login() Then
                     objFTP.CloseConnection()
                 End If
-            Catch ex001 As Exception
+            Catch ex As Exception
             End Try
 
             objFTP.RemoteHostFTPServer = "updates.example"
@@ -43,7 +43,7 @@ Partial Public Class DatabaseImporter
             objFTP.RemotePath = "../telravex_ftp2/updates.example/htdocs/software/TelraVex_2019"
             objFTP.RemotePort = 21
             objFTP.FilesFTP = objFTP.GetFtpFileList("*_*.*")
-            Dim ManySet As Boolean = False
+            Dim HasNewFiles As Boolean = False
             tc = 0
             Dim FDBWeb(0) As ModuleMain.FI
             For ii = 0 To objFTP.FilesFTP.Length - 1
@@ -66,7 +66,7 @@ Partial Public Class DatabaseImporter
                                         ModuleMain.PCH("Download: " & ModuleMain.OrdersFolder & "\Programm2019\" & objFTP.FilesFTP(ii) & " is not complete! Error size!", True, False, "")
                                     Else
                                         Application.DoEvents()
-                                        ManySet = True
+                                        HasNewFiles = True
                                         If File.Exists(ModuleMain.OrdersFolder & "\Programm2019\" & objFTP.FilesFTP(ii)) Then
                                             ModuleMain.PCH("New version " & objFTP.FilesFTP(ii) & " download complete!", True, False, "")
                                         End If
@@ -86,7 +86,7 @@ Partial Public Class DatabaseImporter
                                 Application.DoEvents()
                                 File.Copy(crPath & "\Temp\" & objFTP.FilesFTP(ii), ModuleMain.OrdersFolder & "\Programm2019\" & objFTP.FilesFTP(ii))
                                 Application.DoEvents()
-                                ManySet = True
+                                HasNewFiles = True
                                 If File.Exists(ModuleMain.OrdersFolder & "\Programm2019\" & objFTP.FilesFTP(ii)) Then
                                     ModuleMain.PCH("New file " & objFTP.FilesFTP(ii) & " download complete!", True, False, "")
                                 End If
@@ -95,14 +95,14 @@ Partial Public Class DatabaseImporter
                                         File.Delete(crPath & "\Temp\" & objFTP.FilesFTP(ii))
                                         Application.DoEvents()
                                     End If
-                                Catch ex001 As Exception
+                                Catch ex As Exception
                                 End Try
                             End If
                         End If
                     End If
                 End If
             Next
-            If ManySet Then   'имеются новые версии на сервере
+            If HasNewFiles Then   'имеются новые версии на сервере
                 For ii = 1 To tc
                     ' Older copies go only when the new one is in place; a failed download keeps them.
                     If Not File.Exists(ModuleMain.OrdersFolder & "\Programm2019\" & FDBWeb(ii).FullName) Then Continue For
@@ -118,14 +118,14 @@ Partial Public Class DatabaseImporter
                     Next
                 Next
             End If
-        Catch ex11 As Exception
+        Catch ex As Exception
             _Error = True
             _ErrorText = _ErrorText + Format(Now, "dd/MM/yy HH:mm:ss ")
             _ErrorText = _ErrorText _
                       & "Error!" & vbCrLf _
-                      & ex11.Message & vbCrLf _
-                      & ex11.StackTrace & vbCrLf _
-                      & ex11.Source
+                      & ex.Message & vbCrLf _
+                      & ex.StackTrace & vbCrLf _
+                      & ex.Source
             ModuleMain.PCH(_ErrorText, True, False, "")
         End Try
     End Sub
@@ -141,16 +141,16 @@ Partial Public Class DatabaseImporter
             Dim dName As String
             Dim locFName As String
             Dim fName As String
-            Dim deleteWant As Boolean
+            Dim NeedDownload As Boolean
             Dim lSize As Long
             Dim sVer As String
-            Dim dotP As String
+            Dim NewFilePath As String
 
             Try
                 If objFTP.Login() Then
                     objFTP.CloseConnection()
                 End If
-            Catch ex001 As Exception
+            Catch ex As Exception
 
             End Try
 
@@ -160,7 +160,7 @@ Partial Public Class DatabaseImporter
             objFTP.RemotePath = "../telravex_ftp2/updates.example/htdocs/software/TelraVex_2015"
             objFTP.RemotePort = 21
             objFTP.FilesFTP = objFTP.GetFtpFileList("*_*.*")
-            Dim ManySet As Boolean = False
+            Dim HasNewFiles As Boolean = False
             tc = 0
             Dim FDBLocal(0) As ModuleMain.FI
             Dim FDBWeb(0) As ModuleMain.FI
@@ -185,13 +185,13 @@ Partial Public Class DatabaseImporter
                                             Try
                                                 If File.Exists(locFName) Then
                                                     If CommonNET.CompareVersion(CommonNET.GetFileVersion(locFName), CommonNET.GetFileVersionFromString(sVer)) = 2 Then
-                                                        deleteWant = True
+                                                        NeedDownload = True
                                                     End If
                                                 Else
-                                                    deleteWant = True
+                                                    NeedDownload = True
                                                 End If
-                                                If deleteWant Then
-                                                    deleteWant = False
+                                                If NeedDownload Then
+                                                    NeedDownload = False
                                                     If File.Exists(crPath & "\Temp\" & objFTP.FilesFTP(ii)) Then
                                                         File.Delete(crPath & "\Temp\" & objFTP.FilesFTP(ii))
                                                         CommonNET.DoWait()
@@ -209,28 +209,28 @@ Partial Public Class DatabaseImporter
                                                             ModuleMain.PCH("New version " & objFTP.FilesFTP(ii) & " download complete!", True, False, "")
 
                                                         End If
-                                                        dotP = crPath & "\" & Replace(objFTP.FilesFTP(ii), sVer, "new", 1, 1)
-                                                        If File.Exists(dotP) Then
+                                                        NewFilePath = crPath & "\" & Replace(objFTP.FilesFTP(ii), sVer, "new", 1, 1)
+                                                        If File.Exists(NewFilePath) Then
                                                             Thread.Sleep(3000)
-                                                            Console.WriteLine("Delete " & dotP)
-                                                            File.Delete(dotP)
+                                                            Console.WriteLine("Delete " & NewFilePath)
+                                                            File.Delete(NewFilePath)
                                                             Thread.Sleep(3000)
                                                         End If
-                                                        File.Move(crPath & "\Temp\" & objFTP.FilesFTP(ii), dotP)
+                                                        File.Move(crPath & "\Temp\" & objFTP.FilesFTP(ii), NewFilePath)
                                                         ModuleMain.IsReloadTelraVex = True
                                                         ModuleMain.PCH("Rename: " & objFTP.FilesFTP(ii) & " to " & Replace(objFTP.FilesFTP(ii), sVer, "new", 1, 1), True, False, "")
 
                                                     End If
 
                                                 End If
-                                            Catch ex11 As Exception
+                                            Catch ex As Exception
                                                 _Error = True
                                                 _ErrorText = _ErrorText + Format(Now, "dd/MM/yy HH:mm:ss ")
                                                 _ErrorText = _ErrorText _
                                                           & "Error! Download: " & objFTP.FilesFTP(ii) & vbCrLf _
-                                                          & ex11.Message & vbCrLf _
-                                                          & ex11.StackTrace & vbCrLf _
-                                                          & ex11.Source
+                                                          & ex.Message & vbCrLf _
+                                                          & ex.StackTrace & vbCrLf _
+                                                          & ex.Source
                                                 ModuleMain.PCH(_ErrorText, True, False, "")
                                                 Exit Sub
                                             End Try
@@ -244,14 +244,14 @@ Partial Public Class DatabaseImporter
 
             Next
 
-        Catch ex11 As Exception
+        Catch ex As Exception
             _Error = True
             _ErrorText = _ErrorText + Format(Now, "dd/MM/yy HH:mm:ss ")
             _ErrorText = _ErrorText _
                       & "Error!" & vbCrLf _
-                      & ex11.Message & vbCrLf _
-                      & ex11.StackTrace & vbCrLf _
-                      & ex11.Source
+                      & ex.Message & vbCrLf _
+                      & ex.StackTrace & vbCrLf _
+                      & ex.Source
             ModuleMain.PCH(_ErrorText, True, False, "")
         End Try
     End Sub
@@ -278,14 +278,14 @@ Partial Public Class DatabaseImporter
                       & exSql.Message & vbCrLf _
                       & exSql.StackTrace & vbCrLf _
                       & exSql.Source
-        Catch ex11 As Exception
+        Catch ex As Exception
             _Error = True
             _ErrorText = _ErrorText + Format(Now, "dd/MM/yy HH:mm:ss ")
             _ErrorText = _ErrorText _
                       & "Error!" & vbCrLf & vbCrLf _
-                      & ex11.Message & vbCrLf _
-                      & ex11.StackTrace & vbCrLf _
-                      & ex11.Source
+                      & ex.Message & vbCrLf _
+                      & ex.StackTrace & vbCrLf _
+                      & ex.Source
         End Try
     End Sub
 
@@ -303,15 +303,13 @@ Partial Public Class DatabaseImporter
             ModuleMain.WParams(3).ParamValue = """" & Comment & """"
             wr = ModuleMain.GetPostCM("Param", "getParamMySQL", ModuleMain.WParams, "telravex", False)
             wr.JsonStr = ModuleMain.ReplQuotes(wr.JsonStr)
-            Dim retVal As Object
             If wr.ReturnCode = 200 Then
-                retVal = wr.JsonStr
+                result = wr.JsonStr
             Else
                 _Error = True
                 ModuleMain.PCH("Error! WebService MySQL getParamMySQL is error!", True, False, "")
-                retVal = ""
+                result = ""
             End If
-            result = CStr(retVal)
         Catch exSql As MySqlException
             _Error = True
             _ErrorText = _ErrorText + Format(Now, "dd/MM/yy HH:mm:ss ")
@@ -320,14 +318,14 @@ Partial Public Class DatabaseImporter
                       & exSql.Message & vbCrLf _
                       & exSql.StackTrace & vbCrLf _
                       & exSql.Source
-        Catch ex11 As Exception
+        Catch ex As Exception
             _Error = True
             _ErrorText = _ErrorText + Format(Now, "dd/MM/yy HH:mm:ss ")
             _ErrorText = _ErrorText _
                       & "Error!" & vbCrLf & vbCrLf _
-                      & ex11.Message & vbCrLf _
-                      & ex11.StackTrace & vbCrLf _
-                      & ex11.Source
+                      & ex.Message & vbCrLf _
+                      & ex.StackTrace & vbCrLf _
+                      & ex.Source
         End Try
         Return result
     End Function

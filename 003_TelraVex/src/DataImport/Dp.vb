@@ -287,7 +287,7 @@ Exet:
                 End If
                 If RandomClientNum = 0 Then
                     ReDim WParams(0)
-                    wr = GetPost("Telravex", "getRandomClientNum", WParams, "webservices", IIf(DpBaseName Like "fenranex", True, False))
+                    wr = GetPost("Telravex", "getRandomClientNum", WParams, "webservices", DpBaseName Like "fenranex")
                     If wr.ReturnCode = 200 AndAlso IsNumeric(wr.JsonStr) Then
                         RandomClientNum = CLng(wr.JsonStr)
                     Else
@@ -1623,11 +1623,11 @@ Exet:
                         j = 0
                         For ii = 1 To arrOrders.Length - 2
                             Try
-                                If IsNumeric(GetParamValueFromJason(arrOrders(ii), "orderID")) Then
-                                    Dim orderID As Integer = Integer.Parse(GetParamValueFromJason(arrOrders(ii), "orderID"))
-                                    Dim productNum As Integer = Integer.Parse(GetParamValueFromJason(arrOrders(ii), "productNum"))
-                                    Dim updated As DateTime = DateTime.Parse(GetParamValueFromJason(arrOrders(ii), "updated"))
-                                    Dim url As String = GetParamValueFromJason(arrOrders(ii), "url")
+                                If IsNumeric(GetParamValueFromJson(arrOrders(ii), "orderID")) Then
+                                    Dim orderID As Integer = Integer.Parse(GetParamValueFromJson(arrOrders(ii), "orderID"))
+                                    Dim productNum As Integer = Integer.Parse(GetParamValueFromJson(arrOrders(ii), "productNum"))
+                                    Dim updated As DateTime = DateTime.Parse(GetParamValueFromJson(arrOrders(ii), "updated"))
+                                    Dim url As String = GetParamValueFromJson(arrOrders(ii), "url")
                                     If orderID > 0 AndAlso productNum > 0 AndAlso url.Length > 10 Then
                                         SQLCommand1.CommandText = "IF NOT EXISTS (SELECT * FROM AmazonPhoto WHERE orderID = " + CStr(orderID) + " AND productNum = " + CStr(productNum) + ")" & vbCrLf & "INSERT INTO AmazonPhoto(orderID, productNum, updated, url, State) " & vbCrLf & "VALUES(" & orderID & ", " & productNum & ", '" & Format(updated, "yyyyMMdd HH:mm:ss") & "', '" & Replace(Replace(url, "'", "''"), "\/", "/") & "', 0) "
                                         SQLCommand1.ExecuteNonQuery()
@@ -1787,7 +1787,7 @@ Exet:
             End Try
         End Sub
 
-        Public Function GetParamValueFromJason(ByVal strJson As String, ByVal ParamName As String, Optional StartKey As String = "") As Object
+        Public Function GetParamValueFromJson(ByVal strJson As String, ByVal ParamName As String, Optional StartKey As String = "") As Object
             Dim ParsedDate As Object = Nothing
             If Right(strJson, 1) <> "}" Then
                 strJson = strJson + "}"
@@ -1801,7 +1801,7 @@ Exet:
             Dim StrDate As String, iDate As String
             Dim DateValue As Date
 
-            GetParamValueFromJason = Nothing
+            GetParamValueFromJson = Nothing
             i = InStr(strJson, ParamName, vbTextCompare)
             If i >= 1 Then
                 jj = i + Len(ParamName)
@@ -1817,30 +1817,30 @@ Exet:
                             If IsNumeric(StrDate) Then
                                 DateValue = DateSerial(1970, 1, 1)
                                 DateValue = DateValue.AddMilliseconds(CDbl(StrDate))
-                                GetParamValueFromJason = DateValue
+                                GetParamValueFromJson = DateValue
                             Else
-                                GetParamValueFromJason = iDate
+                                GetParamValueFromJson = iDate
                                 GoTo Exet
                             End If
                             StrDate = Mid(iDate, h, EndStr - h)
                             If IsNumeric(StrDate) Then
                                 h = CInt(CInt(StrDate) / 100)
-                                GetParamValueFromJason = DateAdd(DateInterval.Hour, h, GetParamValueFromJason)
+                                GetParamValueFromJson = DateAdd(DateInterval.Hour, h, GetParamValueFromJson)
                                 GoTo Exet
                             Else
-                                GetParamValueFromJason = iDate
+                                GetParamValueFromJson = iDate
                             End If
                         Else
                             If IsNumeric(iDate) Then
                                 DateValue = DateSerial(1970, 1, 1)
                                 DateValue = DateValue.AddMilliseconds(CDbl(iDate))
-                                GetParamValueFromJason = DateValue
+                                GetParamValueFromJson = DateValue
                                 GoTo Exet
                             Else
-                                GetParamValueFromJason = iDate
+                                GetParamValueFromJson = iDate
                             End If
                         End If
-                        GetParamValueFromJason = iDate
+                        GetParamValueFromJson = iDate
                     End If
 
                 Else
@@ -1851,7 +1851,7 @@ Exet:
                         End If
                         If EndStr > 0 Then
                             iDate = Mid(strJson, jj + 1, EndStr - jj - 1)
-                            GetParamValueFromJason = iDate
+                            GetParamValueFromJson = iDate
                         End If
                     Else
                         EndStr = InStr(jj, strJson, ",", vbTextCompare)
@@ -1862,19 +1862,19 @@ Exet:
                             iDate = Mid(strJson, jj, EndStr - jj)
                             If IsNumeric(iDate) Then
                                 If InStr(iDate, ".") > 0 Then
-                                    GetParamValueFromJason = CDec(iDate)
+                                    GetParamValueFromJson = CDec(iDate)
                                 Else
-                                    GetParamValueFromJason = CInt(iDate)
+                                    GetParamValueFromJson = CInt(iDate)
                                 End If
                             Else
-                                GetParamValueFromJason = iDate
+                                GetParamValueFromJson = iDate
                             End If
                         End If
                     End If
                 End If
 
                 If DateTime.TryParseExact(iDate, "yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture, DateTimeStyles.None, ParsedDate) Then
-                    GetParamValueFromJason = ParsedDate
+                    GetParamValueFromJson = ParsedDate
                 End If
             End If
 Exet:

@@ -640,7 +640,7 @@ Public Class FTP
                             ' is printed.
                             If j > 0 Then AddMessage("Attempt: " & j + 1)
                             ' The error stays set if it was set before this file or during it.
-                            _Error = IIf(Exist Or _Error, True, False)
+                            _Error = Exist Or _Error
                             CountFiles += 1
                             _TransfertFileCount += 1
                         Else

@@ -366,7 +366,6 @@ ERFX:
 
     Function CompareVersion(FileVersion1 As Version, FileVersion2 As Version) As Integer
         'Return 0 - Version are equals, 1 - FileVersion1 > FileVersion2, 2 - FileVersion1 < FileVersion2
-        Dim ver As Integer = 0
         ' Components are compared most significant first. The result is 0, 1 or 2, not a signed
         ' value.
         If FileVersion1.Major <> FileVersion2.Major Then
@@ -381,7 +380,7 @@ ERFX:
         If FileVersion1.Revision <> FileVersion2.Revision Then
             Return CInt(IIf(FileVersion1.Revision > FileVersion2.Revision, 1, 2))
         End If
-        Return ver
+        Return 0
     End Function
 
     Function GetFileVersionToLong(FileName As String) As Long

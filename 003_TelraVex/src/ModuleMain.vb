@@ -337,7 +337,7 @@ Module ModuleMain
     Public Sub procExit()
         End
     End Sub
-    Public Sub MsgErSQL(er As SqlClient.SqlException, Optional intMsgBoxStyle As Integer = 48)
+    Public Sub MsgErSQL(er As SqlClient.SqlException, Optional intMsgBoxStyle As Integer = MsgBoxStyle.Exclamation)
 
         PCH("Error! Error N " & CStr(er.Number) & vbCrLf & er.Message & vbCrLf & er.Procedure)
 
@@ -426,13 +426,13 @@ Module ModuleMain
     Public Sub PCH_Save(TextMes As String, Optional FileLogName As String = "")
         Dim strpath As String
         Dim StrLog As StreamWriter
-        Dim StrSize As String
+        Dim strLogNum As String
         Dim MaxCountLogFiles As Integer = 10            ' макс. количество лог файлов для сохранения
         Dim MaxSizeLogFile As Integer = 2000000                      ' макс размер файла в байтах
         Try
-            StrSize = GetParamINI("TelraVex_LogNum", "1")
-            If IsNumeric(StrSize) Then
-                TelraVex_LogNum = CInt(StrSize)
+            strLogNum = GetParamINI("TelraVex_LogNum", "1")
+            If IsNumeric(strLogNum) Then
+                TelraVex_LogNum = CInt(strLogNum)
                 If TelraVex_LogNum > MaxCountLogFiles Or TelraVex_LogNum < 1 Then
                     TelraVex_LogNum = 1
                 End If
@@ -593,14 +593,11 @@ Module ModuleMain
         Dim s As System.IO.Stream = response.GetResponseStream
         Dim r As New System.IO.StreamReader(s, System.Text.Encoding.GetEncoding(1255))
 
-        Dim iy = r.ReadToEnd.Split(New String() {ControlChars.CrLf}, StringSplitOptions.RemoveEmptyEntries)
-        Return iy
+        Return r.ReadToEnd.Split(New String() {ControlChars.CrLf}, StringSplitOptions.RemoveEmptyEntries)
 
     End Function
     Public Function VersionToLong(ver As Version) As Long
-        Dim L As Long
-        L = ver.Major * 1000000000L + ver.Minor * 1000000L + ver.Build * 1000L + ver.Revision
-        Return L
+        Return ver.Major * 1000000000L + ver.Minor * 1000000L + ver.Build * 1000L + ver.Revision
     End Function
     Public Function GetDateTimeFromString(strDateTime As String, DefaultDateTime As Date) As Date
         Dim dtDefault As Date = DefaultDateTime
@@ -686,7 +683,7 @@ Module ModuleMain
             If NoPCH = False Then PCH(Format(Now, "HH:mm:ss") & " MsgBoxEx! " & ex.Message)
         End Try
     End Function
-    Public Sub MsgErSqlEx(er As SqlClient.SqlException, Optional intMsgBoxStyle As Integer = 48, Optional TitleText As String = "", Optional AddText As String = "", Optional TimeSec As Integer = 10, Optional NoPCH As Boolean = False)
+    Public Sub MsgErSqlEx(er As SqlClient.SqlException, Optional intMsgBoxStyle As Integer = MsgBoxStyle.Exclamation, Optional TitleText As String = "", Optional AddText As String = "", Optional TimeSec As Integer = 10, Optional NoPCH As Boolean = False)
         Dim mes As String
         Try
             mes = "Error! Error N " & CStr(er.Number) & vbCrLf & er.Message & vbCrLf & er.Procedure
@@ -714,10 +711,10 @@ Module ModuleMain
     Public Sub Text_to_File(PathFile As String, TextMes As String, Optional AddToFile As Boolean = True)
         Try
             If File.Exists(PathFile) AndAlso AddToFile = False Then File.Delete(PathFile)
-            Dim strpath As StreamWriter
-            strpath = File.AppendText(PathFile)
-            strpath.WriteLine(TextMes)
-            strpath.Close()
+            Dim writer As StreamWriter
+            writer = File.AppendText(PathFile)
+            writer.WriteLine(TextMes)
+            writer.Close()
 
         Catch ex As Exception
             PCH(ex.Message)
@@ -803,7 +800,7 @@ Module ModuleMain
         Try
 
             myWebClient.Credentials = CredentialCache.DefaultCredentials
-            ServicePointManager.SecurityProtocol = CType(3072, SecurityProtocolType)
+            ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
             'тип шифрование с версии перекрыт. Библиотек .Net Framework 4.
             ServicePointManager.Expect100Continue = True
             WebPath = IIf(ResizeAP, "https://upload.vendor.example/photouploader/telravex/Orders/getResizedOrders", "https://upload.vendor.example/photouploader/telravex/Orders/getOrders")
@@ -883,7 +880,7 @@ Module ModuleMain
                     PathServer = MyBaseName.ToLower
             End Select
 
-            ServicePointManager.SecurityProtocol = CType(3072, SecurityProtocolType)
+            ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
             'тип шифрование с версии перекрыт. Библиотек .Net Framework 4.
             ServicePointManager.Expect100Continue = True
             If MyBaseName.Length = 0 Or WebClassName.Length = 0 Or WebMetodName.Length = 0 Then
@@ -959,7 +956,7 @@ Module ModuleMain
 
         Try
 
-            ServicePointManager.SecurityProtocol = CType(3072, SecurityProtocolType)
+            ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
             'тип шифрование с версии перекрыт. Библиотек .Net Framework 4.
             ServicePointManager.Expect100Continue = True
             If WithoutWebClass Then
@@ -1047,9 +1044,9 @@ Module ModuleMain
         End If
     End Function
     Public Function ConvertTextToPHP(TextUnicode As String) As String
-        Dim jsonStr As JsonSerializerSettings = New JsonSerializerSettings()
-        jsonStr.StringEscapeHandling = StringEscapeHandling.EscapeNonAscii
-        Return JsonConvert.SerializeObject(TextUnicode, jsonStr).ToString
+        Dim settings As JsonSerializerSettings = New JsonSerializerSettings()
+        settings.StringEscapeHandling = StringEscapeHandling.EscapeNonAscii
+        Return JsonConvert.SerializeObject(TextUnicode, settings)
     End Function
     Public Function CheckNewVersionHTTP() As Boolean
         Dim Result As Boolean = False
@@ -1058,7 +1055,7 @@ Module ModuleMain
             Dim req As WebRequest
             Dim res As HttpWebResponse
             Dim isHttps As Boolean
-            ServicePointManager.SecurityProtocol = CType(3072, SecurityProtocolType)
+            ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
             'тип шифрование с версии перекрыт. Библиотек .Net Framework 4.
             req = WebRequest.Create("https://copier.example/d/last_DIS_2019_exe.php")
             req.Credentials = CredentialCache.DefaultCredentials

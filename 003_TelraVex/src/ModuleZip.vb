@@ -124,8 +124,7 @@ Module ModuleZip
         End If
 
         Try
-            Dim fl = C1.C1Zip.C1ZipFile.IsZipFile(ZipFileName)
-            If Not (fl) Then
+            If Not C1.C1Zip.C1ZipFile.IsZipFile(ZipFileName) Then
                 PCH("Error!" & vbCrLf & "Test zip file: " & ZipFileName, True, False, "")
                 Return 11
             End If
@@ -201,8 +200,7 @@ Module ModuleZip
         End If
 
         Try
-            Dim fl = C1.C1Zip.C1ZipFile.IsZipFile(ZipFileName)
-            If Not (fl) Then
+            If Not C1.C1Zip.C1ZipFile.IsZipFile(ZipFileName) Then
                 PCH("Error!" & vbCrLf & "Test zip file: " & ZipFileName, True, False, "")
                 Return 11
             End If
@@ -227,8 +225,8 @@ Module ModuleZip
     End Function
 
     Function CompressString(ByVal str As String) As Byte()
-        Dim SourceStream = New MemoryStream()
-        Dim Compressor = New C1.C1Zip.C1ZStreamWriter(SourceStream)
+        Dim CompressedStream = New MemoryStream()
+        Dim Compressor = New C1.C1Zip.C1ZStreamWriter(CompressedStream)
         ' StreamWriter writes UTF-8 by default, which the StreamReader in ExpandString reads back.
         Dim ZWriter = New StreamWriter(Compressor)
         ZWriter.Write(str)
@@ -236,8 +234,7 @@ Module ModuleZip
         ' compressed data before the bytes are copied out.
         ZWriter.Flush()
         ZWriter.Close()
-        Dim CompressedBytes = SourceStream.ToArray()
-        Return CompressedBytes
+        Return CompressedStream.ToArray()
     End Function
     Function ExpandString(ByVal buffer() As Byte) As String
         Dim SourceStream = New MemoryStream(buffer)
@@ -261,8 +258,7 @@ Module ModuleZip
         End If
 
         Try
-            Dim fl = C1.C1Zip.C1ZipFile.IsZipFile(ZipFileName)
-            If Not (fl) Then
+            If Not C1.C1Zip.C1ZipFile.IsZipFile(ZipFileName) Then
                 PCH("Error!" & vbCrLf & "Test zip file: " & ZipFileName, True, False, "")
                 Return Ret
             End If

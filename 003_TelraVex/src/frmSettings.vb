@@ -41,21 +41,12 @@ Partial Public Class frmSettings
     Friend WithEvents CheckBoxResizeAP As System.Windows.Forms.CheckBox
     Friend WithEvents ComboBoxFormatAP As System.Windows.Forms.ComboBox
 
-    ''' <summary>
-    ''' Dim at class level declares Private fields. Until assigned, the colors hold Color.Empty, the
-    ''' Booleans hold False and the three Integers hold 0, so a zero here cannot be told apart from
-    ''' a value that was never set.
-    ''' </summary>
     Dim ColorTxtBackDef As Color
     Dim ColorChbBackDef As Color
     Dim IsLoad As Boolean
     Dim DeleteOldOrders, DeleteRedTableDay, RedTableKeepMonths As Integer
     Dim iChangeSettings As Boolean
 
-    ''' <summary>
-    ''' Every control field above is Nothing until InitializeComponent assigns it. Any setup added
-    ''' to this constructor that reads or changes a control must come after that call.
-    ''' </summary>
     Public Sub New()
         InitializeComponent()
     End Sub
@@ -63,18 +54,11 @@ Partial Public Class frmSettings
     'Форма переопределяет dispose для очистки списка компонентов.
     <System.Diagnostics.DebuggerNonUserCode()> _
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
-        ' The Try/Finally makes MyBase.Dispose run even if disposing components throws. Without
-        ' it, the window handle and the child controls would not be released on that path.
         Try
-            ' disposing is False only when this runs from the finalizer. In that case the objects
-            ' held in components may already be finalized and must not be touched. components
-            ' stays Nothing when the form holds no such component, so both tests are needed.
             If disposing AndAlso components IsNot Nothing Then
                 components.Dispose()
             End If
         Finally
-            ' The same disposing flag is passed on, so the base Form frees its own resources
-            ' according to the caller's context, not always as if called explicitly.
             MyBase.Dispose(disposing)
         End Try
     End Sub

@@ -7,8 +7,6 @@ Partial Public Class DatabaseImporter
     Sub DownloadFTP(ByVal OrderID As Integer, Optional ByVal BlankOnly As Boolean = False, Optional ByVal Overwrite As Boolean = True)
 
         Dim LocalFolder, RemoteFolder As String
-        ' Str puts a leading space before a non-negative number, so Trim is needed. For example,
-        ' Str(42) gives " 42", which becomes "42".
         Dim lStr As String = Str(OrderID).Trim
 
         objFTP.RemoteHostFTPServer = FTP_Server

@@ -124,7 +124,7 @@ Namespace DataImport
                         CountTry += 1
                     End If
                     ' Lets the form process pending events between files during a long loop.
-                    windows.forms.Application.DoEvents()
+                    Application.DoEvents()
                 Next
             Catch ex As MySql.Data.MySqlClient.MySqlException
                 _Error = True
@@ -161,7 +161,7 @@ Namespace DataImport
 
             End Try
             PCH("CheckScanFilesFull finish! Download:" & CountTry, True, False, "")
-            windows.forms.Application.DoEvents()
+            Application.DoEvents()
         End Sub
 
         Private Function IsInsideFolder(ByVal baseFolder As String, ByVal name As String) As Boolean

@@ -331,7 +331,7 @@ Partial Public Class DatabaseImporter
                         countInvoices = cmdSelect.Fill(AllDocs.Docs)
                         PCH("DocumentsCount: " & countInvoices, True, False, "")
                     Catch ex As SqlException
-                        MsgErSQL(ex, 48)
+                        MsgErSQL(ex, MsgBoxStyle.Exclamation)
                         Exit Sub
                     Catch ex As Exception
                         PCH(ex.Message, True, False, "")

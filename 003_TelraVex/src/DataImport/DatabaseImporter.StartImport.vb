@@ -18,7 +18,7 @@ Namespace DataImport
         Public Sub StartImport()
             _ErrorText = ""
             If Not _Initialize Then
-                _ErrorText += Format(Now(), "dd/MM/yy HH:mm:ss") & " ".ToString()
+                _ErrorText += Format(Now(), "dd/MM/yy HH:mm:ss") & " "
                 _ErrorText += "Initialization failed!"
                 Throw New Exception("Initialization failed!")
             End If
@@ -29,8 +29,8 @@ Namespace DataImport
             Dim RecCount1 As Long
             Dim localMaxID As Object
 
-            Dim PercentImportCurrent As New Single
-            Dim PercentImportLast As New Single
+            Dim PercentImportCurrent As Single
+            Dim PercentImportLast As Single
 
             Dim LoadRecID(0) As Integer
 
@@ -61,14 +61,14 @@ Namespace DataImport
                 localMaxID = SQLCommand1.ExecuteScalar()
 
             Catch ex As SqlClient.SqlException
-                _ErrorText += Format(Now(), "dd/MM/yy HH:mm:ss ").ToString()
+                _ErrorText += Format(Now(), "dd/MM/yy HH:mm:ss ")
                 _ErrorText += "MS SQL Error! Error N " & ex.Number & ControlChars.NewLine + ex.Message & ControlChars.NewLine + ex.Procedure
                 conCopyM_Exec.Close()
 
                 Return
 
             Catch ex As Exception
-                _ErrorText += Format(Now(), "dd/MM/yy HH:mm:ss ").ToString()
+                _ErrorText += Format(Now(), "dd/MM/yy HH:mm:ss ")
                 _ErrorText += "MS SQL Error!" & ControlChars.NewLine + ex.Message & ControlChars.NewLine + ex.StackTrace & ControlChars.NewLine + ex.Source
                 conCopyM_Exec.Close()
 
@@ -124,18 +124,18 @@ Namespace DataImport
                     RecCount = DS.Tables("TblBlanks").Rows.Count
 
                 Catch ex As MySqlException
-                    _ErrorText += Format(Now(), "dd/MM/yy HH:mm:ss ").ToString()
+                    _ErrorText += Format(Now(), "dd/MM/yy HH:mm:ss ")
                     _ErrorText += "MySQL Error(01)!" & ControlChars.NewLine + ex.Message & ControlChars.NewLine + ex.StackTrace & ControlChars.NewLine + ex.Source
 
                     Return
                 Catch ex As OleDbException
-                    _ErrorText += Format(Now, "dd/MM/yy HH:mm:ss ").ToString()
+                    _ErrorText += Format(Now, "dd/MM/yy HH:mm:ss ")
                     _ErrorText += "MySQL Error(02)!" & ControlChars.NewLine + ex.Message & ControlChars.NewLine + ex.StackTrace & ControlChars.NewLine + ex.Source
 
                     Return
 
                 Catch ex As Exception
-                    _ErrorText += Format(Now, "dd/MM/yy HH:mm:ss ").ToString()
+                    _ErrorText += Format(Now, "dd/MM/yy HH:mm:ss ")
                     _ErrorText += "Error!" & ControlChars.NewLine + ex.Message & ControlChars.NewLine + ex.StackTrace & ControlChars.NewLine + ex.Source
 
                     Return
@@ -244,13 +244,13 @@ Namespace DataImport
 
                                 SQLCommand1.ExecuteNonQuery()
                             Catch ex As SqlException
-                                _ErrorText += Format(Now(), "dd/MM/yy HH:mm:ss ").ToString()
+                                _ErrorText += Format(Now(), "dd/MM/yy HH:mm:ss ")
                                 _ErrorText += "MS SQL Error! Error N " & ex.Number & ControlChars.NewLine + ex.Message & ControlChars.NewLine + ex.Procedure
 
                                 Return
 
                             Catch ex As Exception
-                                _ErrorText += Format(Now(), "dd/MM/yy HH:mm:ss ").ToString()
+                                _ErrorText += Format(Now(), "dd/MM/yy HH:mm:ss ")
                                 _ErrorText += "MS SQL Error!" & ControlChars.NewLine + ex.Message & ControlChars.NewLine + ex.StackTrace & ControlChars.NewLine + ex.Source
 
                                 Return
@@ -307,14 +307,14 @@ Namespace DataImport
                     Try
                         localMaxID = SQLCommand1.ExecuteScalar()
                     Catch ex As SqlException
-                        _ErrorText += Format(Now(), "dd/MM/yy HH:mm:ss ").ToString()
+                        _ErrorText += Format(Now(), "dd/MM/yy HH:mm:ss ")
                         _ErrorText += "MS SQL Error! Error N " & ex.Number & ControlChars.NewLine + ex.Message & ControlChars.NewLine + ex.Procedure
                         conCopyM_Exec.Close()
 
                         Return
 
                     Catch ex As Exception
-                        _ErrorText += Format(Now(), "dd/MM/yy HH:mm:ss ").ToString()
+                        _ErrorText += Format(Now(), "dd/MM/yy HH:mm:ss ")
                         _ErrorText += "MS SQL Error!" & ControlChars.NewLine + ex.Message & ControlChars.NewLine + ex.StackTrace & ControlChars.NewLine + ex.Source
                         conCopyM_Exec.Close()
 
@@ -355,14 +355,14 @@ Namespace DataImport
                             RecCount1 = DS.Tables("Orders").Rows.Count
 
                         Catch ex As MySqlException
-                            _ErrorText += Format(Now, "dd/MM/yy HH:mm:ss ").ToString()
+                            _ErrorText += Format(Now, "dd/MM/yy HH:mm:ss ")
                             _ErrorText += "MySQLError!" & ControlChars.NewLine + ex.Message & ControlChars.NewLine + ex.StackTrace & ControlChars.NewLine + ex.Source
 
                             PCH(_ErrorText, True, False, "")
 
                             Return
                         Catch ex As OleDbException
-                            _ErrorText += Format(Now, "dd/MM/yy HH:mm:ss ").ToString()
+                            _ErrorText += Format(Now, "dd/MM/yy HH:mm:ss ")
                             _ErrorText += "MySQL Error(03)!" & ControlChars.NewLine + ex.Message & ControlChars.NewLine + ex.StackTrace & ControlChars.NewLine + ex.Source
 
                             PCH(_ErrorText, True, False, "")
@@ -370,7 +370,7 @@ Namespace DataImport
                             Return
 
                         Catch ex As Exception
-                            _ErrorText += Format(Now, "dd/MM/yy HH:mm:ss ").ToString()
+                            _ErrorText += Format(Now, "dd/MM/yy HH:mm:ss ")
                             _ErrorText += "Error(00)!" & ControlChars.NewLine + ex.Message & ControlChars.NewLine + ex.StackTrace & ControlChars.NewLine + ex.Source
 
                             PCH(_ErrorText, True, False, "")
@@ -469,13 +469,13 @@ Namespace DataImport
                                 Application.DoEvents()
                                 PCH("Orders: " & LastOrderID & "  updated!", True, False, "")
                             Catch ex As SqlException
-                                _ErrorText += Format(Now(), "dd/MM/yy HH:mm:ss ").ToString()
+                                _ErrorText += Format(Now(), "dd/MM/yy HH:mm:ss ")
                                 _ErrorText += "MS SQL Error! Error N " & ex.Number & ControlChars.NewLine + ex.Message & ControlChars.NewLine + ex.Procedure
 
                                 Return
 
                             Catch ex As Exception
-                                _ErrorText += Format(Now(), "dd/MM/yy HH:mm:ss ").ToString()
+                                _ErrorText += Format(Now(), "dd/MM/yy HH:mm:ss ")
                                 _ErrorText += "MS SQL Error!" & ControlChars.NewLine + ex.Message & ControlChars.NewLine + ex.StackTrace & ControlChars.NewLine + ex.Source
 
                                 Return
@@ -503,12 +503,12 @@ Namespace DataImport
                         SetSynchronizationStatusWEB(LoadRecID(i), 1, True)
                         Application.DoEvents()
                     Catch ex As SqlException
-                        _ErrorText += Format(Now(), "dd/MM/yy HH:mm:ss ").ToString()
+                        _ErrorText += Format(Now(), "dd/MM/yy HH:mm:ss ")
                         _ErrorText += "Error! " & "Error N " & ex.Number & ControlChars.NewLine + ex.Message & ControlChars.NewLine + ex.Procedure
                         Return
 
                     Catch ex As Exception
-                        _ErrorText += Format(Now, "dd/MM/yy HH:mm:ss ").ToString()
+                        _ErrorText += Format(Now, "dd/MM/yy HH:mm:ss ")
                         _ErrorText += "Error!" & ControlChars.NewLine + ex.Message & ControlChars.NewLine + ex.StackTrace & ControlChars.NewLine + ex.Source
 
                         Return
@@ -527,14 +527,14 @@ Namespace DataImport
                     Try
                         SQLCommand1.ExecuteNonQuery()
                     Catch ex As SqlException
-                        _ErrorText += Format(Now(), "dd/MM/yy HH:mm:ss ").ToString()
+                        _ErrorText += Format(Now(), "dd/MM/yy HH:mm:ss ")
                         _ErrorText += "Error! Error N " & ex.Number & ControlChars.NewLine + ex.Message & ControlChars.NewLine + ex.Procedure
                         conCopyM_Exec.Close()
 
                         Return
 
                     Catch ex As Exception
-                        _ErrorText += Format(Now, "dd/MM/yy HH:mm:ss ").ToString()
+                        _ErrorText += Format(Now, "dd/MM/yy HH:mm:ss ")
                         _ErrorText += "Error!" & ControlChars.NewLine + ex.Message & ControlChars.NewLine + ex.StackTrace & ControlChars.NewLine + ex.Source
                         conCopyM_Exec.Close()
 
@@ -546,13 +546,13 @@ Namespace DataImport
 
                     CheckRedTable()
                 Catch ex As SqlException
-                    _ErrorText += Format(Now(), "dd/MM/yy HH:mm:ss ").ToString()
+                    _ErrorText += Format(Now(), "dd/MM/yy HH:mm:ss ")
                     _ErrorText += "MS SQL Error! Error N " & ex.Number & ControlChars.NewLine + ex.Message & ControlChars.NewLine + ex.Procedure
 
                     Return
 
                 Catch ex As Exception
-                    _ErrorText += Format(Now, "dd/MM/yy HH:mm:ss ").ToString()
+                    _ErrorText += Format(Now, "dd/MM/yy HH:mm:ss ")
                     _ErrorText += "MS SQL Error!" & ControlChars.NewLine + ex.Message & ControlChars.NewLine + ex.StackTrace & ControlChars.NewLine + ex.Source
 
                     Return
@@ -572,25 +572,25 @@ Namespace DataImport
                 Application.DoEvents()
 
             Catch ex As MySqlException
-                _ErrorText += Format(Now, "dd/MM/yy HH:mm:ss ").ToString()
+                _ErrorText += Format(Now, "dd/MM/yy HH:mm:ss ")
                 _ErrorText += "MySQL(1) Error!" & ControlChars.NewLine + ex.Message & ControlChars.NewLine + ex.StackTrace & ControlChars.NewLine + ex.Source
                 conMySQL.Close()
                 MySQLCommand1.CommandType = CommandType.Text
                 MySQLCommand1.Parameters.Clear()
 
             Catch ex As SqlException
-                _ErrorText += Format(Now, "dd/MM/yy HH:mm:ss ").ToString()
+                _ErrorText += Format(Now, "dd/MM/yy HH:mm:ss ")
                 _ErrorText += "MS SQL Error! Error N " & ex.Number & ControlChars.NewLine + ex.Message & ControlChars.NewLine + ex.Procedure
 
             Catch ex As OleDbException
-                _ErrorText += Format(Now, "dd/MM/yy HH:mm:ss ").ToString()
+                _ErrorText += Format(Now, "dd/MM/yy HH:mm:ss ")
                 _ErrorText += "MySQL(2) Error!" & ControlChars.NewLine + ex.Message & ControlChars.NewLine + ex.StackTrace & ControlChars.NewLine + ex.Source
                 conMySQL.Close()
                 MySQLCommand1.CommandType = CommandType.Text
                 MySQLCommand1.Parameters.Clear()
 
             Catch ex As Exception
-                _ErrorText += Format(Now(), "dd/MM/yy HH:mm:ss ").ToString()
+                _ErrorText += Format(Now(), "dd/MM/yy HH:mm:ss ")
                 _ErrorText += "Error!" & ControlChars.NewLine + ex.Message & ControlChars.NewLine + ex.StackTrace & ControlChars.NewLine + ex.Source
                 conMySQL.Close()
                 MySQLCommand1.CommandType = CommandType.Text

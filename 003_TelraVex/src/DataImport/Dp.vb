@@ -100,7 +100,7 @@ Namespace DataImport
 Exet:
         End Function
 
-        Private Sub MsgErSQL(ByVal er As SqlClient.SqlException, Optional ByVal intMsgBoxStyle As Integer = 48)
+        Private Sub MsgErSQL(ByVal er As SqlClient.SqlException, Optional ByVal intMsgBoxStyle As Integer = MsgBoxStyle.Exclamation)
             _ErrorText = "Error! Error N " + CStr(er.Number) + vbCrLf + er.Message + vbCrLf + er.Procedure
         End Sub
 
@@ -264,7 +264,7 @@ Exet:
             If Not _CheckTblBlanksStructure Then
                 CheckTblBlanksStructure()
             End If
-            Dim i, countDs As Long, LastReadyToExportDate As Object, LastReadyToExportDateParam As Date
+            Dim i, countDs As Long, LastReadyToExportDateParam As Date
             Dim StringParamValue As String, LastReadyToExportDateStr As String
             Dim ID As Integer, RealID As Long
             Try
@@ -302,8 +302,7 @@ Exet:
                     End If
                 End If
                 '---------------------------------------
-                LastReadyToExportDate = GetParamDateSQL("LastReadyToExportDate", "2017-01-01")
-                LastReadyToExportDateParam = CDate(LastReadyToExportDate)
+                LastReadyToExportDateParam = GetParamDateSQL("LastReadyToExportDate", "2017-01-01")
 
                 If StartCount Mod 100 = 2 Then
                     LastReadyToExportDateStr = Format(DateAdd(DateInterval.Day, -1, LastReadyToExportDateParam), "yyyy-MM-dd HH:mm:ss")
@@ -1881,10 +1880,7 @@ Exet:
         End Function
 
         Private Sub OnDownloadProgressChanged(ByVal sender As Object, ByVal e As System.Net.DownloadProgressChangedEventArgs)
-            Dim TotalBytesToReceiveMb As Long = e.TotalBytesToReceive
-            Dim BytesReceivedMb As Long = e.BytesReceived
-            Dim ProgressPercentage As Int32 = e.ProgressPercentage
-            TextMessageState = "Download progress: " + CStr(ProgressPercentage) + "% (" + Format(BytesReceivedMb / 1048576, "#,##0.0") + " MB / " + Format(TotalBytesToReceiveMb / 1048576, "#,##0.0") + " MB)"
+            TextMessageState = "Download progress: " + CStr(e.ProgressPercentage) + "% (" + Format(e.BytesReceived / 1048576, "#,##0.0") + " MB / " + Format(e.TotalBytesToReceive / 1048576, "#,##0.0") + " MB)"
 
         End Sub
 

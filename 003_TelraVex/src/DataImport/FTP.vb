@@ -41,9 +41,6 @@ Public Class FTP
     ''' </summary>
     Private Shared _Error As Boolean
     Public Const BLOCK_SIZE As Integer = 512
-    ''' <summary>
-    ''' VB array bounds are upper limits, so this buffer holds BLOCK_SIZE + 1 = 513 bytes.
-    ''' </summary>
     Private m_aBuffer(BLOCK_SIZE) As [Byte]
     Private ASCII As System.Text.Encoding = System.Text.Encoding.ASCII
     Private HEB As System.Text.Encoding = System.Text.Encoding.GetEncoding(1255)  ' 1255: Hebrew; 1252: Windows-1252
@@ -201,9 +198,6 @@ Public Class FTP
     Public Class StateObject
         Public workSocket As Socket 'Socket object for the state object
         Public Const BufferSize As Integer = 512 'Maximum size of data that can be read
-        ''' <summary>
-        ''' Holds BufferSize + 1 = 513 bytes, because the bound is the last index.
-        ''' </summary>
         Public buffer(BufferSize) As Byte
         Public sb As New StringBuilder 'Contains data read from server
         Public Sub New()
@@ -665,7 +659,6 @@ Public Class FTP
             AddMessage("Specific Error= " & exp.Message & vbCrLf)
             _Error = True
         Finally
-            ' Finally also runs after the Return and Exit Sub paths inside the Try.
             If flag_bool Then
                 CloseConnection()
             Else

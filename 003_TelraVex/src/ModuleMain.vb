@@ -464,7 +464,7 @@ Module ModuleMain
         IsChangeTextMessage = True
     End Sub
     Private Sub CheckFileCSS()
-        Dim strCSS, strFileCSS As String
+        Dim strCSS As String
 
         Try
             If Not Directory.Exists(OrdersFolder & "\OrderForms\css") Then Directory.CreateDirectory(OrdersFolder & "\OrderForms\css")

@@ -14,7 +14,6 @@ Namespace DataImport
             If Not IsInternetPayment = CommonNET.TypeCheck.NotCheck Then
 
                 PCH("CheckInternetPay", True, False, "")
-                Dim SQL As String
                 Dim UpdatedCount As Integer
 
                 Dim mycom As New MySqlCommand

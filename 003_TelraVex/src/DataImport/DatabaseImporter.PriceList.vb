@@ -24,17 +24,15 @@ Partial Public Class DatabaseImporter
         Dim command As New System.Data.SqlClient.SqlCommand
 
         Dim ds As DataSetWeb
-        Dim r, rp As DataRow
+        Dim r As DataRow
         Dim idSelect As Integer
         Dim brecUpdate As Boolean
-        Dim icount As Integer
         Dim sSQL As String = ""
 
 
         Dim command2 As New SqlClient.SqlCommand
         Dim icountWEB As Integer
         Dim icountMCM As Integer
-        Dim ListNameWEB As String
         Dim i, iCheckCount, iResult As Integer
         Dim bLastDateError As Boolean
         Dim column(0) As DataColumn

@@ -18,7 +18,6 @@ Partial Public Class DatabaseImporter
     Sub SendAnulOrdersToArc()
 
         Dim CountDoc As Integer
-        Dim CountRec As Integer
         Dim DocumentName As Integer
         Dim ArcBaseID As Integer
 
@@ -35,15 +34,9 @@ Partial Public Class DatabaseImporter
         Dim cmdCopyM As New SqlCommand
         Static CurrentArcBaseName As String = ""
         Dim ArcBaseName As String = ""
-        Dim ArcName As String
         Dim CurrentArcBaseName_Exec As String = ""
         Static BaseName As String = ""
-        Dim ArcBaseName_Exec As String
-        Dim ArcName_Exec As String
-        Dim QuarterNum As Integer
         Dim BasePeriod As String
-        Dim da0_Exec As SqlDataAdapter
-        Dim DS_Exec As DataSetWeb
         Dim DocID As Integer
         Dim DocDate As Date
         Dim DocType As Integer

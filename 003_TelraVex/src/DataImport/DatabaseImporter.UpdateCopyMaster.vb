@@ -26,7 +26,6 @@ Partial Public Class DatabaseImporter
             Dim i As Int32
             Dim sizeFile As Int64
             Dim nVerCopyMaster As Long = 0
-            Dim FilesFTP As String()
             Dim FilesDisk As String()
             FilesDisk = Directory.GetFiles(OrdersFolder + "\Programm", "CopyMaster_*.exe")
             Array.Sort(FilesDisk)
@@ -151,17 +150,13 @@ Partial Public Class DatabaseImporter
                 Directory.CreateDirectory(OrdersFolder + "\Programm")
             End If
 
-            Dim s3 As String
             Dim tFilePath As String
             Dim FD_Ver As Version
             Dim FD_Version As Long
-            Dim FS_Version As Long
-            Dim FM_Version As Long
             Dim i As Int32
             Dim i2 As Int32
             Dim FIzCount As Int32
             Dim sizeFile As Int64
-            Dim FilesFTP As String()
             Dim FilesDisk As String()
             Dim FIDisk As FI() = New FI(0) {}
             Dim FIFTP As FI()

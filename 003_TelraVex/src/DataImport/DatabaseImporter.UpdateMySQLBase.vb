@@ -8,9 +8,8 @@ Partial Public Class DatabaseImporter
     Sub CheckUpdateMySQLBase()
         Dim conMySQL As New MySql.Data.MySqlClient.MySqlConnection()
         Dim obj
-        Dim I, II As Integer, I_dLast As Integer
+        Dim I As Integer, I_dLast As Integer
         Dim J As Integer
-        Dim strSQL As String
         Try
             If Not ModuleMain.IsCenter And ModuleMain.Branch > 0 Then Exit Sub
             If (Me.conCopyM_Exec Is Nothing OrElse Me.conCopyM_Exec.State <> ConnectionState.Open) Then
@@ -189,8 +188,7 @@ Partial Public Class DatabaseImporter
         ModuleMain.PCH("Check IsPaidOnline", True, False, "")
         Dim dr_MySQL As MySqlDataReader
         Dim dr_SQL As System.Data.SqlClient.SqlDataReader
-        Dim IsPaidOnline As Integer
-        Dim I, II As Integer, I_dLast As Integer
+        Dim I, II As Integer
         Dim strSQL As String
         Dim obj
         Dim dServer As Date = Now()

@@ -68,7 +68,6 @@ Partial Public Class DatabaseImporter
     Public Sub CheckNewVersionTelraVex_2015()
         Dim PathToFolder As String = My.Application.Info.DirectoryPath
         PCH("Check new version for TelraVex_2015.exe", True, False, "")
-        Dim filePath As String
         Dim NewVersion As Long
         Dim OldVersion As Long
         Dim sVerionWEB As String
@@ -255,7 +254,6 @@ Partial Public Class DatabaseImporter
             End If
             Dim LoaderVersionNewStr As String = ""
             Dim LoaderVersionNew As Long = 0
-            Dim VersionFile As String
             If IsUpdateSynchronizationStatusWEB Then
                 If Branch = 0 Then
                     SetParamWEB("LoaderVersion2015", LoaderVersion, "Version LoaderCM")
@@ -331,7 +329,6 @@ Partial Public Class DatabaseImporter
             PCH("Check new version for LoaderCM.exe (for IxteRia", True, False, "")
             Dim VersionLocal As String = ""
             Dim LastVersion As Long
-            Dim VersionFile As String
             If Not IO.Directory.Exists(OrdersFolder & "\Programm") Then IO.Directory.CreateDirectory(OrdersFolder & "\Programm")
             Dim sFilesLoader() As String = Directory.GetFiles(OrdersFolder & "\Programm", "LoaderCM_001*.exe")
             Array.Sort(sFilesLoader)

@@ -164,6 +164,6 @@ public sealed class Parser
             else if (x.Is("VALUES")) sawValues = true;
             i++;
         }
-        return t.GetRange(b + (cond ? 0 : 0), i - b);
+        return t.GetRange(b, i - b);
     }
 }

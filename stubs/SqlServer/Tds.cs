@@ -196,7 +196,7 @@ public sealed class TdsSession : IResults
             }
             var args = ps.Where(x => x.Name != "@RETURN_VALUE").Select(x => (x.Name == "" ? null : x.Name, x.Value, (x.Status & 1) != 0)).ToList();
             var (status, outputs) = engine.CallProc(proc, args);
-            Token2(0x79, () => I32(status));
+            TokenWithoutLength(0x79, () => I32(status));
             foreach (var o in outputs)
             {
                 var prm = ps.FirstOrDefault(x => x.Name.Equals(o.name, StringComparison.OrdinalIgnoreCase) && (x.Status & 1) != 0);
@@ -210,7 +210,7 @@ public sealed class TdsSession : IResults
         catch (SqlError e) { Error(e.Number, e.Message, e.Class, proc); DoneToken(0xFE, 2, 0, 0); }
     }
 
-    void Token2(byte t, Action a) { B(t); a(); }
+    void TokenWithoutLength(byte t, Action a) { B(t); a(); }
 
     object ReadValue(byte[] d, ref int p, byte type, int tStart, out byte[] typeInfo)
     {

@@ -119,8 +119,8 @@ Namespace DataImport
                                 ex.Source
                             Exit Sub
                         End Try
-                        ' UpdatedCount counts only rows whose UPDATE touched a form, CheckedCount every row
-                        ' read.
+                        ' UpdatedCount counts only rows whose UPDATE touched a form,
+                        ' CheckedCount every row read.
                         UpdatedCount += IIf(RowsAffected > 0, 1, 0)
 
                         CheckedCount += 1

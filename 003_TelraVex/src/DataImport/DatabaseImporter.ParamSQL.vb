@@ -279,9 +279,9 @@ Exitpoint:
             ' The pull query gets 20 seconds before it times out.
             MmyCmd.CommandTimeout = 20
             Try
-                ' IFNULL keeps the CStr of the reason below from meeting a database NULL. This query pulls other
-                ' branches' rows, both cancelled and restored, filtered on the central column
-                ' Updated.
+                ' IFNULL keeps the CStr of the reason below from meeting a database NULL. This
+                ' query pulls other branches' rows, both cancelled and restored, filtered on the
+                ' central column Updated.
                 MmyCmd.CommandText = "SELECT ID, IsCancelled, IFNULL(CancelReason, '') FROM TblBlanks WHERE BranchId <> " & Branch & " AND Updated > @LSCanceled ORDER BY ID"
                 ' MySQL gets the value with its dashes, a form it compares against date columns
                 ' directly.
